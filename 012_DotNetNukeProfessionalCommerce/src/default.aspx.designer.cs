@@ -1,0 +1,6 @@
+namespace DotNetNuke.Professional.Commerce {
+    
+    
+    public partial class _default {
+    }
+}
