@@ -74,6 +74,7 @@ namespace DotNetNuke.Professional.IntegrityChecker.FileIntegrity
                     writer.WriteEndElement();
                 }
                 writer.WriteEndElement();
+                writer.WriteEndElement();
             }
             writer.WriteEndElement();
         }

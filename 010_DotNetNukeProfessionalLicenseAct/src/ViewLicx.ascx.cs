@@ -667,7 +667,7 @@ namespace DotNetNuke.Professional.LicenseActivation
 
                     Config.Touch();
                     RedirectWithMessage(resourceKey);
-                                     
+                    return;
                 }
 
                 //display the problem
@@ -1014,7 +1014,7 @@ namespace DotNetNuke.Professional.LicenseActivation
                 //We also must select the correct license type. hack attack!
 
                 if ((CurrentLicense.LicenseID < 1) && (Request.Url.Host.ToLower() == "localhost") ||
-                     CurrentLicense.Environment == LicenseType.Production)
+                     CurrentLicense.Environment == LicenseType.Development)
                 {
                     lstLicenseType.SelectedValue = GetString("LicenseType.Development");
                 }

@@ -27,7 +27,7 @@ namespace DotNetNuke.Professional.Commerce
         {
             List<AddressInfo> l = new List<AddressInfo>();
             
-            UserController uc = new UserController();
+            var uc = new DotNetNuke.Entities.Users.UserController();
             UserInfo ui = uc.GetUser(PortalId, UserId);
             AddressInfo ai = new AddressInfo();
             if (ui != null)
@@ -116,7 +116,7 @@ namespace DotNetNuke.Professional.Commerce
         /// </summary>
         public List<AddressInfo> GetUserAddresses(int PortalId, int UserId, string PropertyName)
         {
-            UserController uc = new UserController();
+            var uc = new DotNetNuke.Entities.Users.UserController();
             UserInfo ui = uc.GetUser(PortalId, UserId);
             string x = ui.Profile.GetPropertyValue(PropertyName);
             if (string.IsNullOrEmpty(x))
@@ -158,7 +158,7 @@ namespace DotNetNuke.Professional.Commerce
         {
             
             // get user profile property propname
-            UserController uc = new UserController();
+            var uc = new DotNetNuke.Entities.Users.UserController();
             UserInfo ui = uc.GetUser(portalId, UserId);
 
             string x = ui.Profile.GetPropertyValue(propName);
@@ -303,7 +303,7 @@ namespace DotNetNuke.Professional.Commerce
                     while (r.Read())
                     {
                         // If several rows come back, the last one wins.
-                        x = r[AddressType].ToString(); ;
+                        x = r[AddressType == "BillTo" ? "BillingAddress" : AddressType == "ShipTo" ? "ShippingAddress" : AddressType].ToString(); ;
                     }
                     r.Close();
                 }

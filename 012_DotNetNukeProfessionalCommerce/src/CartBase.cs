@@ -54,7 +54,7 @@ namespace DotNetNuke.Professional.Commerce
             }
             set {
                 HttpCookie apck = new HttpCookie("apck");
-                apck.Domain = "/";
+                apck.Path = "/";
                 apck["apck-key"] = value;
                 Response.Cookies.Add(apck);
                 Session["CartKey"] = value;

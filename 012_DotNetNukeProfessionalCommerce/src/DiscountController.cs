@@ -233,7 +233,7 @@ namespace DotNetNuke.Professional.Commerce
 
                                             SubTotal = (Convert.ToInt32(dr2["Qty"].ToString())) * Convert.ToDecimal(dr2["Price"].ToString()) - Discount;
 
-                                            DataProvider.Instance().OrderTemp_Add(ShopperId.ToString(), UserId, new Guid(dr2["ProductId"].ToString()), Convert.ToInt32(dr2["Qty"]), Convert.ToDecimal(dr2["Price"]), SubTotal, Discount, DiscountId, string.Empty, ShopperId, productSku, productName);
+                                            DataProvider.Instance().OrderTemp_Add(ShopperId.ToString(), UserId, new Guid(dr2["ProductId"].ToString()), Convert.ToInt32(dr2["Qty"]), Convert.ToDecimal(dr2["Price"]), SubTotal, Discount, DiscountId, string.Empty, ShopperId, dr2["ProductSku"].ToString(), dr2["ProductName"].ToString());
 
                                             DiscountId = -1;
                                             isSuccess = true;
@@ -289,7 +289,7 @@ namespace DotNetNuke.Professional.Commerce
 
                                 SubTotal = (Convert.ToInt32(dr2["Qty"].ToString())) * Convert.ToDecimal(dr2["Price"].ToString()) - Discount;
 
-                                DataProvider.Instance().OrderTemp_Add(ShopperId.ToString(), UserId, new Guid(dr2["ProductId"].ToString()), Convert.ToInt32(dr2["Qty"]), Convert.ToDecimal(dr2["Price"]), SubTotal, Discount, DiscountId, string.Empty, ShopperId, productSku, productName);
+                                DataProvider.Instance().OrderTemp_Add(ShopperId.ToString(), UserId, new Guid(dr2["ProductId"].ToString()), Convert.ToInt32(dr2["Qty"]), Convert.ToDecimal(dr2["Price"]), SubTotal, Discount, DiscountId, string.Empty, ShopperId, dr2["ProductSku"].ToString(), dr2["ProductName"].ToString());
 
                                 isSuccess = true;
                                 break;

@@ -90,7 +90,7 @@ namespace DotNetNuke.Professional.Commerce
             try
             {
                 // sanitize the key
-                string sql = @"SELECT TOP 1 {0} as ProductKey, {1} as ProductName, {2} as Price FROM {3} WHERE {0} = '{4}'";
+                string sql = @"SELECT {0} as ProductKey, {1} as ProductName, {2} as Price FROM {3} WHERE {0} = '{4}' LIMIT 1";
                 sql = String.Format(sql, 
                     settings.PDSProductId, 
                     settings.PDSProductName, 

@@ -12,6 +12,8 @@ namespace DotNetNuke.Professional.Commerce
         None = 0,
         Product = 1,
         ProductWithinDate = 2,
-        MemberOfRole = 3
+        MemberOfRole = 3,
+        QualifyingProduct = 2,
+        QualifyingRole = 3
     }
 }

@@ -285,9 +285,10 @@ namespace DotNetNuke.Professional.Commerce
 								
 							// Determine Quantity
 							int Quantity = 1;
-							if ((Request.Params["apqty"] != null) && int.TryParse(Request.Params["apqty"].ToString(), out Quantity))
+							int ParsedQuantity;
+							if ((Request.Params["apqty"] != null) && int.TryParse(Request.Params["apqty"].ToString(), out ParsedQuantity))
 							{    
-								Quantity = Convert.ToInt16(Request.Params["apqty"]);                                
+								Quantity = ParsedQuantity;                                
 							}
 							
 							// Determine Discount Code

@@ -35,7 +35,7 @@ namespace DotNetNuke.Professional.Commerce
         {
             // The guide file is read on every load and added as raw, unencoded markup.
             Literal l = new Literal();
-            l.Text = GetFileContent("~/desktopmodules/drametra/commerce/config/FirstInstall.htm");
+            l.Text = GetFileContent("~/DesktopModules/DrameTra/Commerce/config/FirstInstall.htm");
             this.Controls.Add(l);
         }
 

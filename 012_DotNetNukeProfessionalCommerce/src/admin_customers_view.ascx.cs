@@ -20,9 +20,9 @@ namespace DotNetNuke.Professional.Commerce
 		{
 		    if (!String.IsNullOrEmpty(Params))
 		    {
-                if (Common.IsNumeric(Params))
+                if (Utilities.Common.IsNumeric(Params))
                 {
-                    UserController oC = new UserController();
+                    var oC = new DotNetNuke.Entities.Users.UserController();
 
                     Customer = oC.GetUser(PortalId, Convert.ToInt32(Params));
                     MemberSince = Customer.Membership.CreatedDate.ToShortDateString();

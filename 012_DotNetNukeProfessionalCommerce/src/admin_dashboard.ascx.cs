@@ -155,11 +155,11 @@ namespace DotNetNuke.Professional.Commerce
 			
 			dr.Close();
 			
-			sb.Append("</table>");
 			if (Count == 0)
 			{
 				sb.Append("<tr><td colspan=\"3\" class=\"dashRow\"></td></tr>");
 			}
+			sb.Append("</table>");
 			return sb.ToString();
 		}
 		

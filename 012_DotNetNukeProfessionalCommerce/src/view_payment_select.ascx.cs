@@ -209,7 +209,6 @@ namespace DotNetNuke.Professional.Commerce
             o.InvoiceNumber = InvoiceNumber;
             o.Misc = dblMisc;
             o.ModuleId = this.ModuleId;
-            o.OrderId = System.Guid.NewGuid();
             o.OrderNote = XSS.FilterInput(Request.Form["txtNotes"].ToString());
             o.OrderStatus = 0;
             o.PaymentMethod = PayMethod;
@@ -391,7 +390,7 @@ namespace DotNetNuke.Professional.Commerce
                     }
                 }
 
-                objCC.Amount = FormatMoney(dblGrandTotal).ToString();
+                objCC.Amount = Convert.ToString(dblGrandTotal);
                 objCC.Authorize();
 
                 if (objCC.Approved)

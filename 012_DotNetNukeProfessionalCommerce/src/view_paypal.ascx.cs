@@ -27,7 +27,7 @@ namespace DotNetNuke.Professional.Commerce
             AddHiddenField("last_name", UserInfo.LastName);
             AddHiddenField("lc", Settings.PayPalLanguage);
 
-            string strDomain = "http://" + Globals.GetDomainName(HttpContext.Current.Request);
+            string strDomain = "http://" + DotNetNuke.Common.Globals.GetDomainName(HttpContext.Current.Request);
             string strExitURL = Urls.NavigateUrl(Settings.CheckoutPage, string.Empty, "apv=finished", "apon=" + o.InvoiceNumber);
 
             if (!strExitURL.StartsWith("http"))

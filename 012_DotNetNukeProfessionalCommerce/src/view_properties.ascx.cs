@@ -153,10 +153,8 @@ namespace DotNetNuke.Professional.Commerce
                                         // check the regex validator...
                                         if (retVal && !string.IsNullOrEmpty(pi.ValidationExpression) && !string.IsNullOrEmpty(sPostValue))
                                         {
-                                            // Note the negation: retVal becomes true only when the
-                                            // value does NOT match the expression, so a matching
-                                            // value counts as a failure here.
-                                            retVal = !Regex.IsMatch(sPostValue, pi.ValidationExpression);
+                                            // A value that does not match the expression fails.
+                                            retVal = Regex.IsMatch(sPostValue, pi.ValidationExpression);
                                         }
 
                                         // Splits any "]]>" across two CDATA sections so the value

@@ -215,7 +215,6 @@ Public MustInherit Class HelpEdit
 	Public Sub LoadSettings()
 		Try
 			If Not Page.IsPostBack Then
-				Dim m_catModuleId As String
 				m_catModuleId = CType(Settings("CategoryModuleID"), String)
 
 			End If
@@ -248,7 +247,7 @@ Public MustInherit Class HelpEdit
        ''' </summary>
        Private Sub LoadCategories()
 
-           Dim objRecursiveHelper As RecursiveHelper = New Help.RecursiveHelper
+           Dim objRecursiveHelper As RecursiveHelper = New RecursiveHelper
            Dim objCategories As New CategoryController
            Dim categories As CategoryInfoCollection
            categories = objCategories.CategoryListActive(m_catModuleId)
@@ -256,7 +255,7 @@ Public MustInherit Class HelpEdit
        End Sub
 
        Private Sub RenderDorvatorTree()
-           Dim objRecursiveHelper As RecursiveHelper = New Help.RecursiveHelper
+           Dim objRecursiveHelper As RecursiveHelper = New RecursiveHelper
            objRecursiveHelper.ConvertRecursiveItemToTreeNode(DORVATORTree1, m_recursiveCategoryRoot, False)
        End Sub
 

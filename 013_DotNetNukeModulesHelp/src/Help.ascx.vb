@@ -211,8 +211,8 @@ Public MustInherit Class Help
     Private Sub lstTutorials_ItemDataBound(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.DataListItemEventArgs) Handles lstTutorials.ItemDataBound
         If _IsEditable Then
             Dim up, down As System.Web.UI.WebControls.HyperLink
-            up = CType(e.Item.FindControl("viewOrderUp"), Web.UI.WebControls.HyperLink)
-            down = CType(e.Item.FindControl("viewOrderDown"), Web.UI.WebControls.HyperLink)
+            up = CType(e.Item.FindControl("viewOrderUp"), System.Web.UI.WebControls.HyperLink)
+            down = CType(e.Item.FindControl("viewOrderDown"), System.Web.UI.WebControls.HyperLink)
             Dim tid, order As Integer
             tid = CInt(DataBinder.Eval(e.Item.DataItem, "TutorialID"))
             order = CInt(DataBinder.Eval(e.Item.DataItem, "ViewOrder"))

@@ -19,7 +19,7 @@ Public Class RecursiveItemNodeCollection
             Dim total As Integer = 0
             Dim theChild As RecursiveItemNode
             For Each theChild In List
-                total = total + theChild.ChildNodes(True)
+                total = total + 1 + theChild.ChildNodes(True)
             Next
             Return total
         End Get

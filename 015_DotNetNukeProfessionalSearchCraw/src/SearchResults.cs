@@ -28,13 +28,13 @@ using DotNetNuke.Entities.Host;
 using Lucene.Net.Analysis;
 using Lucene.Net.Analysis.Standard;
 using Lucene.Net.Documents;
-using Lucene.Net.Highlight;
-using Lucene.Net.QueryParsers;
+using Lucene.Net.Search.Highlight;
+using Lucene.Net.QueryParsers.Classic;
 using Lucene.Net.Search;
 using Lucene.Net.Store;
 
 using Directory = System.IO.Directory;
-using Version = Lucene.Net.Util.Version;
+using Version = Lucene.Net.Util.LuceneVersion;
 
 using DotNetNuke.Instrumentation;
 
@@ -107,7 +107,7 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchResults
         {
             get
             {
-                return (Server.MapPath("bin\\DotNetNuke.Professional.DocumentLibrary.dll"));
+                return (Server.MapPath("bin/DotNetNuke.Professional.DocumentLibrary.dll"));
             }
         }
 
@@ -410,14 +410,14 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchResults
             }
 
             //Declare Array Searchable Index
-            var ss = new Searcher[hitId.Count];
+            var ss = new Lucene.Net.Index.IndexReader[hitId.Count];
             int icounter = 0;
             foreach (string sIndex in hitId)
             {
                 try
                 {
                     Lucene.Net.Store.Directory dd = FSDirectory.Open(new System.IO.DirectoryInfo(sIndex));
-                    ss[icounter] = new IndexSearcher(dd, true);
+                    ss[icounter] = Lucene.Net.Index.DirectoryReader.Open(dd);
                 }
                 catch (Exception ex)
                 {
@@ -433,11 +433,11 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchResults
                 return;
             }
             //Create Search Class
-            var searcher = new MultiSearcher(ss);
+            var searcher = new IndexSearcher(new Lucene.Net.Index.MultiReader(ss));
             Query query;
             try
             {
-                var parser = new MultiFieldQueryParser(Version.LUCENE_29, new[] { "text", "title", "meta" }, new StandardAnalyzer(Version.LUCENE_29));
+                var parser = new MultiFieldQueryParser(Version.LUCENE_48, new[] { "text", "title", "meta" }, new StandardAnalyzer(Version.LUCENE_48));
                 query = parser.Parse(UserQuery);
             }
             catch (ParseException)
@@ -456,10 +456,10 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchResults
             _results.Columns.Add("path", typeof (string));
             _results.Columns.Add("target", typeof(string));
 
-            Hits hits = null;
+            TopDocs hits = null;
             try
             {
-                hits = searcher.Search(query);
+                hits = searcher.Search(query, Math.Max(1, searcher.IndexReader.MaxDoc));
             }
             catch (Exception ex)
             {
@@ -468,11 +468,11 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchResults
             if (hits != null)
             {
                 var ids = new ArrayList();
-                for (int j = 0; j < hits.Length(); j++)
+                for (int j = 0; j < hits.ScoreDocs.Length; j++)
                 {
                     ids.Add(j);
                 }
-                RemoveHits(hits, ids, boIsDocumentLibraryImplemented, (_searchByRole == "Y"));
+                RemoveHits(searcher, hits, ids, boIsDocumentLibraryImplemented, (_searchByRole == "Y"));
                 //ids.Count is count after remove invalid hits
                 _totalResultCount = ids.Count;
                 _startAt = InitStartAt();
@@ -482,7 +482,7 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchResults
 
                 for (int index = _startAt; index < endAt; index++)
                 {
-                    Document doc = hits.Doc((int)ids[index]);
+                    Document doc = searcher.Doc(hits.ScoreDocs[(int)ids[index]].Doc);
                     DataRow row = _results.NewRow();
 
                     row["title"] = ((doc.Get("title").Length) > _maxTitleLength)
@@ -490,7 +490,7 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchResults
                                        : HttpUtility.UrlDecode(doc.Get("title"));
                   
                         row["relevance"] = LocalizeString("Relevance.Text") + "&nbsp;" +
-                                       Math.Round(hits.Score((int)ids[index]) * 1000);
+                                       Math.Round(hits.ScoreDocs[(int)ids[index]].Score * 1000);
                     
                         
                     try
@@ -587,7 +587,7 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchResults
                         //---
                         string fragment = string.Empty;
                         const string defaultFragSeparator = "...";
-                        TokenStream ts = (new StandardAnalyzer(Version.LUCENE_29)).TokenStream("text", new System.IO.StringReader(sTextData));
+                        TokenStream ts = (new StandardAnalyzer(Version.LUCENE_48)).GetTokenStream("text", new System.IO.StringReader(sTextData));
 
                         try
                         {
@@ -640,7 +640,7 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchResults
                 }
             }
 
-            searcher.Close();
+            searcher.IndexReader.Dispose();
 
             _duration = DateTime.Now - dStart;
 
@@ -652,7 +652,7 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchResults
 
         #region Filter results
 
-        private void RemoveHits(Hits hits, IList oHitsIdsArray, bool filterResultsByDocumentLibrarySecurity, bool bFilterResultsByRole)
+        private void RemoveHits(IndexSearcher searcher, TopDocs hits, IList oHitsIdsArray, bool filterResultsByDocumentLibrarySecurity, bool bFilterResultsByRole)
         {
             var hitsToRemove = new ArrayList();
             var htFolderId = new Hashtable();
@@ -672,7 +672,7 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchResults
 
             for (int index = 0; index < oHitsIdsArray.Count; index++)
             {
-                var doc = hits.Doc((int)oHitsIdsArray[index]);
+                var doc = searcher.Doc(hits.ScoreDocs[(int)oHitsIdsArray[index]].Doc);
                 string path = doc.Get("path");
 
                 PortalAliasInfo pai = GetPortalAliasInfoByUrl(path, pacPortal);

@@ -37,6 +37,9 @@ namespace DotNetNuke.Professional.FolderProviders.AmazonS3FolderProvider
         //friendly string for setting protocol
         const string Protocol = "Protocol";
 
+        //friendly string for setting the service endpoint (optional)
+        const string ServiceUrl = "ServiceURL";
+
         readonly PortalSecurity _portalSecurity = new PortalSecurity();
         /// <summary>
         /// The key used to decrypt the stored access key id and secret access key.
@@ -66,9 +69,11 @@ namespace DotNetNuke.Professional.FolderProviders.AmazonS3FolderProvider
                 // The root is the bucket itself, so no marker object is written for an empty path.
                 if (folderPath.Length > 0)
                 {
-                    var putObjectRequest = new PutObjectRequest()
-                        .WithBucketName(bucket)
-                        .WithKey(folderPath);
+                    var putObjectRequest = new PutObjectRequest
+                        {
+                            BucketName = bucket,
+                            Key = folderPath
+                        };
                     // An empty body stores a zero-byte object whose key is the folder path, which
                     // marks the folder as existing even while it holds no files.
                     putObjectRequest.InputStream = new MemoryStream();
@@ -84,9 +89,11 @@ namespace DotNetNuke.Professional.FolderProviders.AmazonS3FolderProvider
             string bucket;
             using (var amazonS3Client = CreateAmazonS3Client(file, out bucket))
             {
-                var deleteObjectRequest = new DeleteObjectRequest()
-                    .WithBucketName(bucket)
-                    .WithKey(file.Folder + file.FileName);
+                var deleteObjectRequest = new DeleteObjectRequest
+                    {
+                        BucketName = bucket,
+                        Key = file.Folder + file.FileName
+                    };
 
                 amazonS3Client.DeleteObject(deleteObjectRequest);
             }
@@ -103,9 +110,11 @@ namespace DotNetNuke.Professional.FolderProviders.AmazonS3FolderProvider
                 // objects under it are left untouched.
                 if (!String.IsNullOrEmpty(folder.FolderPath))
                 {
-                    var deleteObjectRequest = new DeleteObjectRequest()
-                        .WithBucketName(bucket)
-                        .WithKey(folder.FolderPath);
+                    var deleteObjectRequest = new DeleteObjectRequest
+                        {
+                            BucketName = bucket,
+                            Key = folder.FolderPath
+                        };
 
                     amazonS3Client.DeleteObject(deleteObjectRequest);
                 }
@@ -122,15 +131,15 @@ namespace DotNetNuke.Professional.FolderProviders.AmazonS3FolderProvider
             {
                 try
                 {
-                    var getObjectMetadataRequest = new GetObjectMetadataRequest().
-                        WithBucketName(bucket)
-                        .WithKey(folder.FolderPath + fileName);
+                    var getObjectMetadataRequest = new GetObjectMetadataRequest
+                        {
+                            BucketName = bucket,
+                            Key = folder.FolderPath + fileName
+                        };
 
                     // Only success matters here. The metadata response is disposed immediately.
-                    using (amazonS3Client.GetObjectMetadata(getObjectMetadataRequest))
-                    {
-                        return true;
-                    }
+                    amazonS3Client.GetObjectMetadata(getObjectMetadataRequest);
+                    return true;
                 }
                 catch (AmazonS3Exception ex)
                 {
@@ -158,16 +167,16 @@ namespace DotNetNuke.Professional.FolderProviders.AmazonS3FolderProvider
                 if (folderPath.Length == 0) // Root folder always exist
                     return true;
 
-                var getObjectMetadataRequest = new GetObjectMetadataRequest().
-                    WithBucketName(bucket)
-                    .WithKey(folderPath);
+                var getObjectMetadataRequest = new GetObjectMetadataRequest
+                    {
+                        BucketName = bucket,
+                        Key = folderPath
+                    };
 
                 try
                 {
-                    using (amazonS3Client.GetObjectMetadata(getObjectMetadataRequest))
-                    {
-                        return true;
-                    }
+                    amazonS3Client.GetObjectMetadata(getObjectMetadataRequest);
+                    return true;
                 }
                 catch (AmazonS3Exception exception)
                 {
@@ -177,14 +186,14 @@ namespace DotNetNuke.Professional.FolderProviders.AmazonS3FolderProvider
                     if (exception.StatusCode == HttpStatusCode.NotFound)
                     {
                         //object with this key wasn't found, try to find objects with such prefix
-                        var listRequest = new ListObjectsRequest().
-                            WithBucketName(bucket)
-                            .WithPrefix(folderPath);
+                        var listRequest = new ListObjectsRequest
+                            {
+                                BucketName = bucket,
+                                Prefix = folderPath
+                            };
 
-                        using (var listResponse = amazonS3Client.ListObjects(listRequest))
-                        {
-                            return listResponse.S3Objects.Count > 0;
-                        }
+                        var listResponse = amazonS3Client.ListObjects(listRequest);
+                        return listResponse.S3Objects.Count > 0;
                     }
 
                     throw;
@@ -207,17 +216,17 @@ namespace DotNetNuke.Professional.FolderProviders.AmazonS3FolderProvider
                 // Setting the marker to the folder path skips the folder's own marker object. The
                 // "/" delimiter keeps deeper keys out of S3Objects, so only files directly in this
                 // folder are returned.
-                var listObjectsRequest = new ListObjectsRequest().
-                    WithBucketName(bucket)
-                    .WithPrefix(folder.FolderPath)
-                    .WithMarker(folder.FolderPath)
-                    .WithDelimiter("/");
+                var listObjectsRequest = new ListObjectsRequest
+                    {
+                        BucketName = bucket,
+                        Prefix = folder.FolderPath,
+                        Marker = folder.FolderPath,
+                        Delimiter = "/"
+                    };
 
-                using (var listObjectsResponse = amazonS3Client.ListObjects(listObjectsRequest))
-                {
-                    // Keeps only the name part, so "docs/a.txt" becomes "a.txt".
-                    return listObjectsResponse.S3Objects.Select(obj => Path.GetFileName(obj.Key)).ToArray();
-                }
+                var listObjectsResponse = amazonS3Client.ListObjects(listObjectsRequest);
+                // Keeps only the name part, so "docs/a.txt" becomes "a.txt".
+                return listObjectsResponse.S3Objects.Select(obj => Path.GetFileName(obj.Key)).ToArray();
             }
         }
 
@@ -228,11 +237,13 @@ namespace DotNetNuke.Professional.FolderProviders.AmazonS3FolderProvider
             string bucket;
             using (var amazonS3Client = CreateAmazonS3Client(file, out bucket))
             {
-                var request = new GetObjectMetadataRequest()
-                    .WithBucketName(bucket)
-                    .WithKey(file.Folder + file.FileName);
+                var request = new GetObjectMetadataRequest
+                    {
+                        BucketName = bucket,
+                        Key = file.Folder + file.FileName
+                    };
 
-                using (var response = amazonS3Client.GetObjectMetadata(request))
+                var response = amazonS3Client.GetObjectMetadata(request);
                 {
                     // Content-Length is the object size in bytes. long.Parse throws if the header
                     // is missing or not numeric.
@@ -258,9 +269,11 @@ namespace DotNetNuke.Professional.FolderProviders.AmazonS3FolderProvider
             string bucket;
             using (var amazonS3Client = CreateAmazonS3Client(folder, out bucket))
             {
-                var getObjectRequest = new GetObjectRequest()
-                    .WithBucketName(bucket)
-                    .WithKey(folder.FolderPath + fileName);
+                var getObjectRequest = new GetObjectRequest
+                    {
+                        BucketName = bucket,
+                        Key = folder.FolderPath + fileName
+                    };
 
                 var response = amazonS3Client.GetObject(getObjectRequest);
                 // The response is not disposed here because the returned AmazonStream takes
@@ -282,7 +295,7 @@ namespace DotNetNuke.Professional.FolderProviders.AmazonS3FolderProvider
             {
                 var request = new GetPreSignedUrlRequest();
                 // Any setting other than exactly "HTTP" produces an HTTPS link.
-                request.Protocol = protocol == "HTTP" ? Amazon.S3.Model.Protocol.HTTP : Amazon.S3.Model.Protocol.HTTPS;
+                request.Protocol = protocol == "HTTP" ? Amazon.S3.Protocol.HTTP : Amazon.S3.Protocol.HTTPS;
                 request.BucketName = bucket;
                 request.Key = file.Folder + file.FileName;
                 // The link stays valid until this fixed expiry time.
@@ -304,18 +317,16 @@ namespace DotNetNuke.Professional.FolderProviders.AmazonS3FolderProvider
             string bucket;
             using (var amazonS3Client = CreateAmazonS3Client(file, out bucket))
             {
-                var request = new GetObjectMetadataRequest()
-                    .WithBucketName(bucket)
-                    .WithKey(file.Folder + file.FileName);
+                var request = new GetObjectMetadataRequest
+                    {
+                        BucketName = bucket,
+                        Key = file.Folder + file.FileName
+                    };
 
-                using (var response = amazonS3Client.GetObjectMetadata(request))
+                var response = amazonS3Client.GetObjectMetadata(request);
                 {
-                    DateTime lastModifedDateTime;
-                    // If the header is absent or unparseable, the TryParse result is ignored and
-                    // DateTime.MinValue is returned.
-                    DateTime.TryParse(response.Headers["Last-Modified"], out lastModifedDateTime);
-
-                    return lastModifedDateTime;
+                    // AWSSDK 2.x reads the Last-Modified header into LastModified.
+                    return response.LastModified;
                 }
             }
         }
@@ -328,18 +339,18 @@ namespace DotNetNuke.Professional.FolderProviders.AmazonS3FolderProvider
             string bucket;
             using (var amazonS3Client = CreateAmazonS3Client(folderMapping, out bucket))
             {
-                var request = new ListObjectsRequest()
-                    .WithBucketName(bucket)
-                    .WithPrefix(folderPath)
-                    .WithMarker(folderPath)
-                    .WithDelimiter("/");
+                var request = new ListObjectsRequest
+                    {
+                        BucketName = bucket,
+                        Prefix = folderPath,
+                        Marker = folderPath,
+                        Delimiter = "/"
+                    };
 
-                using (var response = amazonS3Client.ListObjects(request))
-                {
-                    // Because of the "/" delimiter, each entry is a full prefix one level down,
-                    // such as "docs/img/" under "docs/".
-                    return response.CommonPrefixes;
-                }
+                var response = amazonS3Client.ListObjects(request);
+                // Because of the "/" delimiter, each entry is a full prefix one level down,
+                // such as "docs/img/" under "docs/".
+                return response.CommonPrefixes;
             }
         }
 
@@ -359,19 +370,23 @@ namespace DotNetNuke.Professional.FolderProviders.AmazonS3FolderProvider
             string bucket;
             using (var amazonS3Client = CreateAmazonS3Client(file, out bucket))
             {
-                var copyObjectRequest = new CopyObjectRequest()
-                    .WithSourceBucket(bucket)
-                    .WithSourceKey(file.Folder + file.FileName)
-                    .WithDestinationBucket(bucket)
-                    .WithDestinationKey(file.Folder + newFileName);
+                var copyObjectRequest = new CopyObjectRequest
+                    {
+                        SourceBucket = bucket,
+                        SourceKey = file.Folder + file.FileName,
+                        DestinationBucket = bucket,
+                        DestinationKey = file.Folder + newFileName
+                    };
 
                 // The copy must succeed before the delete runs. If the copy fails, the file stays
                 // under its old name.
                 amazonS3Client.CopyObject(copyObjectRequest);
 
-                var deleteObjectRequest = new DeleteObjectRequest()
-                    .WithBucketName(bucket)
-                    .WithKey(file.Folder + file.FileName);
+                var deleteObjectRequest = new DeleteObjectRequest
+                    {
+                        BucketName = bucket,
+                        Key = file.Folder + file.FileName
+                    };
 
                 amazonS3Client.DeleteObject(deleteObjectRequest);
             }
@@ -394,9 +409,11 @@ namespace DotNetNuke.Professional.FolderProviders.AmazonS3FolderProvider
                         folder.FolderPath.Substring(0, folder.FolderPath.LastIndexOf(folder.FolderName)) + newFolderName);
 
                     //get list of all objects in this folder
-                    var request = new ListObjectsRequest()
-                        .WithBucketName(bucket)
-                        .WithPrefix(folder.FolderPath);
+                    var request = new ListObjectsRequest
+                        {
+                            BucketName = bucket,
+                            Prefix = folder.FolderPath
+                        };
 
                     var response = amazonS3Client.ListObjects(request);
 
@@ -410,19 +427,23 @@ namespace DotNetNuke.Professional.FolderProviders.AmazonS3FolderProvider
                             : newFolderPath + s3Object.Key.Substring(folder.FolderPath.Length);
 
                         //copy file
-                        var copyRequest = new CopyObjectRequest()
-                            .WithSourceBucket(bucket)
-                            .WithSourceKey(s3Object.Key)
-                            .WithDestinationBucket(bucket)
-                            .WithDestinationKey(destinationKey);
+                        var copyRequest = new CopyObjectRequest
+                            {
+                                SourceBucket = bucket,
+                                SourceKey = s3Object.Key,
+                                DestinationBucket = bucket,
+                                DestinationKey = destinationKey
+                            };
                         // Each object is copied before its original is deleted, so a failed copy
                         // leaves that original in place.
                         amazonS3Client.CopyObject(copyRequest);
 
                         //delete original file
-                        var deleteRequest = new DeleteObjectRequest()
-                            .WithBucketName(bucket)
-                            .WithKey(s3Object.Key);
+                        var deleteRequest = new DeleteObjectRequest
+                            {
+                                BucketName = bucket,
+                                Key = s3Object.Key
+                            };
                         amazonS3Client.DeleteObject(deleteRequest);
                     }
                 }
@@ -450,9 +471,11 @@ namespace DotNetNuke.Professional.FolderProviders.AmazonS3FolderProvider
             string bucket;
             using (var amazonS3Client = CreateAmazonS3Client(file, out bucket))
             {
-                var request = new PutObjectRequest()
-                    .WithBucketName(bucket)
-                    .WithKey(file.Folder + file.FileName);
+                var request = new PutObjectRequest
+                    {
+                        BucketName = bucket,
+                        Key = file.Folder + file.FileName
+                    };
 
                 // The content stream belongs to the caller, so it is left open after the upload
                 // for the caller to close or reuse.
@@ -472,9 +495,11 @@ namespace DotNetNuke.Professional.FolderProviders.AmazonS3FolderProvider
             string bucket;
             using (var amazonS3Client = CreateAmazonS3Client(folder, out bucket))
             {
-                var request = new PutObjectRequest()
-                    .WithBucketName(bucket)
-                    .WithKey(folder.FolderPath + fileName);
+                var request = new PutObjectRequest
+                    {
+                        BucketName = bucket,
+                        Key = folder.FolderPath + fileName
+                    };
 
                 request.AutoCloseStream = false;
                 request.InputStream = content;
@@ -490,34 +515,34 @@ namespace DotNetNuke.Professional.FolderProviders.AmazonS3FolderProvider
         /// The overloads differ only in how the folder mapping is found and in whether the protocol
         /// setting is returned.
         /// </summary>
-        private AmazonS3 CreateAmazonS3Client(IFileInfo file, out string bucket, out string protocol)
+        private IAmazonS3 CreateAmazonS3Client(IFileInfo file, out string bucket, out string protocol)
         {
             return CreateAmazonS3Client(FolderMappingController.Instance.GetFolderMapping(file.FolderMappingID),
                                         out bucket, out protocol);
         }
 
-        private AmazonS3 CreateAmazonS3Client(IFileInfo file, out string bucket)
+        private IAmazonS3 CreateAmazonS3Client(IFileInfo file, out string bucket)
         {
             string protocolSetting;
             return CreateAmazonS3Client(FolderMappingController.Instance.GetFolderMapping(file.FolderMappingID),
                                         out bucket, out protocolSetting);
         }
 
-        private AmazonS3 CreateAmazonS3Client(IFolderInfo folder, out string bucket)
+        private IAmazonS3 CreateAmazonS3Client(IFolderInfo folder, out string bucket)
         {
             string protocolSetting;
             return CreateAmazonS3Client(FolderMappingController.Instance.GetFolderMapping(folder.FolderMappingID),
                                         out bucket, out protocolSetting);
         }
 
-        private AmazonS3 CreateAmazonS3Client(FolderMappingInfo folderMapping, out string bucket)
+        private IAmazonS3 CreateAmazonS3Client(FolderMappingInfo folderMapping, out string bucket)
         {
             string protocolSetting;
             return CreateAmazonS3Client(folderMapping, out bucket, out protocolSetting);
 
         }
 
-        private AmazonS3 CreateAmazonS3Client(FolderMappingInfo folderMapping, out string bucket, out string protocol)
+        private IAmazonS3 CreateAmazonS3Client(FolderMappingInfo folderMapping, out string bucket, out string protocol)
         {
             // Validation runs first so that a missing setting fails with one clear exception
             // instead of a null dereference below.
@@ -527,7 +552,7 @@ namespace DotNetNuke.Professional.FolderProviders.AmazonS3FolderProvider
             string secretAccessKey = GetEncryptedSetting(folderMapping, SecretAccessKey);
             protocol = GetSetting(folderMapping, Protocol);
 
-            var config = GetAmazonConfig(protocol);
+            var config = GetAmazonConfig(protocol, (string) folderMapping.FolderMappingSettings[ServiceUrl]);
             bucket = GetSetting(folderMapping, Bucket);
 
             return AWSClientFactory.CreateAmazonS3Client(accessKeyId, secretAccessKey, config);
@@ -559,18 +584,22 @@ namespace DotNetNuke.Professional.FolderProviders.AmazonS3FolderProvider
             }
         }
 
-        private static AmazonS3Config GetAmazonConfig(string protocol)
+        private static AmazonS3Config GetAmazonConfig(string protocol, string serviceUrl)
         {
             var config = new AmazonS3Config();
             // For any value other than "HTTP", the config keeps its default protocol.
             if (protocol == "HTTP")
             {
-                config.CommunicationProtocol = Amazon.S3.Model.Protocol.HTTP;
+                config.UseHttp = true;
             }
 
-            // The secret is held as a SecureString only when the process has ASP.NET hosting
-            // permission.
-            config.UseSecureStringForAwsSecretKey = SecurityPolicy.HasAspNetHostingPermission();
+            // A mapping may name its S3 endpoint (such as a server on this machine), addressed in
+            // path style.
+            if (!String.IsNullOrEmpty(serviceUrl))
+            {
+                config.ServiceURL = serviceUrl;
+                config.ForcePathStyle = true;
+            }
             return config;
         }
         #endregion

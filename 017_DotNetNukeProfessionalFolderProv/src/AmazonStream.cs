@@ -10,11 +10,11 @@ namespace DotNetNuke.Professional.FolderProviders.AmazonS3FolderProvider
     /// </summary>
     public class AmazonStream : Stream
     {
-        readonly S3Response _response;
+        readonly GetObjectResponse _response;
 
         bool _disposed;
 
-        public AmazonStream(S3Response response)
+        public AmazonStream(GetObjectResponse response)
         {
             _response = response;
         }

@@ -123,9 +123,9 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchSpider
 
                 string indexPath = ScheduleHistoryItem.GetSetting("IndexPath");
                 string sIndexEncodingMode = ScheduleHistoryItem.GetSetting("IndexEncodingMode");
-                string sIndexPdfExtension = ScheduleHistoryItem.GetSetting("IndexPdfExtension");
-                string sIndexMSExtensions = ScheduleHistoryItem.GetSetting("IndexMSExtensions");
-                string sIndexExcludedExtensions = ScheduleHistoryItem.GetSetting("IndexExcludedExtensions");
+                string sIndexPdfExtension = ScheduleHistoryItem.GetSetting("IndexPdfExtension") ?? String.Empty;
+                string sIndexMSExtensions = ScheduleHistoryItem.GetSetting("IndexMSExtensions") ?? String.Empty;
+                string sIndexExcludedExtensions = ScheduleHistoryItem.GetSetting("IndexExcludedExtensions") ?? String.Empty;
                 string sIndexBaseDirectories = ScheduleHistoryItem.GetSetting("IndexBaseDirectories");
                 string sIndexBaseDirectoriesRootUrl = ScheduleHistoryItem.GetSetting("IndexBaseDirectoriesRootUrl");
                 bool bIndexEnableDL = !String.IsNullOrEmpty(ScheduleHistoryItem.GetSetting("IndexEnableDL")) && bool.Parse(ScheduleHistoryItem.GetSetting("IndexEnableDL"));
@@ -142,7 +142,7 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchSpider
                     }
                 }
 
-                StandardAnalyzer analyzer = new StandardAnalyzer(Lucene.Net.Util.Version.LUCENE_29);
+                StandardAnalyzer analyzer = new StandardAnalyzer(Lucene.Net.Util.LuceneVersion.LUCENE_48);
                 string sIndexExcludedExtensionsOnUrl = SetProcessableExtensions(sIndexExcludedExtensions, sIndexMSExtensions, sIndexPdfExtension);
 
                 #region Directory
@@ -160,7 +160,7 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchSpider
                             IndexWriter oIndexWriter = null;
                             try
                             {
-                                string directory = sDirectory.Substring(sDirectory.ToLower().IndexOf("portals\\"), sDirectory.Length - sDirectory.ToLower().IndexOf("portals\\"));
+                                string directory = sDirectory.Substring(sDirectory.ToLower().IndexOf("portals"), sDirectory.Length - sDirectory.ToLower().IndexOf("portals"));
                                 indexPathSa = new DirectoryIndexFolder(indexPath, directory, sIndexBaseDirectoriesRootUrl).FolderPath();
                                 string urlBase = sIndexBaseDirectoriesRootUrl + "/" + directory.Replace("\\", "/");
                                 string limitPath = Path.Combine(indexPathSa, "write.lock");
@@ -172,9 +172,7 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchSpider
                                 }
 
                                 var directoryInfo = FSDirectory.Open(new DirectoryInfo(indexPathSa));
-                                oIndexWriter = new IndexWriter(directoryInfo, analyzer, true, IndexWriter.MaxFieldLength.UNLIMITED);
-                                oIndexWriter.SetWriteLockTimeout(10000);
-                                oIndexWriter.SetUseCompoundFile(false);
+                                oIndexWriter = new IndexWriter(directoryInfo, new IndexWriterConfig(Lucene.Net.Util.LuceneVersion.LUCENE_48, analyzer) { OpenMode = OpenMode.CREATE, WriteLockTimeout = 10000, UseCompoundFile = false });
 
                                 RecordLog(String.Format("SearchCrawler - Start Indexing of Directory {0}", sDirectory));
                                 GetDocuments(sDirectory, urlBase, sIndexExcludedExtensionsOnUrl, oIndexWriter);
@@ -190,7 +188,7 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchSpider
                             {
                                 if (oIndexWriter != null)
                                 {
-                                    oIndexWriter.Close();
+                                    oIndexWriter.Dispose();
 
                                     if (bIndexSa)
                                     {
@@ -281,7 +279,7 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchSpider
                         {
                             if (oIndexWriter != null)
                             {
-                                oIndexWriter.Close();
+                                oIndexWriter.Dispose();
 
                                 if (bIndexSuccess)
                                 {
@@ -312,7 +310,7 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchSpider
                     {
                         if (oDLIndexWriter != null)
                         {
-                            oDLIndexWriter.Close();
+                            oDLIndexWriter.Dispose();
 
                             if (bIndexSuccess)
                             {
@@ -339,9 +337,7 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchSpider
                 return null;
             }
             var directoryInfo = FSDirectory.Open(new DirectoryInfo(path));
-            var indexWriter = new IndexWriter(directoryInfo, analyzer, true, IndexWriter.MaxFieldLength.UNLIMITED);
-            indexWriter.SetUseCompoundFile(false);
-            indexWriter.SetWriteLockTimeout(10000);
+            var indexWriter = new IndexWriter(directoryInfo, new IndexWriterConfig(Lucene.Net.Util.LuceneVersion.LUCENE_48, analyzer) { OpenMode = OpenMode.CREATE, WriteLockTimeout = 10000, UseCompoundFile = false });
             return indexWriter;
         }
 
@@ -382,7 +378,7 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchSpider
         private void IndexDL(string sIndexBaseDirectoriesRootUrl, ref bool bIndexSuccess, string sIndexExcludedExtensionsDL,
                                ref IndexWriter oDLIndexWriter, string sOutputPath)
         {
-            var analyzer = new StandardAnalyzer(Lucene.Net.Util.Version.LUCENE_29);
+            var analyzer = new StandardAnalyzer(Lucene.Net.Util.LuceneVersion.LUCENE_48);
 
             string limitPath = Path.Combine(sOutputPath, "write.lock");
 
@@ -392,9 +388,7 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchSpider
                 return;
             }
             var directoryInfo = FSDirectory.Open(new DirectoryInfo(sOutputPath));
-            oDLIndexWriter = new IndexWriter(directoryInfo, analyzer, true, IndexWriter.MaxFieldLength.UNLIMITED);
-            oDLIndexWriter.SetWriteLockTimeout(10000);
-            oDLIndexWriter.SetUseCompoundFile(false);
+            oDLIndexWriter = new IndexWriter(directoryInfo, new IndexWriterConfig(Lucene.Net.Util.LuceneVersion.LUCENE_48, analyzer) { OpenMode = OpenMode.CREATE, WriteLockTimeout = 10000, UseCompoundFile = false });
             RecordLog("SearchCrawler - Start Indexing of DocumentLibrary");
 
             bIndexSuccess = true;
@@ -573,11 +567,10 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchSpider
                 sIndexPathOut = sIndexPath + ".out";
 
                 var directoryInfo = FSDirectory.Open(new DirectoryInfo(sIndexPathIn));
-                var searcher = new IndexSearcher(directoryInfo, true);
-                searcher.Close();
+                DirectoryReader.Open(directoryInfo).Dispose();
                 CheckIndex checker = new CheckIndex(directoryInfo);
-                CheckIndex.Status status = checker.CheckIndex_Renamed_Method();
-                if (!status.clean)
+                CheckIndex.Status status = checker.DoCheckIndex();
+                if (!status.Clean)
                 {
                     checker.FixIndex(status);
                 }
@@ -616,8 +609,7 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchSpider
             try
             {
                 var directoryInfo = FSDirectory.Open(new DirectoryInfo(sIndexPathIn));
-                var searcher = new IndexSearcher(directoryInfo, true);
-                searcher.Close();
+                DirectoryReader.Open(directoryInfo).Dispose();
                 if (System.IO.Directory.GetFiles(sIndexPathIn).Length <= 1)
                 {
                     return false;
@@ -655,7 +647,7 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchSpider
             foreach (string arch in System.IO.Directory.GetFiles(sIndexPathIn))
             {
                 File.Copy(arch,
-                    sIndexPathOut + arch.Substring(arch.LastIndexOf("\\"), arch.Length - arch.LastIndexOf("\\")),
+                    sIndexPathOut + arch.Substring(arch.LastIndexOf(Path.DirectorySeparatorChar), arch.Length - arch.LastIndexOf(Path.DirectorySeparatorChar)),
                     true);
             }
             RecordLog("SearchCrawler - Index Copied");
@@ -781,7 +773,7 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchSpider
 
             try
             {
-                string fileName = sFileFullName.Substring(sFileFullName.LastIndexOf("\\") + 1);
+                string fileName = sFileFullName.Substring(sFileFullName.LastIndexOf(Path.DirectorySeparatorChar) + 1);
                 var oDocument = new Document();
                 if (sType == string.Empty)
                 {
@@ -818,7 +810,7 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchSpider
             try
             {
                 oStreamReader = new StreamReader(sFileFullName, Encoding.UTF8);
-                string fileName = sFileFullName.Substring(sFileFullName.LastIndexOf("\\") + 1);
+                string fileName = sFileFullName.Substring(sFileFullName.LastIndexOf(Path.DirectorySeparatorChar) + 1);
                 var oDocument = new Document();
                 oDocument.Add(new Field("text", oStreamReader.ReadToEnd(), Field.Store.YES, Field.Index.ANALYZED));
                 oDocument.Add(new Field("path", sUrl + "/" + fileName, Field.Store.YES, Field.Index.NOT_ANALYZED));
@@ -847,7 +839,7 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchSpider
                 oStreamReader = new StreamReader(sFileFullName, Encoding.UTF8);
 
                 string sFileText = oStreamReader.ReadToEnd();
-                string fileName = sFileFullName.Substring(sFileFullName.LastIndexOf("\\") + 1);
+                string fileName = sFileFullName.Substring(sFileFullName.LastIndexOf(Path.DirectorySeparatorChar) + 1);
                 var oDocument = new Document();
                 string strBody = StripTags(sFileText);
 

@@ -148,7 +148,7 @@ namespace DotNetNuke.Professional.WebServerManager
             lblServer.Text = Globals.ServerName;
             lblLimit.Text = Cache.EffectivePercentagePhysicalMemoryLimit + "%";
             // The byte limit is divided by 1,000,000 and rounded, so 524288000 shows as 524.
-            lblPrivateBytes.Text = Math.Round(Cache.EffectivePrivateBytesLimit / 1000000.0d) + " KB";
+            lblPrivateBytes.Text = Math.Round(Cache.EffectivePrivateBytesLimit / 1000000.0d) + " MB";
             lblCount.Text = Cache.Count.ToString();
         }
 
@@ -165,10 +165,10 @@ namespace DotNetNuke.Professional.WebServerManager
             while (CacheEnum.MoveNext())
             {
                 // Only entries with the DORVATOR_ prefix are listed. The text shows the key without the
-                // four-character prefix, and the value keeps the full cache key for lookups.
+                // prefix, and the value keeps the full cache key for lookups.
                 if (CacheEnum.Key.ToString().StartsWith("DORVATOR_"))
                 {
-                    sLst.Add(CacheEnum.Key.ToString().Substring(4), CacheEnum.Key.ToString());
+                    sLst.Add(CacheEnum.Key.ToString().Substring("DORVATOR_".Length), CacheEnum.Key.ToString());
                 }
             }
 

@@ -41,7 +41,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
         protected DropDownList cboJumpToPageTop;
         protected DropDownList cboPageSize;
         protected DropDownList cboStatus;
-        protected CheckedListBox clbDocumentCategories;
+        protected Anthem.CheckedListBox clbDocumentCategories;
         protected HyperLink cmdBack;
         protected ImageButton cmdEdit;
         protected LinkButton cmdModerateAccept;
@@ -436,7 +436,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
                 // Existence Control of the Folder
                 if ( Directory.Exists( sDocumentFolder ) == false )
                 {
-                    throw new Exception( Localization.GetString( "warningMissignFolder.Text", base.LocalResourceFile ) );
+                    throw new Exception( Localization.GetString( "warningMissingFolder.Text", base.LocalResourceFile ) );
                 }
 
                 // Existence Control of the Moderate Folder

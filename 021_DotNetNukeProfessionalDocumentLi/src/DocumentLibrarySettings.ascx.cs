@@ -441,7 +441,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
 
 			// insert at the top 'All Categories' option to allow a user to completely
 			// remove this restriction.
-			var oLI = new ListItem(Localization.GetString("cboRestrictFolderAll.Text", LocalResourceFile), "-1") { Selected = true };
+			var oLI = new ListItem(Localization.GetString("cboRestrictCategoryAll.Text", LocalResourceFile), "-1") { Selected = true };
 			cboRestrictCategory.Items.Insert(0, oLI);
 
 			// current setting
@@ -2792,10 +2792,13 @@ namespace DotNetNuke.Professional.DocumentLibrary
 						}
 					}
 				}
-				// The second argument ends the response after the redirect. The
-				// ThreadAbortException this raises is caught below and passed to
-				// ProcessModuleLoadException.
+				// The second argument ends the response after the redirect; the
+				// ThreadAbortException this raises is let through, not logged as an error.
 				Response.Redirect(Globals.NavigateURL(), true);
+			}
+			catch (ThreadAbortException)
+			{
+				throw;
 			}
 			catch (Exception ex)
 			{

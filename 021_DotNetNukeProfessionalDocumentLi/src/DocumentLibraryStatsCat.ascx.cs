@@ -22,7 +22,6 @@ using DotNetNuke.Security.Roles;
 using DotNetNuke.Entities.Users;
 
 using DotNetNuke.Common.Utilities;
-using DotNetNuke.Professional.DocumentLibrary.Components.Security;
 using DotNetNuke.Instrumentation;
 
 namespace DotNetNuke.Professional.DocumentLibrary 

@@ -20,7 +20,6 @@ using DotNetNuke.Entities.Users;
 using DotNetNuke.Entities.Portals;
 using DotNetNuke.Security;
 
-using DotNetNuke.Professional.DocumentLibrary.Components;
 
 namespace DotNetNuke.Professional.DocumentLibrary
 {

@@ -785,7 +785,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
 			}
 			else
 			{
-				oDocument = oDocumentLibraryController.SelectDocumentModerate(DocumentID);
+				oDocument = oDocumentLibraryController.SelectDocumentModerate(DocumentModerateID);
 			}
 			
 			ArrayList oCategories = oDocumentLibraryController.SelectCategoryByDocumentId(DocumentID);
@@ -801,7 +801,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
 				}
 				else
 				{
-					oDocumentLibraryController.DeleteDocumentModerate(DocumentID);
+					oDocumentLibraryController.DeleteDocumentModerate(DocumentModerateID);
 				}
 
 				

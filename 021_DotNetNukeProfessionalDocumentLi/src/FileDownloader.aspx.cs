@@ -46,11 +46,11 @@ namespace DotNetNuke.Professional.DocumentLibrary
 			{
 				if (_iTabID == -1)
 				{
-					if (Page.Request.QueryString["tid"] != null)
+					if (Page.Request.QueryString["tabid"] != null)
 					{
 						try
 						{
-							_iTabID = int.Parse(Page.Request.QueryString["tid"]);
+							_iTabID = int.Parse(Page.Request.QueryString["tabid"]);
 						}
 						catch
 						{

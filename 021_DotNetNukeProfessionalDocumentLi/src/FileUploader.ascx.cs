@@ -439,7 +439,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
                     int iFilePointer = (BigUploads) ? bigFileUpload.FileName.Replace(@"\", "/").LastIndexOf("/") : myFile.FileName.Replace(@"\", "/").LastIndexOf("/");
                     string sFileName = (BigUploads) ? bigFileUpload.FileName.Substring(iFilePointer + 1, bigFileUpload.FileName.Length - iFilePointer - 1) : myFile.FileName.Substring(iFilePointer + 1, myFile.FileName.Length - iFilePointer - 1);
 
-                    string sFilePath = sFolderPath + sFileName;
+                    string sFilePath = sFolderPath + @"\" + Security.GetFileNameInternal(sFileName);
                     FileUploaderExecutedEventArgs oFileUploaderExecutedEventArgs = new FileUploaderExecutedEventArgs();
 
                     if (chxDocumentUnzip.Checked)
@@ -695,7 +695,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
 
             string sFileNameInternal = Security.GetFileNameInternal(sFileName);
             string sFilePath = sFolderPath + @"\" + sFileNameInternal;
-            string sFileExtension = System.IO.Path.GetExtension(sFileName).ToLower();
+            string sFileExtension = System.IO.Path.GetExtension(sFileName).ToLower().Trim(new char[] { '.' });
 
             if (FileExtensionValidator.IsFileExtensionValid(this.ModuleId, sFileExtension) == false)
             {

@@ -125,8 +125,8 @@ namespace DotNetNuke.Professional.DocumentLibrary
                     else if (oResizedBitmap.Height > height) iResizedHeight = height * oResizedBitmap.Width / oResizedBitmap.Height;
                     else
                     {
-                        width = oResizedBitmap.Width;
-                        height = oResizedBitmap.Height;
+                        iResizedHeight = oResizedBitmap.Width;
+                        iResizedWidth = oResizedBitmap.Height;
                     }
                     oBitmap = new Bitmap(iResizedHeight, iResizedWidth);
                     Graphics g = Graphics.FromImage(oBitmap);

@@ -1411,11 +1411,11 @@ namespace DotNetNuke.Professional.DocumentLibrary
 
                             string sDocumentDescriptionFinal = sDocumentDescription;
 
-                            sMailBody = String.Format(sMailBody, sPortalAlias, sDocumentDescriptionFinal);
+                            string sMailBodyFinal = String.Format(sMailBody, sPortalAlias, sDocumentDescriptionFinal);
 
                             try
                             {
-                                Mail.SendMail(sMailFrom, oDocumentTrack.DORVATORUserEmail, string.Empty, string.Empty, MailPriority.Normal, sMailSubject, MailFormat.Text, System.Text.Encoding.UTF8, sMailBody, string.Empty, sSMTPServer, sSMTPAuthentication, sSMTPUsername, sSMTPPassword);
+                                Mail.SendMail(sMailFrom, oDocumentTrack.DORVATORUserEmail, string.Empty, string.Empty, MailPriority.Normal, sMailSubject, MailFormat.Text, System.Text.Encoding.UTF8, sMailBodyFinal, string.Empty, sSMTPServer, sSMTPAuthentication, sSMTPUsername, sSMTPPassword);
                             }
                             catch (Exception exc)
                             {
@@ -1632,11 +1632,11 @@ namespace DotNetNuke.Professional.DocumentLibrary
                         {
                             string sEmail = oEmail.Key.ToString();
 
-                            sMailModerateBody = String.Format(sMailModerateBody, sPortalAlias, sDocumentName);
+                            string sMailModerateBodyFinal = String.Format(sMailModerateBody, sPortalAlias, sDocumentName);
 
                             try
                             {
-                                Mail.SendMail(sMailFrom, sEmail, string.Empty, string.Empty, MailPriority.Normal, sMailModerateSubject, MailFormat.Text, System.Text.Encoding.UTF8, sMailModerateBody, string.Empty, sSMTPServer, sSMTPAuthentication, sSMTPUsername, sSMTPPassword);
+                                Mail.SendMail(sMailFrom, sEmail, string.Empty, string.Empty, MailPriority.Normal, sMailModerateSubject, MailFormat.Text, System.Text.Encoding.UTF8, sMailModerateBodyFinal, string.Empty, sSMTPServer, sSMTPAuthentication, sSMTPUsername, sSMTPPassword);
                             }
                             catch (Exception exc)
                             {

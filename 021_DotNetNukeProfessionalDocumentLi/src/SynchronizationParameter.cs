@@ -20,9 +20,11 @@ namespace DotNetNuke.Professional.DocumentLibrary
         public bool SecureFiles { get; set; }
         public string LogsFolderPath { get; set; }
 
+        private static readonly object SharedLocker = new object();
+
         public SynchronizationParameter()
         {
-            Locker = new object();
+            Locker = SharedLocker;
         }
     }
 }

@@ -29,11 +29,11 @@ namespace DotNetNuke.Professional.DocumentLibrary
         {
             get
             {
-                if (_iTabID == -1 && Page.Request.QueryString["tid"] != null)
+                if (_iTabID == -1 && Page.Request.QueryString["tabid"] != null)
                 {
                     try
                     {
-                        _iTabID = int.Parse(Page.Request.QueryString["tid"]);
+                        _iTabID = int.Parse(Page.Request.QueryString["tabid"]);
                     }
                     catch
                     {

@@ -630,7 +630,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
                         {
                             if (cCategory.CategoryId != CategoryParentID)
                                 cCategory.CategoryId = 0;
-                            cCategory.CategoryName = '[' + sLevelIndentation + cCategory.CategoryName + ']';
+                            cCategory.CategoryName = '[' + cCategory.CategoryName + ']';
                             aCategoryAllowedChild.Add(cCategory);
                         }
                     }

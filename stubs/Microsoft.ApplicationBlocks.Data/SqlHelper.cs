@@ -6,7 +6,7 @@ using MySqlConnector;
 
 namespace Microsoft.ApplicationBlocks.Data
 {
-    public static class SqlHelper
+    public static partial class SqlHelper
     {
         public static IDataReader ExecuteReader(string connectionString, string spName, params object[] parameterValues)
         {

@@ -38,7 +38,7 @@ namespace DotNetNuke.Professional.Commerce.Components {
 
             if (newUser.Count > 0 && hasAllRequired) {
                 UserInfo user = uc.CreateUser(PortalId, ModuleId, newUser);
-                return user.UserID;
+                return user == null ? -1 : user.UserID;
             }
             else {
                 return -1;

@@ -18,6 +18,8 @@ using Localization = DotNetNuke.Services.Localization.Localization;
 
 namespace DotNetNuke.Professional.Commerce.Handlers
 {
+    using UserController = DotNetNuke.Entities.Users.UserController;
+
     public class ServiceHandler : HandlerBase
     {
         public override void ProcessRequest(HttpContext context)
@@ -405,6 +407,9 @@ namespace DotNetNuke.Professional.Commerce.Handlers
                     CartController.UpdateDiscount(this.CartKey, this.PortalId, actualDiscount, d.DiscountId);
                 }
 
+                // the payment step counts the use of the discount held here
+                HttpContext.Current.Session["DiscId"] = d.DiscountId;
+
                 sb.Append(JSON.Pair("success", "true"));
                 sb.Append(",");
 
@@ -505,7 +510,7 @@ namespace DotNetNuke.Professional.Commerce.Handlers
                     discount = OrderUtils.GetDiscount(discountId, this.UserId, product.ProductId, product.Price, qty, this.PortalId, this.ModuleId);
                 }
 
-                CartController.UpdateCart(this.CartKey, this.PortalId, this.ShopperId, count, cartItemId, discount);
+                CartController.UpdateCart(this.CartKey, this.PortalId, this.ShopperId, qty, cartItemId, discount);
             }
 
             using (IDataReader dr = DataProvider.Instance().OrderTemp_List(this.ShopperId))

@@ -277,7 +277,7 @@ namespace DotNetNuke.Professional.Commerce.Handlers {
                 if (!string.IsNullOrEmpty(response["PaymentAssembly"].ToString()) &&
                     !string.IsNullOrEmpty(response["PaymentClass"].ToString())) {
 
-                    PaymentProvider provider = PaymentProvider.Instance(this.Settings.PaymentAssembly, this.Settings.PaymentClass);
+                    PaymentProvider provider = PaymentProvider.Instance(response["PaymentAssembly"].ToString(), response["PaymentClass"].ToString());
                     string c = response["Currency"].ToString();
                     if (!provider.SupportedCurrencies().Contains(c)) {
                         paymentOptions = paymentOptions.Replace("Visa;", string.Empty)
@@ -308,7 +308,7 @@ namespace DotNetNuke.Professional.Commerce.Handlers {
 
                 n = int.Parse(Params["MaxRows"].ToString());
             }
-            string sortCol = "DiscountId";
+            string sortCol = "PurchaseDate";
             if (Params["SortColumn"] != null &&
                 !string.IsNullOrEmpty(Params["SortColumn"].ToString())) {
 
@@ -579,10 +579,10 @@ namespace DotNetNuke.Professional.Commerce.Handlers {
                         ret += JSON.Pair("message", "Unable to save settings.");
                     ret += "}";
             } else {
-                CommerceSettingsController.Update("PDS-Source", src, PortalId, ModuleId);
-                CommerceSettingsController.Update("PDS-ProductId", pId, PortalId, ModuleId);
-                CommerceSettingsController.Update("PDS-ProductName", pn, PortalId, ModuleId);
-                CommerceSettingsController.Update("PDS-ProductPrice", pp, PortalId, ModuleId);
+                CommerceSettingsController.Update("PDSSource", src, PortalId, ModuleId);
+                CommerceSettingsController.Update("PDSProductId", pId, PortalId, ModuleId);
+                CommerceSettingsController.Update("PDSProductName", pn, PortalId, ModuleId);
+                CommerceSettingsController.Update("PDSProductPrice", pp, PortalId, ModuleId);
                 ret = "{\"result\":\"success\"}";
             }
 
@@ -601,7 +601,7 @@ namespace DotNetNuke.Professional.Commerce.Handlers {
                 cols += "}";
             } else {
 
-                string sql = "SELECT TOP 1 * FROM " + src;
+                string sql = "SELECT * FROM " + src + " LIMIT 1";
                 Dictionary<string, Int32> dict = null;
                 try {
                     using (IDataReader dr = Data.DataProvider.Instance().ExecuteSQL(sql)) {
@@ -860,7 +860,7 @@ namespace DotNetNuke.Professional.Commerce.Handlers {
             props = props.Remove(props.LastIndexOf("^"));
 
             foreach (string s in props.Split('^')) {
-                if (!string.IsNullOrEmpty(props)) {
+                if (!string.IsNullOrEmpty(s)) {
                     PropertyDefId = Convert.ToInt32(s.Split('|')[0]);
                     SortPriority = Convert.ToInt32(s.Split('|')[1]);
                     PropertiesInfo p = c.GetProperty(PropertyDefId, PortalId);

@@ -14,6 +14,7 @@ using DotNetNuke.Professional.Commerce.Orders;
 using DotNetNuke.Professional.Commerce.Data;
 
 namespace DotNetNuke.Professional.Commerce.Templates {
+    using UserController = DotNetNuke.Entities.Users.UserController;
 
     public class Tokens {
 
@@ -141,7 +142,7 @@ namespace DotNetNuke.Professional.Commerce.Templates {
                         int posStartTag = Template.IndexOf(startTag);
                         int posEndTag = Template.IndexOf(endTag);
                         int startPos = posStartTag + startTag.Length;
-                        int endPos = posEndTag - 1;
+                        int endPos = posEndTag;
                         int length = endPos - startPos;
 
                         string tokens = Template.Substring(startPos, length);

@@ -246,6 +246,13 @@ namespace DotNetNuke.Professional.Commerce.Utilities
                 Message.AlternateViews.Add(HTMLView);
 
                 var smtpClient = new SmtpClient();
+                // Mono's SmtpClient does not take the delivery method from the configuration: set it from there.
+                var smtpSection = System.Configuration.ConfigurationManager.GetSection("system.net/mailSettings/smtp") as System.Net.Configuration.SmtpSection;
+                if (smtpSection != null && smtpSection.DeliveryMethod == SmtpDeliveryMethod.SpecifiedPickupDirectory)
+                {
+                    smtpClient.DeliveryMethod = SmtpDeliveryMethod.SpecifiedPickupDirectory;
+                    smtpClient.PickupDirectoryLocation = smtpSection.SpecifiedPickupDirectory.PickupDirectoryLocation;
+                }
                 if (bEnableSMTPSSL)
                 {
                     smtpClient.EnableSsl = true;

@@ -58,6 +58,7 @@ namespace DorvatorDash.SimpleDashboard.Services {
                     IDashboardData objDashboardData = Activator.CreateInstance(Reflection.CreateType(dc.ControllerClass)) as IDashboardData;
                     if (objDashboardData != null) {
                         objDashboardData.ExportData(xmlWriter);
+                        xmlWriter.Flush();
                         xml += String.Format(nodeFormat, dc.LocalizedTitle, dataWriter.ToString());
                     }
                 }

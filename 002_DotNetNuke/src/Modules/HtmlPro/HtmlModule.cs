@@ -303,7 +303,7 @@ namespace DotNetNuke.Modules.HtmlPro
 
         private void RegisterDropDownResources()
         {
-            ClientResourceManager.RegisterStyleSheet(Page, "~/Resources/Shared/components/DropDownList/dorvator.DropDownList.css");
+            ClientResourceManager.RegisterStyleSheet(Page, "~/Resources/Shared/Components/DropDownList/dorvator.DropDownList.css");
             ClientResourceManager.RegisterStyleSheet(Page, "~/Resources/Shared/scripts/jquery/dorvator.jScrollBar.css");
 
             ClientResourceManager.RegisterScript(Page, "~/Resources/Shared/scripts/dorvator.extensions.js");

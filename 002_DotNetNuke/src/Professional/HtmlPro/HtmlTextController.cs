@@ -282,7 +282,7 @@ namespace DotNetNuke.Professional.HtmlPro
                         }
                     }
                     // find the next occurence
-                    intPos = strHTML.IndexOf(strToken + "=\"", intEnd + strURL.Length + 2, StringComparison.InvariantCultureIgnoreCase);
+                    intPos = strHTML.IndexOf(strToken + "=\"", Math.Min(intEnd + strURL.Length + 2, strHTML.Length), StringComparison.InvariantCultureIgnoreCase);
                 }
                 if (intEnd > -1)
                 {
@@ -574,7 +574,7 @@ namespace DotNetNuke.Professional.HtmlPro
             if (File.Exists(migrationScript))
             {
                 var script = FileSystemUtils.ReadFile(migrationScript);
-                DataProvider.Instance().ExecuteScript(script);
+                DotNetNuke.Data.DataProvider.Instance().ExecuteScript(script);
             }
 
             // Scripts run in the order Directory.GetFiles returns them, which is not guaranteed to
@@ -583,7 +583,7 @@ namespace DotNetNuke.Professional.HtmlPro
             foreach (var script in myModulesMigrationScripts)
             {
                 var migration = FileSystemUtils.ReadFile(script);
-                DataProvider.Instance().ExecuteScript(migration);
+                DotNetNuke.Data.DataProvider.Instance().ExecuteScript(migration);
             }
         }
 

@@ -141,7 +141,7 @@ namespace DotNetNuke.Professional.HtmlPro.Components
                         stopWatch2.Stop();
                         setupTime += stopWatch2.ElapsedMilliseconds;
                     }
-                    Services.Exceptions.Exceptions.LogException(new Exception("HTMLPro - Workflow migration process - Error migrating detail for tab (" + workflowMigrationTabDetail.TabID + ")", ex));
+                    global::DotNetNuke.Services.Exceptions.Exceptions.LogException(new Exception("HTMLPro - Workflow migration process - Error migrating detail for tab (" + workflowMigrationTabDetail.TabID + ")", ex));
                 }
             }
 
@@ -265,10 +265,10 @@ namespace DotNetNuke.Professional.HtmlPro.Components
         private string GetMigrationPrefix(string defaultLanguage)
         {
             // The prefix is resource based: we need to check the portal default language
-            return Services.Localization.Localization.GetString("DefaultWorkflowMigrationPrefix", Services.Localization.Localization.SharedResourceFile, defaultLanguage);
+            return global::DotNetNuke.Services.Localization.Localization.GetString("DefaultWorkflowMigrationPrefix", global::DotNetNuke.Services.Localization.Localization.SharedResourceFile, defaultLanguage);
         }
 
-        private void RenameWorkflow(Entities.Content.Workflow.Entities.Workflow workflowToRename, string defaultLanguage)
+        private void RenameWorkflow(global::DotNetNuke.Entities.Content.Workflow.Entities.Workflow workflowToRename, string defaultLanguage)
         {
             // We can't have duplicates (two workflows with the same name in the same portal)
             workflowToRename.WorkflowName = GetMigrationPrefix(defaultLanguage) + " " + workflowToRename.WorkflowName;
@@ -281,7 +281,7 @@ namespace DotNetNuke.Professional.HtmlPro.Components
             }
         }
 
-        private IEnumerable<Entities.Content.Workflow.Entities.Workflow> GetExistingContentWorkflows(int portalId)
+        private IEnumerable<global::DotNetNuke.Entities.Content.Workflow.Entities.Workflow> GetExistingContentWorkflows(int portalId)
         {
             var workflowsToMogirate = GetHTMLWorkflowsToMigrate(portalId);
 

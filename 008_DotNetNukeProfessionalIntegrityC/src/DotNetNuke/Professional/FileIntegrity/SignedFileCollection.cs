@@ -1,0 +1,8 @@
+using System.Collections.ObjectModel;
+
+namespace DotNetNuke.Professional.FileIntegrity
+{
+    public class SignedFileCollection : Collection<SignedFile>
+    {
+    }
+}

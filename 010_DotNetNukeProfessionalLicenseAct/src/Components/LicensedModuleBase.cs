@@ -1,0 +1,59 @@
+using System;
+using System.Web.UI;
+using DotNetNuke.Common;
+using DotNetNuke.Entities.Modules;
+using DotNetNuke.Services.Localization;
+using DotNetNuke.UI.Skins;
+using DotNetNuke.UI.Skins.Controls;
+using ProApp = DotNetNuke.Professional.Application.ProApplication;
+
+namespace DotNetNuke.Professional.Entities.Modules
+{
+    /// <summary>
+    /// A module control of the professional edition. While the product has neither a valid licence nor a
+    /// trial, the control shows the licence message in red and none of its own content.
+    /// </summary>
+    public class LicensedModuleBase : PortalModuleBase
+    {
+        private const string SharedResourceFile = "DesktopModules/DrameTra/LicenseActivation/App_LocalResources/SharedResources";
+
+        private bool? _isLicensed;
+
+        protected bool IsLicensed
+        {
+            get
+            {
+                if (!_isLicensed.HasValue)
+                {
+                    var proApp = DotNetNukeContext.Current.Application as ProApp;
+                    _isLicensed = proApp != null && (proApp.IsTrial || proApp.HasValidLicense);
+                }
+                return _isLicensed.Value;
+            }
+        }
+
+        protected override void OnInit(EventArgs e)
+        {
+            base.OnInit(e);
+            if (!IsLicensed)
+            {
+                string msg = Localization.GetString("Error.LicenseRequired", SharedResourceFile);
+                if (string.IsNullOrEmpty(msg))
+                {
+                    msg = "This module needs a valid licence or trial. A host user can add one on the Licence Activation page.";
+                }
+                Skin.AddModuleMessage(this, msg, ModuleMessage.ModuleMessageType.RedError);
+                // Without its controls, the module renders nothing and no postback reaches its handlers.
+                Controls.Clear();
+            }
+        }
+
+        protected override void Render(HtmlTextWriter writer)
+        {
+            if (IsLicensed)
+            {
+                base.Render(writer);
+            }
+        }
+    }
+}

@@ -1,0 +1,9 @@
+namespace DotNetNuke.Professional.LicenseActivation.Licensing
+{
+    public enum LicenseType
+    {
+        Trial,
+        Development,
+        Production
+    }
+}

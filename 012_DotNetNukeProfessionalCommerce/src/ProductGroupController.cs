@@ -1,0 +1,32 @@
+using System.Collections.Generic;
+using System.Text;
+using DotNetNuke.Common.Utilities;
+using DotNetNuke.Professional.Commerce.Data;
+using DotNetNuke.Professional.Commerce.Utilities;
+
+namespace DotNetNuke.Professional.Commerce
+{
+    public class ProductGroupController
+    {
+        public List<ProductGroupInfo> ProductGroups_List(int PortalId, int ModuleId)
+        {
+            return CBO.FillCollection<ProductGroupInfo>(DataProvider.Instance().ProductGroup_List(PortalId, ModuleId));
+        }
+
+        public string ProductGroups_ListJSON(int PortalId, int ModuleId)
+        {
+            StringBuilder sb = new StringBuilder("[");
+            foreach (ProductGroupInfo g in ProductGroups_List(PortalId, ModuleId))
+            {
+                if (sb.Length > 1) sb.Append(",");
+                sb.Append(JSON.ConvertFromObjectToJSON(g));
+            }
+            return sb.Append("]").ToString();
+        }
+
+        public int ProductGroups_Save(ProductGroupInfo g)
+        {
+            return DataProvider.Instance().ProductGroup_Save(g.ProductGroupId, g.PortalId, g.ModuleId, g.GroupName);
+        }
+    }
+}

@@ -1,0 +1,67 @@
+// The control panel's functions: views through the page's callback, lists and saves through Handlers/adminhelper.ashx.
+window.dhtmlHistory = window.dhtmlHistory || { create: function () { } };
+var apView = { key: '', opts: '' };
+function apFields(container) {
+    var data = {}, i, el, els = document.getElementById(container).querySelectorAll('input,select,textarea');
+    for (i = 0; i < els.length; i++) {
+        el = els[i];
+        if (!el.name || ((el.type === 'checkbox' || el.type === 'radio') && !el.checked)) { continue; }
+        data[el.name] = el.value;
+    }
+    return data;
+}
+function apCallback(view, opts, data, done) {
+    var cb = document.querySelector('.apcallback');
+    data = data || {};
+    data.cbid = cb.value; data.cbparam0 = view; data.cbparam1 = opts || '';
+    return apPost(window.location.href, data, done);
+}
+function LoadView(view, opts) {
+    apView = { key: view, opts: opts || '' };
+    return apCallback(view, opts, {}, function (html) {
+        var target = document.getElementById('apCPView'), scripts, i;
+        target.innerHTML = html;
+        scripts = target.getElementsByTagName('script');
+        for (i = 0; i < scripts.length; i++) { (0, eval)(scripts[i].text); }
+    });
+}
+function apAdmin(action, data, done) {
+    data.action = action;
+    return apPost(apcfg.root + 'Handlers/adminhelper.ashx', data, function (t) { var r; try { r = JSON.parse(t); } catch (e) { r = t; } if (done) { done(r); } });
+}
+function apListLoad(list) {
+    var search = document.getElementById('apSearch-' + list).value, action = { customers: 20, orders: 44, products: 14, discounts: 50 }[list];
+    var view = { customers: 'admin_customers_view', orders: 'admin_orders_edit', products: 'admin_products_edit', discounts: 'admin_discounts_edit' }[list];
+    var key = { customers: 'UserId', orders: 'OrderId', products: 'ProductId', discounts: 'DiscountId' }[list];
+    var title = { customers: 'Username', orders: 'InvoiceNumber', products: 'ProductName', discounts: 'DiscountCode' }[list];
+    return apAdmin(action, { Search: search, search: search }, function (rows) {
+        var body = document.getElementById('apListBody-' + list), h = '', i;
+        for (i = 0; rows && i < rows.length; i++) {
+            h += '<tr><td><a href="#" onclick="return LoadView(\'' + view + '\', \'' + rows[i][key] + '\');">' + rows[i][title] + '</a></td></tr>';
+        }
+        body.innerHTML = h;
+    });
+}
+function apSaveSettings() {
+    var data = apFields('apSettings'), checks = document.querySelectorAll('#apSettings input[type=checkbox]'), opts = '', i;
+    for (i = 0; i < checks.length; i++) { if (checks[i].checked) { opts += checks[i].value + ';'; } }
+    data.PaymentOptions = opts;
+    return apAdmin(51, data, function (r) { document.getElementById('apSettingsMsg').innerHTML = r.message || r.result; });
+}
+function apProductSave() {
+    var data = apFields('apProductEdit'); data.action = 'save';
+    return apCallback('admin_products_edit', apView.opts, data, function (t) { document.getElementById('apProductMsg').innerHTML = 'Saved'; });
+}
+function apDiscountSave() {
+    var data = apFields('apDiscountEdit'); data.action = 'save';
+    return apCallback('admin_discounts_edit', apView.opts, data, function (t) { document.getElementById('apDiscountMsg').innerHTML = t; });
+}
+function apRestrict(type) {
+    var data = apFields('apDiscountEdit'); data.action = 'restrictsave'; data.restricttype = type;
+    return apCallback('admin_discounts_edit', apView.opts, data, function () { LoadView('admin_discounts_edit', apView.opts); });
+}
+function apOrderId() { return document.getElementById('apOrderEdit').getAttribute('data-order'); }
+function apOrderSave() { var d = apFields('apOrderEdit'); d.OrderId = apOrderId(); return apAdmin(43, d, function () { LoadView('admin_orders_edit', apOrderId()); }); }
+function apOrderAddItem() { var d = apFields('apOrderEdit'); d.OrderId = apOrderId(); return apAdmin(36, d, function () { LoadView('admin_orders_edit', apOrderId()); }); }
+function apOrderActions() { return apAdmin(35, { OrderId: apOrderId() }, function () { LoadView('admin_orders_edit', apOrderId()); }); }
+function apOrderDelete() { return apAdmin(42, { OrderId: apOrderId() }, function () { LoadView('admin_orders_list'); }); }

@@ -1,0 +1,1 @@
+<%@ Control Language="C#" AutoEventWireup="true" Inherits="DotNetNuke.Professional.Commerce._default" %>

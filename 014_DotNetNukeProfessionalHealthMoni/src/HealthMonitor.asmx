@@ -1,0 +1,1 @@
+<%@ WebService Language="C#" Class="DotNetNuke.Professional.HealthMonitoring.HealthMonitor, DotNetNuke.Professional.HealthMonitoring" %>

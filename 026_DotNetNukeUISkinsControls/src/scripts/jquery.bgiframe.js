@@ -1,0 +1,1 @@
+/* jquery.bgiframe.js: plugin script of the drop-down menu (placeholder; the menu renders without it). */

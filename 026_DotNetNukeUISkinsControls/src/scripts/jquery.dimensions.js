@@ -1,0 +1,1 @@
+/* jquery.dimensions.js: plugin script of the drop-down menu (placeholder; the menu renders without it). */

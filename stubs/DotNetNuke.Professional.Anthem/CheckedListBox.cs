@@ -1,0 +1,27 @@
+// Stand-in for the Anthem callback library: a CheckBoxList whose HTML is sent back after a callback when UpdateAfterCallBack is set.
+using System.Web.UI;
+
+namespace DotNetNuke.Professional.Anthem
+{
+    public partial class CheckedListBox : System.Web.UI.WebControls.CheckBoxList, IUpdatableControl
+    {
+        public bool UpdateAfterCallBack { get; set; }
+
+        public override bool Visible
+        {
+            get { return (Manager.IsRendering || ViewState["AnthemVisible"] as bool? != false) && (Parent == null || Parent.Visible); }
+            set { ViewState["AnthemVisible"] = value; }
+        }
+
+        protected override void OnInit(System.EventArgs e)
+        {
+            base.OnInit(e);
+            Manager.HookRender(Page);
+        }
+
+        protected override void Render(HtmlTextWriter writer)
+        {
+            Manager.WriteControl(this, writer, ViewState["AnthemVisible"] as bool? != false, base.Render);
+        }
+    }
+}

@@ -1,0 +1,28 @@
+// Stand-in for the Anthem callback library: a DropDownList whose HTML is sent back after a callback when UpdateAfterCallBack is set.
+using System.Web.UI;
+
+namespace DotNetNuke.Professional.Anthem
+{
+    public partial class DropDownList : System.Web.UI.WebControls.DropDownList, IUpdatableControl
+    {
+        public bool UpdateAfterCallBack { get; set; }
+        public bool AutoCallBack { get { return AutoPostBack; } set { AutoPostBack = value; } }
+
+        public override bool Visible
+        {
+            get { return (Manager.IsRendering || ViewState["AnthemVisible"] as bool? != false) && (Parent == null || Parent.Visible); }
+            set { ViewState["AnthemVisible"] = value; }
+        }
+
+        protected override void OnInit(System.EventArgs e)
+        {
+            base.OnInit(e);
+            Manager.HookRender(Page);
+        }
+
+        protected override void Render(HtmlTextWriter writer)
+        {
+            Manager.WriteControl(this, writer, ViewState["AnthemVisible"] as bool? != false, base.Render);
+        }
+    }
+}

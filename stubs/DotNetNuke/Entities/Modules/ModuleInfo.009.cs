@@ -1,0 +1,15 @@
+// Stand-in for the platform's ModuleInfo (part 009's additions): the module's definition.
+using DotNetNuke.Common.Utilities;
+using DotNetNuke.Data;
+using DotNetNuke.Entities.Modules.Definitions;
+
+namespace DotNetNuke.Entities.Modules
+{
+    public partial class ModuleInfo
+    {
+        public ModuleDefinitionInfo ModuleDefinition
+        {
+            get { return CBO.FillObject<ModuleDefinitionInfo>(DataProvider.Instance().Query("SELECT * FROM ModuleDefinitions WHERE ModuleDefID = @p0", ModuleDefID)); }
+        }
+    }
+}

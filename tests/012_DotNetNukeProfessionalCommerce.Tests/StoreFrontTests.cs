@@ -1,0 +1,149 @@
+using System.Collections.Generic;
+using System.Text.RegularExpressions;
+using Xunit;
+
+namespace Commerce.Tests
+{
+    /// <summary>Opens the store page before and after the administrator's first visit to the control panel (first run).</summary>
+    public class InstalledStore
+    {
+        public InstalledStore()
+        {
+            BeforeFirstRun = Store.Open().Html;
+            var admin = Store.Open("admin", "admin123!");
+            ControlPanel = admin.Page("ctl=Edit&mid=" + admin.ModuleId);
+            AfterFirstRun = Store.Open().Html;
+        }
+
+        public string BeforeFirstRun { get; private set; }
+        public string ControlPanel { get; private set; }
+        public string AfterFirstRun { get; private set; }
+    }
+
+    [CollectionDefinition("store")]
+    public class StoreCollection : ICollectionFixture<InstalledStore>
+    {
+    }
+
+    [Collection("store")]
+    public class StoreFrontTests
+    {
+        private readonly InstalledStore _store;
+
+        public StoreFrontTests(InstalledStore store)
+        {
+            _store = store;
+        }
+
+        [Fact]
+        public void FirstRun_StoreShowsFirstInstallTextUntilControlPanelRan()
+        {
+            Assert.Contains("The store is not set up yet", _store.BeforeFirstRun);
+            Assert.DoesNotContain("The store is not set up yet", _store.AfterFirstRun);
+            Assert.Equal("True", Store.Scalar("SELECT SettingValue FROM Commerce_Settings WHERE PortalId = 0 AND SettingName = 'IsInstalled'"));
+        }
+
+        [Fact]
+        public void ProductList_ShowsProductsThroughTheTemplate()
+        {
+            var html = _store.AfterFirstRun;
+            Assert.Contains("<h3 class=\"apGroup\">Books</h3>", html);
+            Assert.Contains("data-sku=\"BOOK1\"", html);
+            Assert.Contains("Field Guide", html);
+            Assert.Contains("$20.00", html);
+            Assert.Contains("addItem('SOFT1')", html);
+        }
+
+        [Fact]
+        public void AddToCartByUrl_AddsTheQuantityAndShowsTheCart()
+        {
+            var visitor = Store.Open();
+            var cart = visitor.Page("action=additem&prodadd=BOOK1&apqty=2");
+            Assert.Contains("apv=cart", visitor.Url);
+            Assert.Matches("Field Guide.*?<span>2</span>", Regex.Replace(cart, "\\s+", " "));
+            Assert.Contains("$40.00", cart);
+        }
+
+        [Fact]
+        public void AddToCartByUrl_UnreadableQuantityAddsOne()
+        {
+            var visitor = Store.Open();
+            var cart = visitor.Page("action=additem&prodadd=BOOK1&apqty=two");
+            Assert.Matches("Field Guide.*?<span>1</span>", Regex.Replace(cart, "\\s+", " "));
+        }
+
+        [Fact]
+        public void AjaxAdd_AddsAKnownSkuAndRefusesAnUnknownOne()
+        {
+            var visitor = Store.Open();
+            Assert.Equal("", visitor.Service("action", "add", "sku", "NO-SUCH-SKU"));
+            Assert.Contains("\"items\":[]", visitor.Service("action", "cart"));
+            Assert.Equal("{\"result\":true,\"hasProperties\":false}", visitor.Service("action", "add", "sku", "BOOK1", "qty", "3"));
+            var cart = visitor.Service("action", "cart");
+            Assert.Contains("\"ProductSku\":\"BOOK1\"", cart);
+            Assert.Contains("\"SubTotal\":\"$60.00\"", cart);
+        }
+
+        [Fact]
+        public void Cart_ChangesQuantityDeletesItemAndTotals()
+        {
+            var visitor = Store.Open();
+            visitor.Service("action", "add", "sku", "BOOK1");
+            visitor.Service("action", "add", "sku", "SOFT1");
+            var cart = visitor.Service("action", "cart");
+            Assert.Contains("\"SubTotal\":\"$35.00\"", cart);
+            Assert.Contains("\"GrandTotal\":\"$35.00\"", cart);
+            var item = Regex.Match(cart, "\"OrderItemId\":\"([^\"]+)\",\"ProductId\":\"[^\"]+\",\"ProductSku\":\"BOOK1\"").Groups[1].Value;
+            cart = visitor.Service("action", "qty", "cartitem", item, "prod", "BOOK1", "qty", "1", "count", "1");
+            Assert.Contains("\"Qty\":\"2\"", cart);
+            Assert.Contains("\"SubTotal\":\"$55.00\"", cart);
+            Assert.Equal("{\"result\":true}", visitor.Service("action", "del", "cartitem", item));
+            cart = visitor.Service("action", "cart");
+            Assert.DoesNotContain("BOOK1", cart);
+            Assert.Contains("\"SubTotal\":\"$15.00\"", cart);
+        }
+
+        [Fact]
+        public void DiscountCode_ValidCodeLowersTotalInvalidCodeIsRefused()
+        {
+            var visitor = Store.Open();
+            visitor.Service("action", "add", "sku", "BOOK1", "qty", "2");
+            Store.Execute("INSERT INTO Commerce_Discounts (PortalId, ModuleId, Description, DiscountPercent, UserMaxUsage, TotalMaxUsage, TotalUsageCount, Active, DiscountCode) VALUES (0, -1, 'Used up', 50, 100, 5, 5, 1, 'USEDUP')");
+            Assert.Equal("{}", visitor.Service("action", "disc", "code", "NOT-A-CODE"));
+            Assert.Equal("The discount code is not valid.", visitor.Service("action", "disc", "code", "USEDUP"));
+            Assert.Contains("\"Discount\":\"$0.00\"", visitor.Service("action", "cart"));
+            var applied = visitor.Service("action", "disc", "code", "SAVE10");
+            Assert.Contains("\"success\":\"true\"", applied);
+            Assert.Contains("\"Discount\":\"$4.00\"", applied);
+            Assert.Contains("\"GrandTotal\":\"$36.00\"", applied);
+        }
+
+        [Fact]
+        public void Properties_ProductWithPropertiesLeadsToTheFormWhichValidatesAndStores()
+        {
+            var visitor = Store.Open();
+            var form = visitor.Page("action=additem&prodadd=SHIRT1");
+            Assert.Contains("apv=properties", visitor.Url);
+            var field = Regex.Match(form, "name=\"(approp_Prop-\\d+-[0-9a-f-]+)\"").Groups[1].Value;
+            Assert.NotEqual("", field);
+            var page = visitor.Url;
+            visitor.Post(page, new Dictionary<string, string> { { "approp", "true" }, { field, "XXL" } });
+            Assert.Contains("apv=properties", visitor.Url);
+            Assert.Null(Store.Scalar("SELECT OrderData FROM Commerce_OrderTemp WHERE OrderItemId = @p0", field.Substring(field.Length - 36)) as string);
+            visitor.Post(page, new Dictionary<string, string> { { "approp", "true" }, { field, "M" } });
+            Assert.Contains("apv=cart", visitor.Url);
+            Assert.Contains("<value><![CDATA[M]]></value>", (string)Store.Scalar("SELECT OrderData FROM Commerce_OrderTemp WHERE OrderItemId = @p0", field.Substring(field.Length - 36)));
+        }
+
+        [Fact]
+        public void MiniCart_ShowsCountAndTotal()
+        {
+            var visitor = Store.Open();
+            visitor.Service("action", "add", "sku", "BOOK1", "qty", "2");
+            visitor.Service("action", "add", "sku", "SOFT1");
+            var html = visitor.Page("apv=mini_cart");
+            Assert.Contains("<span class=\"apMiniCount\">2</span>", html);
+            Assert.Contains("<span class=\"apMiniTotal\">$55.00</span>", html);
+        }
+    }
+}

@@ -1,0 +1,134 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Text;
+using System.Threading;
+using TestSupport;
+using Xunit;
+
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
+
+namespace SearchCrawler.Tests
+{
+    /// <summary>
+    /// The site after the host has set the crawler up on its settings page (this site's URL, a portal
+    /// directory with a text, an HTML and a PDF file, the Document Library with two documents) and run it
+    /// from the scheduler: once crawling anonymously, once as the role Administrators.
+    /// </summary>
+    public class CrawledSite
+    {
+        public const string Directory = "SearchCrawlerTest";
+
+        public CrawledSite()
+        {
+            Site = SiteClient.SiteUrl.TrimEnd('/');
+            Host = SiteClient.SignedIn("host", "host123!");
+            WriteFiles();
+
+            Settings();
+            Host.PostBack("cmdUrlAdd", null);
+            Host.PostBack("cmdUpdateUrlConfig", new Dictionary<string, string> { { "txtUrl", Site } });
+            Host.PostBack("cmdDirectoryAdd", new Dictionary<string, string> { { "ddlDirectoryAdd", Path.Combine(SiteFolder, "Portals", "0", Directory) } });
+            Host.PostBack("cmdUpdate", new Dictionary<string, string> { { "ddlDirectoryRootUrl", new Uri(Site).Authority } });
+            SettingsSaved = Host.Html;
+            AnonymousCrawl = Crawl();
+            AdminPageWithoutRole = Search(Host, "title:Admin");
+
+            Settings();
+            Host.PostBack(null, new Dictionary<string, string> { { "cmdEdit.x", "1" }, { "cmdEdit.y", "1" } });
+            Host.PostBack("cmdUpdateUrlConfig", new Dictionary<string, string> { { "rblDORVATORRoles", "Administrators" } });
+            RoleCrawl = Crawl();
+        }
+
+        public string Site { get; private set; }
+        public SiteClient Host { get; private set; }
+        public string SettingsSaved { get; private set; }
+        public Dictionary<string, object> AnonymousCrawl { get; private set; }
+        public Dictionary<string, object> RoleCrawl { get; private set; }
+        public string AdminPageWithoutRole { get; private set; }
+
+        public static string SiteFolder
+        {
+            get { return Path.Combine(SiteClient.BuildFolder(), "site"); }
+        }
+
+        public string Settings()
+        {
+            return Host.Get(Host.PageUrl("Search Crawler Admin"));
+        }
+
+        public static string Search(SiteClient visitor, string query, string more = "")
+        {
+            return visitor.Get(visitor.PageUrl("Search Results") + "&search=" + Uri.EscapeDataString(query) + more);
+        }
+
+        /// <summary>Runs the crawler now from the scheduler page and waits for the run to end.</summary>
+        public Dictionary<string, object> Crawl()
+        {
+            long last = Convert.ToInt64(SiteDatabase.Scalar("SELECT IFNULL(MAX(ScheduleHistoryID), 0) FROM ScheduleHistory"));
+            Host.Get(Host.PageUrl("Scheduler"));
+            Host.PostBack("cmdRunNow", null);
+            for (int i = 0; i < 300; i++)
+            {
+                var runs = SiteDatabase.Rows("SELECT * FROM ScheduleHistory WHERE ScheduleHistoryID > @p0 AND EndDate IS NOT NULL", last);
+                if (runs.Count > 0) return runs[0];
+                Thread.Sleep(1000);
+            }
+            throw new TimeoutException("the crawler did not finish");
+        }
+
+        private static void WriteFiles()
+        {
+            string docs = Path.Combine(SiteFolder, "Portals", "0", Directory);
+            System.IO.Directory.CreateDirectory(docs);
+            File.WriteAllText(Path.Combine(docs, "notes.txt"), "Field notes about the quokkaplain animal.");
+            File.WriteAllText(Path.Combine(docs, "page.html"), "<html><head><title>Wombat page</title></head><body><script>var hidden='scriptword';</script><p>wombathtml burrows</p></body></html>");
+            File.WriteAllBytes(Path.Combine(docs, "report.pdf"), Pdf("Numbat report", "numbatpdf termites"));
+
+            string library = Path.Combine(SiteFolder, "Portals", "0", "SearchCrawlerLibrary");
+            System.IO.Directory.CreateDirectory(library);
+            File.WriteAllText(Path.Combine(library, "koala_1.txt"), "koalatext eucalyptus");
+            File.WriteAllBytes(Path.Combine(library, "kangaroo_2.png"), Convert.FromBase64String("iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAADUlEQVR42mP8z8BQDwAEhQGAhKmMIQAAAABJRU5ErkJggg=="));
+            if (SiteDatabase.Scalar("SELECT FolderId FROM dl_Folder WHERE PortalId = 0 AND FolderParentId IS NULL") == null)
+            {
+                SiteDatabase.Execute("INSERT INTO dl_Folder (FolderParentId, FolderName, FolderPath, FolderLevel, PortalId) VALUES (NULL, '0', @p0, 1, 0)", Path.Combine(SiteFolder, "Portals", "0"));
+            }
+            object root = SiteDatabase.Scalar("SELECT FolderId FROM dl_Folder WHERE PortalId = 0 AND FolderParentId IS NULL");
+            SiteDatabase.Execute("INSERT INTO dl_Folder (FolderParentId, FolderName, FolderPath, FolderLevel, FolderInheritSecurity, PortalId) VALUES (@p0, 'Crawled', @p1, 2, 0, 0)", root, library);
+            object folder = SiteDatabase.Scalar("SELECT MAX(FolderId) FROM dl_Folder");
+            SiteDatabase.Execute("INSERT INTO dl_Document (FolderId, DocumentName, DocumentNameInternal, DocumentDescription) VALUES (@p0, 'koala.txt', 'koala_1.txt', 'about koalas'), (@p0, 'kangaroo.png', 'kangaroo_2.png', 'kangaroodesc picture')", folder);
+        }
+
+        /// <summary>A one-page PDF with a title and a line of text.</summary>
+        private static byte[] Pdf(string title, string text)
+        {
+            string content = "BT /F1 18 Tf 20 100 Td (" + text + ") Tj ET";
+            var objects = new[]
+            {
+                "<< /Type /Catalog /Pages 2 0 R >>",
+                "<< /Type /Pages /Kids [3 0 R] /Count 1 >>",
+                "<< /Type /Page /Parent 2 0 R /MediaBox [0 0 300 144] /Contents 4 0 R /Resources << /Font << /F1 5 0 R >> >> >>",
+                "<< /Length " + content.Length + " >>\nstream\n" + content + "\nendstream",
+                "<< /Type /Font /Subtype /Type1 /BaseFont /Helvetica >>",
+                "<< /Title (" + title + ") >>"
+            };
+            var pdf = new StringBuilder("%PDF-1.4\n");
+            var offsets = new List<int>();
+            for (int i = 0; i < objects.Length; i++)
+            {
+                offsets.Add(pdf.Length);
+                pdf.Append(i + 1).Append(" 0 obj\n").Append(objects[i]).Append("\nendobj\n");
+            }
+            int xref = pdf.Length;
+            pdf.Append("xref\n0 ").Append(objects.Length + 1).Append("\n0000000000 65535 f \n");
+            foreach (int offset in offsets) pdf.Append(offset.ToString("D10")).Append(" 00000 n \n");
+            pdf.Append("trailer\n<< /Size ").Append(objects.Length + 1).Append(" /Root 1 0 R /Info 6 0 R >>\nstartxref\n").Append(xref).Append("\n%%EOF\n");
+            return Encoding.ASCII.GetBytes(pdf.ToString());
+        }
+    }
+
+    [CollectionDefinition("crawled site")]
+    public class CrawledSiteCollection : ICollectionFixture<CrawledSite>
+    {
+    }
+}

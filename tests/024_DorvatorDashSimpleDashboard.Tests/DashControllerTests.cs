@@ -1,0 +1,72 @@
+using System;
+using System.Net;
+using SiteTests;
+using Xunit;
+
+namespace SimpleDashboard.Tests
+{
+    /// <summary>The dashboard's Web API (DashController) on the running site, routed from DashRouteMapper.</summary>
+    public class DashControllerTests
+    {
+        private const string Api = "DesktopModules/DorvatorDash_SimpleDashboard/API/Dash/";
+
+        [Fact]
+        public void Ping_AnswersAnonymousCallers()
+        {
+            var anonymous = new ApiClient();
+            Assert.Equal("\"Dorvator Dash Version 01.00.00\"", anonymous.Get(Api + "Ping"));
+        }
+
+        [Fact]
+        public void PingAdmin_AnswersAdministratorsOnly()
+        {
+            Assert.Contains("(Admin)", ApiClient.SignedIn("admin", "admin123!").Get(Api + "PingAdmin"));
+            var anonymous = new ApiClient();
+            anonymous.Get(Api + "PingAdmin");
+            Assert.Equal(HttpStatusCode.Unauthorized, anonymous.Status);
+            var user = ApiClient.SignedIn("user1", "user123!");
+            user.Get(Api + "PingAdmin");
+            Assert.Equal(HttpStatusCode.Unauthorized, user.Status);
+        }
+
+        [Fact]
+        public void PingHost_AnswersHostOnly()
+        {
+            Assert.Contains("(Host)", ApiClient.SignedIn("host", "host123!").Get(Api + "PingHost"));
+            var admin = ApiClient.SignedIn("admin", "admin123!");
+            admin.Get(Api + "PingHost");
+            Assert.Equal(HttpStatusCode.Unauthorized, admin.Status);
+        }
+
+        [Fact]
+        public void HelloWorld_ReturnsCallersNameAndPortal()
+        {
+            var body = ApiClient.SignedIn("user1", "user123!").Get(Api + "HelloWorld");
+            Assert.Contains("\"Username\":\"user1\"", body);
+            Assert.Contains("\"portalId\":0", body);
+        }
+
+        [Fact]
+        public void Controls_ExportsTheFileIntegrityReport()
+        {
+            var client = new ApiClient();
+            var body = client.Get(Api + "Controls", new System.Collections.Generic.Dictionary<string, string> { { "Accept", "application/xml" } });
+            Assert.Equal(HttpStatusCode.OK, client.Status);
+            Assert.Contains("<dashControl name=\"File Integrity\">", body);
+            Assert.Contains("FileIntegrityReport", body);
+        }
+
+        [Fact]
+        public void FavoriteDashControl_IsKeptPerHostUser()
+        {
+            var host = ApiClient.SignedIn("host", "host123!");
+            var name = "Control" + Guid.NewGuid().ToString("N").Substring(0, 6);
+            Assert.Contains("\"Result\":\"success\"", host.PostJson(Api + "FavoriteDashControl", "{\"data\":\"" + name + "\"}"));
+            Assert.Contains("\"data\":\"" + name + "\"", host.Get(Api + "FavoriteDashControl"));
+
+            var admin = ApiClient.SignedIn("admin", "admin123!");
+            admin.Get(Api + "FavoriteDashControl");
+            Assert.Equal(HttpStatusCode.Unauthorized, admin.Status);
+        }
+    }
+}

@@ -1,0 +1,61 @@
+using System.Collections.Generic;
+using TestSupport;
+using Xunit;
+
+namespace Platform.Tests
+{
+    /// <summary>The jobs of the site itself: the home page with its drop-down menu, login and logout.</summary>
+    public class SiteTests
+    {
+        [Fact]
+        public void HomePage_MenuShowsThePagesEachVisitorMaySee()
+        {
+            var visitor = new SiteClient();
+            visitor.Get("Default.aspx");
+            Assert.Equal(System.Net.HttpStatusCode.OK, visitor.StatusCode);
+            var anonymous = visitor.MenuPages();
+            Assert.Contains("Home", anonymous);
+            Assert.DoesNotContain("Admin", anonymous);
+            Assert.DoesNotContain("Host", anonymous);
+
+            var admin = SiteClient.SignedIn("admin", "admin123!").MenuPages();
+            Assert.Contains("Admin", admin);
+            Assert.DoesNotContain("Host", admin);
+
+            var host = SiteClient.SignedIn("host", "host123!").MenuPages();
+            Assert.Contains("Admin", host);
+            Assert.Contains("Host", host);
+        }
+
+        [Theory]
+        [InlineData("admin", "admin123!", "Administrator Account")]
+        [InlineData("host", "host123!", "SuperUser Account")]
+        [InlineData("user1", "user123!", "User One")]
+        public void Login_SeededUserIsSignedIn(string user, string password, string displayName)
+        {
+            var client = SiteClient.SignedIn(user, password);
+            Assert.Contains("<span class=\"user\">" + displayName + "</span>", client.Html);
+            Assert.Contains("ctl=Logout", client.Html);
+            Assert.NotNull(SiteDatabase.Scalar("SELECT LastLoginDate FROM Users WHERE Username = @p0", user));
+        }
+
+        [Fact]
+        public void Login_WrongPasswordIsRefusedWithAMessage()
+        {
+            var client = new SiteClient();
+            client.Login("admin", "not-the-password");
+            Assert.Contains("Login Failed", client.Html);
+            Assert.Contains("ctl=Login", client.Html);
+            Assert.DoesNotContain("ctl=Logout", client.Html);
+        }
+
+        [Fact]
+        public void Logout_EndsTheSession()
+        {
+            var client = SiteClient.SignedIn("admin", "admin123!");
+            client.Logout();
+            Assert.DoesNotContain("ctl=Logout", client.Html);
+            Assert.DoesNotContain("Admin", client.MenuPages());
+        }
+    }
+}
