@@ -96,7 +96,11 @@ start() {
   start_s3 || return 1
   # ASP.NET's compiled pages go to a folder of this site's own, so that sites of other build tags don't share it.
   rm -rf "$RUN/aspnet"; mkdir -p "$RUN/aspnet"
-  sed -e "s#@DB_PORT@#$DB_PORT#g" -e "s#@MAIL_DIR@#$MAIL#g" -e "s#@TEMP_DIR@#$RUN/aspnet#g" "$ROOT/stubs/DotNetNuke/Site/web.config" >"$SITE/web.config"
+  # Machine keys of this start: forms cookies and view state stay valid when the application restarts.
+  local vkey dkey
+  vkey=$(od -An -tx1 -N64 /dev/urandom | tr -d ' \n'); dkey=$(od -An -tx1 -N32 /dev/urandom | tr -d ' \n')
+  sed -e "s#@DB_PORT@#$DB_PORT#g" -e "s#@MAIL_DIR@#$MAIL#g" -e "s#@TEMP_DIR@#$RUN/aspnet#g" \
+      -e "s#@VALIDATION_KEY@#$vkey#g" -e "s#@DECRYPTION_KEY@#$dkey#g" "$ROOT/stubs/DotNetNuke/Site/web.config" >"$SITE/web.config"
   log "starting fastcgi-mono-server4 on 127.0.0.1:$FCGI_PORT"
   # Its own temp folder: ASP.NET under Mono compiles into $TMPDIR/<user>-temp-aspnet-0, shared by every site on the machine.
   mkdir -p "$RUN/tmp"

@@ -12,7 +12,9 @@
                     <telerik:GridBoundColumn DataField="Environment" HeaderText="Type" />
                     <telerik:GridBoundColumn DataField="Email" HeaderText="Account" />
                     <telerik:GridBoundColumn DataField="Invoice" HeaderText="Invoice" />
-                    <telerik:GridBoundColumn DataField="Status" HeaderText="Status" />
+                    <telerik:GridTemplateColumn HeaderText="Status">
+                        <ItemTemplate><%# GetLicenseStatus((DotNetNuke.Professional.LicenseActivation.Licensing.License)Container.DataItem) %></ItemTemplate>
+                    </telerik:GridTemplateColumn>
                     <telerik:GridTemplateColumn HeaderText="Actions">
                         <ItemTemplate>
                             <asp:Button ID="cmdRenew" runat="server" CommandName="Renew" Text="Renew" CausesValidation="false"

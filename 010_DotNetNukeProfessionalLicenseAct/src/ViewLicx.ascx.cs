@@ -960,7 +960,7 @@ namespace DotNetNuke.Professional.LicenseActivation
         /// Gets the status of the license.
         /// </summary>
         /// <returns></returns>
-        private string GetLicenseStatus(License licx)
+        protected string GetLicenseStatus(License licx)
         {
             return
                     Convert.ToString(licx.Activated ? licx.Environment.ToString() : GetString("LicenseNotActive.Text"));
@@ -1340,7 +1340,7 @@ namespace DotNetNuke.Professional.LicenseActivation
             // messages added now would not survive the redirect.
             SetShowStatusAfterRedirect(resourceKey);
             //The Url with a querystring so it flags the ASCX run this logic, and show the message
-            Response.Redirect(Globals.NavigateURL() + "?ShowMsg=true", false);
+            Response.Redirect(Globals.NavigateURL(TabId, "", "ShowMsg=true"), false);
         }
 
         private void ShowMessageAfterRedirect()

@@ -285,7 +285,8 @@ namespace DotNetNuke.Professional.Commerce
         }
 
         /// <summary>
-        /// Uses the given column of the customer's newest order, ordered by PurchaseDate DESC with
+        /// Uses the given column (BillTo and ShipTo name the order's BillingAddress and
+        /// ShippingAddress) of the customer's newest order, ordered by PurchaseDate DESC with
         /// a page size of 1. If there is none, or the read fails, it builds the address from the
         /// shopper's profile, including phone.
         /// </summary>

@@ -12,21 +12,14 @@ namespace DotNetNuke.Professional.Commerce
     /// </summary>
     public class CommerceControlPanelBase : PortalModuleBase
     {
-        private CommerceSettings _settings;
 
         /// <summary>The view's parameter, handed in by the control panel (e.g. the id to edit).</summary>
         public string Params { get; set; }
 
+        /// <summary>The store's settings as saved now (read through the settings cache).</summary>
         public new CommerceSettings Settings
         {
-            get
-            {
-                if (_settings == null)
-                {
-                    _settings = new CommerceSettings(PortalId, ModuleId);
-                }
-                return _settings;
-            }
+            get { return new CommerceSettings(PortalId, ModuleId); }
         }
 
         /// <summary>The store's date format for the client scripts.</summary>

@@ -12,18 +12,11 @@ namespace DotNetNuke.Professional.Commerce
     /// </summary>
     public class CommerceModuleBase : PortalModuleBase
     {
-        private CommerceSettings _settings;
 
+        /// <summary>The store's settings as saved now (read through the settings cache).</summary>
         public new CommerceSettings Settings
         {
-            get
-            {
-                if (_settings == null)
-                {
-                    _settings = new CommerceSettings(PortalId, ModuleId);
-                }
-                return _settings;
-            }
+            get { return new CommerceSettings(PortalId, ModuleId); }
         }
 
         public Shopper CurrentUser

@@ -17,7 +17,6 @@ namespace DotNetNuke.Professional.Commerce
     public class HandlerBase : IHttpHandler, IRequiresSessionState
     {
         private HttpContext _context;
-        private CommerceSettings _settings;
         private Guid _shopperId = Guid.Empty;
         private string _cartKey;
 
@@ -34,16 +33,10 @@ namespace DotNetNuke.Professional.Commerce
             get { return false; }
         }
 
+        /// <summary>The store's settings as saved now (read through the settings cache).</summary>
         public CommerceSettings Settings
         {
-            get
-            {
-                if (_settings == null)
-                {
-                    _settings = new CommerceSettings(PortalId, ModuleId);
-                }
-                return _settings;
-            }
+            get { return new CommerceSettings(PortalId, ModuleId); }
         }
 
         public Shopper CurrentUser

@@ -17,6 +17,7 @@ namespace DotNetNuke.Professional.Commerce
             PortalSettings page = PortalController.GetCurrentPortalSettings();
             string[,] defaults =
             {
+                { "OrderSeed", "0" },
                 { "Theme", "default" },
                 { "Currency", "USD" },
                 { "DateFormat", "MM/dd/yyyy" },

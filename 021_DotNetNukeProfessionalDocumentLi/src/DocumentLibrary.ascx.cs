@@ -187,10 +187,10 @@ namespace DotNetNuke.Professional.DocumentLibrary
                 _grid.FolderOrCategoryID = restrictCategory != -1 ? restrictCategory : restrictFolder;
                 _grid.IsFolderTree = restrictCategory == -1;
                 var sort = Setting("dl_SortByDocument");
-                if (!string.IsNullOrEmpty(sort) && sort.Contains(" "))
+                if (!string.IsNullOrEmpty(sort) && sort.Contains("|"))
                 {
-                    _grid.SortFieldName = sort.Split(' ')[0];
-                    _grid.SortFieldDirection = sort.Split(' ')[1];
+                    _grid.SortFieldName = sort.Split('|')[0];
+                    _grid.SortFieldDirection = sort.Split('|')[1].ToUpperInvariant();
                 }
             }
 

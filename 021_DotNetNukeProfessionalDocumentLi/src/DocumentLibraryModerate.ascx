@@ -3,9 +3,9 @@
 <%@ Register TagPrefix="dnn" Namespace="DotNetNuke.UI.UserControls" Assembly="DotNetNuke" %>
 <%@ Register TagPrefix="dnnweb" Namespace="DotNetNuke.Web.UI.WebControls" Assembly="DotNetNuke" %>
 <div id="divDocumentLibrary" runat="server" class="dlList">
-  <div class="dlRow"><asp:DropDownList ID="cboDocumentFolder" runat="server" /></div>
+  <div class="dlRow"><asp:DropDownList ID="cboDocumentFolder" runat="server" DataTextField="FolderName" DataValueField="FolderId" /></div>
   <div class="dlRow"><asp:DropDownList ID="cboStatus" runat="server" /></div>
-  <div class="dlRow"><Anthem:CheckedListBox ID="clbDocumentCategories" runat="server" /></div>
+  <div class="dlRow"><Anthem:CheckedListBox ID="clbDocumentCategories" runat="server" DataTextField="CategoryName" DataValueField="CategoryId" /></div>
   <div class="dlRow"><asp:HyperLink ID="cmdBack" runat="server" /></div>
   <div class="dlRow"><asp:LinkButton ID="cmdModerateAccept" runat="server" OnClick="cmdModerateAccept_Click" /></div>
   <div class="dlRow"><asp:LinkButton ID="cmdModerateCancel" runat="server" OnClick="cmdModerateCancel_Click" /></div>
@@ -58,11 +58,11 @@
   <div class="dlRow"><asp:TextBox ID="txtDocumentDescription" runat="server" /></div>
   <div class="dlRow"><asp:TextBox ID="txtDocumentName" runat="server" /></div>
   <div class="dlRow"><asp:TextBox ID="txtUser" runat="server" /></div>
-  <div class="dlRow"><asp:CompareValidator ID="valDateEndCompare" runat="server" ControlToValidate="datepickerStartDate" ControlToCompare="datepickerEndDate" Operator="LessThanEqual" Type="Date" CssClass="NormalRed" Display="Dynamic" /></div>
-  <div class="dlRow"><asp:CompareValidator ID="valDateEndDataType" runat="server" ControlToValidate="datepickerEndDate" Operator="DataTypeCheck" Type="Date" CssClass="NormalRed" Display="Dynamic" /></div>
-  <div class="dlRow"><asp:CompareValidator ID="valDateStartCompare" runat="server" ControlToValidate="datepickerStartDate" ControlToCompare="datepickerEndDate" Operator="LessThanEqual" Type="Date" CssClass="NormalRed" Display="Dynamic" /></div>
-  <div class="dlRow"><asp:CompareValidator ID="valDateStartDataType" runat="server" ControlToValidate="datepickerStartDate" Operator="DataTypeCheck" Type="Date" CssClass="NormalRed" Display="Dynamic" /></div>
-  <div class="dlRow"><asp:CustomValidator ID="valUser" runat="server" ControlToValidate="txtUser" OnServerValidate="ValidateDataUser" CssClass="NormalRed" Display="Dynamic" /></div>
+  <div class="dlRow"><asp:CompareValidator ID="valDateEndCompare" runat="server" ErrorMessage="The end date is before the start date" ControlToValidate="datepickerStartDate" ControlToCompare="datepickerEndDate" Operator="LessThanEqual" Type="Date" CssClass="NormalRed" Display="Dynamic" /></div>
+  <div class="dlRow"><asp:CompareValidator ID="valDateEndDataType" runat="server" ErrorMessage="Invalid end date" ControlToValidate="datepickerEndDate" Operator="DataTypeCheck" Type="Date" CssClass="NormalRed" Display="Dynamic" /></div>
+  <div class="dlRow"><asp:CompareValidator ID="valDateStartCompare" runat="server" ErrorMessage="The start date is after the end date" ControlToValidate="datepickerStartDate" ControlToCompare="datepickerEndDate" Operator="LessThanEqual" Type="Date" CssClass="NormalRed" Display="Dynamic" /></div>
+  <div class="dlRow"><asp:CompareValidator ID="valDateStartDataType" runat="server" ErrorMessage="Invalid start date" ControlToValidate="datepickerStartDate" Operator="DataTypeCheck" Type="Date" CssClass="NormalRed" Display="Dynamic" /></div>
+  <div class="dlRow"><asp:CustomValidator ID="valUser" runat="server" ErrorMessage="Unknown user name" ControlToValidate="txtUser" OnServerValidate="ValidateDataUser" CssClass="NormalRed" Display="Dynamic" /></div>
   <div class="dlRow"><dnnweb:DorvatorDatePicker ID="datepickerStartDate" runat="server" /></div>
   <div class="dlRow"><dnnweb:DorvatorDatePicker ID="datepickerEndDate" runat="server" /></div>
   <div class="dlRow"><asp:Label ID="DocumentName" runat="server" /></div>

@@ -796,7 +796,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
         {
             // ***** Security
             // Security context
-            Security.PortalRootFolder = base.PortalSettings.HomeDirectoryMapPath.ToLower().TrimEnd( '\\' );
+            Security.PortalRootFolder = base.PortalSettings.HomeDirectoryMapPath.TrimEnd( '\\' );
             Security.UserAdministratorRoleName = base.PortalSettings.AdministratorRoleName;
             Security.UserIsAuthenticated = this.Page.Request.IsAuthenticated;
             Security.UserIsSuperUser = base.UserInfo.IsSuperUser;
@@ -865,7 +865,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
                  "&ur=" + Server.UrlEncode( UserRoles ) + // Used to verify the user has the right to access the document 
                  "&uarn=" + base.PortalSettings.AdministratorRoleName + // the administrator role name
                  "&tmid=" + this.TabModuleId + // Used for secure files purpose
-                 "&hfp=" + Convert.ToBase64String( Encoding.UTF8.GetBytes( base.PortalSettings.HomeDirectoryMapPath.ToLower().TrimEnd( '\\' ) ) ) + // the home directory path
+                 "&hfp=" + Convert.ToBase64String( Encoding.UTF8.GetBytes( base.PortalSettings.HomeDirectoryMapPath.TrimEnd( '\\' ) ) ) + // the home directory path
                  "&im=1" // From the moderate page
                  + "" );
             }

@@ -3,8 +3,8 @@
   <div class="dlRow"><asp:Panel ID="pnError" runat="server" Visible="false"><asp:Label ID="lblError" runat="server" CssClass="NormalRed" /></asp:Panel></div>
   <div class="dlRow"><asp:DropDownList ID="cboMode" runat="server" OnSelectedIndexChanged="cboMode_SelectedIndexChanged" AutoPostBack="true" /></div>
   <div class="dlRow"><asp:CheckBox ID="chxModeToggle" runat="server" OnCheckedChanged="chxModeToggle_CheckedChanged" AutoPostBack="true" /></div>
-  <div class="dlRow"><asp:DropDownList ID="cboRestrictFolder" runat="server" /></div>
-  <div class="dlRow"><asp:DropDownList ID="cboRestrictCategory" runat="server" /></div>
+  <div class="dlRow"><asp:DropDownList ID="cboRestrictFolder" runat="server" DataTextField="FolderName" DataValueField="FolderId" /></div>
+  <div class="dlRow"><asp:DropDownList ID="cboRestrictCategory" runat="server" DataTextField="CategoryName" DataValueField="CategoryId" /></div>
   <div class="dlRow"><asp:DropDownList ID="cboTreeStyle" runat="server" /></div>
   <div class="dlRow"><asp:CheckBox ID="chxHideTree" runat="server" OnCheckedChanged="chxHideTree_CheckedChanged" AutoPostBack="true" /></div>
   <div class="dlRow"><asp:CheckBox ID="chxHorizontalScroll" runat="server" /></div>

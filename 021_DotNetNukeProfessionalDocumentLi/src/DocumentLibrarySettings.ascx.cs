@@ -214,7 +214,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
 		{
 			// Lower case with no trailing backslash, so it compares equal to the list values built
 			// by GetRootFolderList.
-			get { return _sPortalRootFolderPath ?? (_sPortalRootFolderPath = PortalSettings.HomeDirectoryMapPath.ToLower().TrimEnd('\\')); }
+			get { return _sPortalRootFolderPath ?? (_sPortalRootFolderPath = PortalSettings.HomeDirectoryMapPath.TrimEnd('\\')); }
 		}
 
 		public bool RootFolderModePortal
@@ -1076,7 +1076,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
 			foreach (DirectoryInfo oSubDirectory in oDirs)
 			{
 				var sText = sDirectoryLevel + oSubDirectory.Name;
-				var sValue = oSubDirectory.FullName.ToLower().TrimEnd('\\');
+				var sValue = oSubDirectory.FullName.TrimEnd('\\');
 				var oLI = new ListItem { Text = sText, Value = sValue };
 				cboRootFolder.Items.Add(oLI);
 				try
@@ -2088,7 +2088,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
 				                          {
 					                          DirectoryInfo = directoryInfo,
 					                          FolderId = folderId,
-					                          PortalRootFolder = PortalSettings.HomeDirectoryMapPath.ToLower().TrimEnd('\\'),
+					                          PortalRootFolder = PortalSettings.HomeDirectoryMapPath.TrimEnd('\\'),
 					                          PortalId = PortalId,
 					                          TabModuleId = TabModuleId,
 					                          ModuleId = ModuleId,
@@ -2144,7 +2144,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
 			// save secure folders setting (if not done so already) for
 			// security base class itself
 			Security.SecureFiles = chxSecureFiles.Checked;
-			var portalRootFolderLowerCase = PortalSettings.HomeDirectoryMapPath.ToLower();
+			var portalRootFolderLowerCase = PortalSettings.HomeDirectoryMapPath;
 			Security.PortalRootFolder = portalRootFolderLowerCase.TrimEnd('\\');
 
 			try

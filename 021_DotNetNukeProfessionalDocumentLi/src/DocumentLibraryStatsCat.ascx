@@ -23,11 +23,11 @@
   <div class="dlRow"><asp:Label ID="lblMessage" runat="server" /></div>
   <div class="dlRow"><asp:Label ID="lblUser" runat="server" /></div>
   <div class="dlRow"><asp:TextBox ID="txtUser" runat="server" /></div>
-  <div class="dlRow"><asp:CompareValidator ID="valDateEndCompare" runat="server" ControlToValidate="datepickerStartDate" ControlToCompare="datepickerEndDate" Operator="LessThanEqual" Type="Date" CssClass="NormalRed" Display="Dynamic" /></div>
-  <div class="dlRow"><asp:CompareValidator ID="valDateEndDataType" runat="server" ControlToValidate="datepickerEndDate" Operator="DataTypeCheck" Type="Date" CssClass="NormalRed" Display="Dynamic" /></div>
-  <div class="dlRow"><asp:CompareValidator ID="valDateStartCompare" runat="server" ControlToValidate="datepickerStartDate" ControlToCompare="datepickerEndDate" Operator="LessThanEqual" Type="Date" CssClass="NormalRed" Display="Dynamic" /></div>
-  <div class="dlRow"><asp:CompareValidator ID="valDateStartDataType" runat="server" ControlToValidate="datepickerStartDate" Operator="DataTypeCheck" Type="Date" CssClass="NormalRed" Display="Dynamic" /></div>
-  <div class="dlRow"><asp:CustomValidator ID="valUser" runat="server" ControlToValidate="txtUser" OnServerValidate="ValidateDataUser" CssClass="NormalRed" Display="Dynamic" /></div>
+  <div class="dlRow"><asp:CompareValidator ID="valDateEndCompare" runat="server" ErrorMessage="The end date is before the start date" ControlToValidate="datepickerStartDate" ControlToCompare="datepickerEndDate" Operator="LessThanEqual" Type="Date" CssClass="NormalRed" Display="Dynamic" /></div>
+  <div class="dlRow"><asp:CompareValidator ID="valDateEndDataType" runat="server" ErrorMessage="Invalid end date" ControlToValidate="datepickerEndDate" Operator="DataTypeCheck" Type="Date" CssClass="NormalRed" Display="Dynamic" /></div>
+  <div class="dlRow"><asp:CompareValidator ID="valDateStartCompare" runat="server" ErrorMessage="The start date is after the end date" ControlToValidate="datepickerStartDate" ControlToCompare="datepickerEndDate" Operator="LessThanEqual" Type="Date" CssClass="NormalRed" Display="Dynamic" /></div>
+  <div class="dlRow"><asp:CompareValidator ID="valDateStartDataType" runat="server" ErrorMessage="Invalid start date" ControlToValidate="datepickerStartDate" Operator="DataTypeCheck" Type="Date" CssClass="NormalRed" Display="Dynamic" /></div>
+  <div class="dlRow"><asp:CustomValidator ID="valUser" runat="server" ErrorMessage="Unknown user name" ControlToValidate="txtUser" OnServerValidate="ValidateDataUser" CssClass="NormalRed" Display="Dynamic" /></div>
   <div class="dlRow"><dnnweb:DorvatorDatePicker ID="datepickerStartDate" runat="server" /></div>
   <div class="dlRow"><dnnweb:DorvatorDatePicker ID="datepickerEndDate" runat="server" /></div>
   <table id="tbNav1" runat="server" class="dlNav" width="100%"><tr>

@@ -3,7 +3,7 @@
 <%@ Register TagPrefix="dnn" Namespace="DotNetNuke.UI.UserControls" Assembly="DotNetNuke" %>
 <%@ Register TagPrefix="dnnweb" Namespace="DotNetNuke.Web.UI.WebControls" Assembly="DotNetNuke" %>
 <div id="divDocumentLibrary" runat="server" class="dlList">
-  <div class="dlRow"><asp:DropDownList ID="cboFolder" runat="server" /></div>
+  <div class="dlRow"><asp:DropDownList ID="cboFolder" runat="server" DataTextField="FolderName" DataValueField="FolderId" /></div>
   <div class="dlRow"><asp:HyperLink ID="cmdBack" runat="server" /></div>
   <div class="dlRow"><asp:LinkButton ID="cmdViewTrack" runat="server" OnClick="cmdViewTrack_Click" /></div>
   <div class="dlRow"><asp:Label ID="lblDetTabName" runat="server" /></div>

@@ -9,10 +9,10 @@
   <div class="dlRow"><Anthem:TextBox ID="txtDocumentName" runat="server" /></div>
   <div class="dlRow"><asp:Label ID="DocumentFolder" runat="server" /></div>
   <div class="dlRow"><asp:Label ID="DocumentFolderHelp" runat="server" /></div>
-  <div class="dlRow"><Anthem:DropDownList ID="cboDocumentFolder" runat="server" /></div>
+  <div class="dlRow"><Anthem:DropDownList ID="cboDocumentFolder" runat="server" DataTextField="FolderName" DataValueField="FolderId" /></div>
   <div class="dlRow"><asp:Label ID="DocumentCategories" runat="server" /></div>
   <div class="dlRow"><asp:Label ID="DocumentCategoriesHelp" runat="server" /></div>
-  <div class="dlRow"><Anthem:CheckedListBox ID="clbDocumentCategories" runat="server" /></div>
+  <div class="dlRow"><Anthem:CheckedListBox ID="clbDocumentCategories" runat="server" DataTextField="CategoryName" DataValueField="CategoryId" /></div>
   <div class="dlRow"><asp:Label ID="DocumentDescription" runat="server" /></div>
   <div class="dlRow"><asp:Label ID="DocumentDescriptionHelp" runat="server" /></div>
   <div class="dlRow"><Anthem:TextBox ID="txtDocumentDescription" runat="server" TextMode="MultiLine" Rows="5" Columns="50" /></div>

@@ -943,13 +943,13 @@ namespace DotNetNuke.Professional.DocumentLibrary
                             if (bLastpathExists && iFolderId != int.MinValue)
                             {
                                 System.IO.DirectoryInfo oDirectoryInfo = Directory.CreateDirectory(sFolderPathZip);
-                                iFolderIdNew = objDocumentLibraryController.InsertFolder(iFolderId, oDirectoryInfo.Name, sFolderPathZip.ToLower(), true, false, "", this.PortalID);
+                                iFolderIdNew = objDocumentLibraryController.InsertFolder(iFolderId, oDirectoryInfo.Name, sFolderPathZip, true, false, "", this.PortalID);
 
                                 DocumentLibraryInfoFolder oDocumentLibraryInfoFolder = new DocumentLibraryInfoFolder();
 
                                 oDocumentLibraryInfoFolder.FolderId = iFolderIdNew;
                                 oDocumentLibraryInfoFolder.FolderName = oDirectoryInfo.Name;
-                                oDocumentLibraryInfoFolder.FolderPath = sFolderPathZip.ToLower();
+                                oDocumentLibraryInfoFolder.FolderPath = sFolderPathZip;
 
                                 arrFolders.Add(oDocumentLibraryInfoFolder);
                                 htblFolders.Add(sFolderPathZip, iFolderIdNew);

@@ -633,6 +633,15 @@ CREATE PROCEDURE dl_InsertDocument(pFolderId INT, pName NVARCHAR(255), pNameInte
                                    pUserId INT, pUserName NVARCHAR(100), pUserFullName NVARCHAR(200), pDateExpiration DATETIME)
 BEGIN
   DECLARE vId INT;
+  -- A file saved over an existing one (same file on disk) stays the same document.
+  SELECT DocumentId INTO vId FROM dl_Document WHERE FolderId = pFolderId AND DocumentNameInternal = pNameInternal ORDER BY DocumentId LIMIT 1;
+  IF vId IS NOT NULL THEN
+    UPDATE dl_Document SET DocumentName = pName, DocumentSize = pSize,
+      DocumentDescription = IF(pDescription = '#NODESCRIPTIONUPDATE#', DocumentDescription, pDescription),
+      DocumentDate_Modified = NOW(), DORVATORUserId_Modified = pUserId, DORVATORUserName_Modified = pUserName, DORVATORUserFullName_Modified = pUserFullName
+    WHERE DocumentId = vId;
+    SELECT vId;
+  ELSE
   INSERT INTO dl_Document (FolderId, DocumentName, DocumentNameInternal, DocumentDescription, DocumentSize,
     DocumentDate_Uploaded, DORVATORUserId_Uploaded, DORVATORUserName_Uploaded, DORVATORUserFullName_Uploaded,
     DocumentDate_Modified, DORVATORUserId_Modified, DORVATORUserName_Modified, DORVATORUserFullName_Modified, DocumentDate_Expiration)
@@ -641,6 +650,7 @@ BEGIN
   SET vId = LAST_INSERT_ID();
   CALL dl_SetDocumentCategories(vId, pCategoryIds);
   SELECT vId;
+  END IF;
 END //
 
 DROP PROCEDURE IF EXISTS dl_UpdateDocument //

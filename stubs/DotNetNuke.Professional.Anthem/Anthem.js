@@ -27,7 +27,11 @@ function Anthem_CallBack(fields, clientCallBack, context) {
     xhr.onreadystatechange = function () {
         if (xhr.readyState != 4) return;
         var result;
-        try { result = JSON.parse(xhr.responseText); } catch (e) { result = { value: null, error: 'BADRESPONSE', controls: {}, script: [] }; }
+        try { result = JSON.parse(xhr.responseText); } catch (e) {
+            // The server redirected the callback (Response.Redirect): the browser goes there.
+            if (xhr.responseURL && xhr.responseURL.indexOf('Anthem_CallBack=true') < 0) { window.location.href = xhr.responseURL; return; }
+            result = { value: null, error: 'BADRESPONSE', controls: {}, script: [] };
+        }
         Anthem_Apply(result);
         if (typeof clientCallBack == 'function') clientCallBack({ value: result.value, error: result.error, context: context });
     };

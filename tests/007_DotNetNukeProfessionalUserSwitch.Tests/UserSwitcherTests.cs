@@ -11,6 +11,7 @@ namespace LicenseActivation.Tests
             var host = SiteClient.SignedIn("host", "host123!");
             host.Get(host.PageUrl("User Switcher"));
             Assert.Contains("This module needs a valid licence or trial.", host.Html);
+            Assert.DoesNotContain("An error has occurred", host.Html);
             Assert.DoesNotContain("grdUsers", host.Html);
             Assert.DoesNotContain("Impersonate", host.Html);
         }

@@ -11,7 +11,7 @@ namespace LicenseActivation.Tests
     public class SiteClient
     {
         public static readonly string SiteUrl = (Environment.GetEnvironmentVariable("SITE_URL") ?? "http://127.0.0.1:8080/").TrimEnd('/') + "/";
-        private readonly HttpClient _http = new HttpClient(new HttpClientHandler { CookieContainer = new CookieContainer() }) { Timeout = TimeSpan.FromMinutes(3) };
+        private readonly HttpClient _http = new HttpClient(new HttpClientHandler { CookieContainer = new CookieContainer(), AllowAutoRedirect = false }) { Timeout = TimeSpan.FromSeconds(60) };
 
         public string Url { get; private set; }
         public string Html { get; private set; }
@@ -89,11 +89,29 @@ namespace LicenseActivation.Tests
 
         private string Send(HttpRequestMessage request)
         {
-            using (var response = _http.SendAsync(request).Result)
+            while (true)
             {
-                Url = response.RequestMessage.RequestUri.ToString();
-                Html = response.Content.ReadAsStringAsync().Result;
-                return Html;
+                HttpResponseMessage response;
+                try
+                {
+                    response = _http.SendAsync(request).Result;
+                }
+                catch (AggregateException) when (request.Method == HttpMethod.Get)
+                {
+                    // A request that meets the application restarting (after web.config changed) may get no answer: ask again.
+                    response = _http.SendAsync(new HttpRequestMessage(HttpMethod.Get, request.RequestUri)).Result;
+                }
+                using (response)
+                {
+                    Url = request.RequestUri.ToString();
+                    if ((int)response.StatusCode >= 300 && (int)response.StatusCode < 400 && response.Headers.Location != null)
+                    {
+                        request = new HttpRequestMessage(HttpMethod.Get, new Uri(request.RequestUri, response.Headers.Location));
+                        continue;
+                    }
+                    Html = response.Content.ReadAsStringAsync().Result;
+                    return Html;
+                }
             }
         }
 

@@ -65,6 +65,19 @@ namespace Commerce.Tests
         }
 
         [Fact]
+        public void Account_LoggedInUserPostsAddressesAndMovesToPayment()
+        {
+            var member = Store.Open("user1", "user123!");
+            member.Page("action=additem&prodadd=BOOK1");
+            member.Page("apv=account");
+            var form = Registration("member" + Run, "unused@example.com");
+            member.Post(member.Url, form);
+            Assert.Contains("apv=payment_select", member.Url);
+            Assert.Contains("<street>member" + Run + " Ship Rd</street>", (string)Store.Scalar("SELECT ShippingAddress FROM Commerce_Cart WHERE BillingAddress LIKE @p0", "%<street>member" + Run + " Bill St</street>%"));
+            Assert.Equal(0L, Convert.ToInt64(Store.Scalar("SELECT COUNT(*) FROM Users WHERE Username = @p0", "member" + Run)));
+        }
+
+        [Fact]
         public void Account_TakenUserNameAndBadEmailAreRefused()
         {
             foreach (var attempt in new[] { new[] { "user1", "someone@example.com" }, new[] { "buyer2" + Run, "not-an-email" } })
@@ -120,6 +133,7 @@ namespace Commerce.Tests
                 Assert.Equal(usage + 1, Convert.ToInt64(Store.Scalar("SELECT TotalUsageCount FROM Commerce_Discounts WHERE DiscountCode = 'SAVE10'")));
                 var receipt = Mails("buyer4" + Run + "@example.com").Single(m => m.Contains("Your order " + invoice));
                 Assert.Contains("Field Guide", receipt);
+                Assert.Contains("at My Website", receipt);
                 Assert.Contains("Ada", receipt);
             }
             finally
@@ -171,6 +185,17 @@ namespace Commerce.Tests
                 { { "invoice", invoice }, { "custom", "1" }, { "mc_gross", "20.00" }, { "payment_status", "Completed" }, { "txn_id", "T1" } });
             Assert.Equal(0L, Convert.ToInt64(Store.Scalar("SELECT IsPaid FROM Commerce_Orders WHERE InvoiceNumber = @p0", invoice)));
             Assert.Contains("INVALID PAYPAL RESPONSE", File.ReadAllText(Path.Combine(Store.BuildFolder(), "site/DesktopModules/DrameTra/Commerce/exceptions.log")));
+            var verified = Path.Combine(Store.BuildFolder(), "site", "App_Data", "paypal.verified");
+            File.WriteAllText(verified, "verified");
+            try
+            {
+                shopper.Post(notify, new Dictionary<string, string> { { "invoice", invoice }, { "custom", "1" }, { "mc_gross", "20.00" }, { "payment_status", "Completed" }, { "txn_id", "T2" } });
+                Assert.Equal(1L, Convert.ToInt64(Store.Scalar("SELECT IsPaid FROM Commerce_Orders WHERE InvoiceNumber = @p0 AND PaymentRef = 'T2'", invoice)));
+            }
+            finally
+            {
+                File.Delete(verified);
+            }
         }
             [Fact]
         public void Downloads_PaidOrderLinksItsFilesAndOnlyTheBuyerGetsThem()

@@ -69,16 +69,17 @@ namespace Commerce.Tests
         public void Products_GroupsPropertiesAndLists()
         {
             Assert.Contains("Garden " + Run, Admin(71, "ProductGroupId", "-1", "GroupName", "Garden " + Run));
-            Admin(7, "PropertyName", "Colour" + Run, "Label", "Colour", "ObjectType", "0", "ObjectOwnerKey", "11111111-1111-1111-1111-111111111111", "DataType", "text", "IsRequired", "false", "IsEnabled", "true", "ValidationExpression", "", "DefaultValue", "red");
-            Admin(7, "PropertyName", "Size" + Run, "Label", "Size", "ObjectType", "0", "ObjectOwnerKey", "11111111-1111-1111-1111-111111111111", "DataType", "text", "IsRequired", "false", "IsEnabled", "true", "ValidationExpression", "", "DefaultValue", "");
-            var list = Admin(9, "ObjectType", "0", "ObjectOwnerKey", "11111111-1111-1111-1111-111111111111");
+            var owner = Guid.NewGuid().ToString();
+            Admin(7, "PropertyName", "Colour" + Run, "Label", "Colour", "ObjectType", "0", "ObjectOwnerKey", owner, "DataType", "text", "IsRequired", "false", "IsEnabled", "true", "ValidationExpression", "", "DefaultValue", "red");
+            Admin(7, "PropertyName", "Size" + Run, "Label", "Size", "ObjectType", "0", "ObjectOwnerKey", owner, "DataType", "text", "IsRequired", "false", "IsEnabled", "true", "ValidationExpression", "", "DefaultValue", "");
+            var list = Admin(9, "ObjectType", "0", "ObjectOwnerKey", owner);
             var colour = Regex.Match(list, "\"PropertyDefId\":(\\d+),\"PortalId\":0,\"ObjectType\":0,\"ObjectOwnerKey\":\"[^\"]*\",\"PropertyName\":\"Colour" + Run).Groups[1].Value;
             var size = Regex.Match(list, "\"PropertyDefId\":(\\d+),\"PortalId\":0,\"ObjectType\":0,\"ObjectOwnerKey\":\"[^\"]*\",\"PropertyName\":\"Size" + Run).Groups[1].Value;
             Admin(10, "props", size + "|1^" + colour + "|2^");
             Assert.True(Convert.ToInt32(Store.Scalar("SELECT SortPriority FROM Commerce_Properties WHERE PropertyDefId = @p0", size)) < Convert.ToInt32(Store.Scalar("SELECT SortPriority FROM Commerce_Properties WHERE PropertyDefId = @p0", colour)));
             Admin(8, "PropertyDefId", colour);
             Admin(8, "PropertyDefId", size);
-            Assert.DoesNotContain("Colour" + Run, Admin(9, "ObjectType", "0", "ObjectOwnerKey", "11111111-1111-1111-1111-111111111111"));
+            Assert.DoesNotContain("Colour" + Run, Admin(9, "ObjectType", "0", "ObjectOwnerKey", owner));
             Assert.StartsWith("[", Admin(11));
         }
 
@@ -168,7 +169,7 @@ namespace Commerce.Tests
             var list = Admin(60);
             var id = Regex.Match(list, "\"TaxItemId\":(\\d+),\"TaxIdentifier\":1,\"TaxIdentifierName\":\"State\",\"TaxQualifier\":\"OR\"").Groups[1].Value;
             Assert.DoesNotContain("\"TaxQualifier\":\"OR\"", Admin(62, "TaxItemId", id));
-            Admin(51, "CollectTax", "True");
+            Admin(51, "CollectTax", "True", "CollectShipping", "True");
             try
             {
                 var shopper = Store.Open();
@@ -177,11 +178,14 @@ namespace Commerce.Tests
                 shopper.Post(shopper.Url, new Dictionary<string, string> { { "apreg", "Continue" }, { "apreg_Username", "taxed" + Run }, { "apreg_Password", "shop123!" },
                     { "apreg_Email", "taxed" + Run + "@example.com" }, { "apreg_FirstName", "Tax" }, { "apreg_LastName", "Payer" }, { "apreg_Name", "Tax Payer" },
                     { "apreg_Street", "1 Main" }, { "apreg_City", "Seattle" }, { "apreg_Region", "WA" }, { "apreg_PostalCode", "98101" }, { "apreg_Country", "US" } });
-                Assert.Contains("\"Tax\":\"$1.60\"", shopper.Service("action", "cart"));
+                var cart = shopper.Service("action", "cart");
+                Assert.Contains("\"Tax\":\"$1.60\"", cart);
+                Assert.Contains("\"Shipping\":\"$2.50\"", cart);
+                Assert.Contains("\"GrandTotal\":\"$24.10\"", cart);
             }
             finally
             {
-                Admin(51, "CollectTax", "False");
+                Admin(51, "CollectTax", "False", "CollectShipping", "False");
             }
         }
 
@@ -193,7 +197,10 @@ namespace Commerce.Tests
             Assert.Contains(">Receipt</option>", settings);
             Assert.Contains("Unsupported Currency", Admin(51, "Currency", "JPY", "PaymentOptions", "Visa;BANK TRANSFER;"));
             Assert.Equal("BANK TRANSFER;", Store.Scalar("SELECT SettingValue FROM Commerce_Settings WHERE SettingName = 'PaymentOptions'"));
-            Assert.Contains("success", Admin(51, "Currency", "USD", "PaymentOptions", "Visa;BANK TRANSFER;OTHER;PO;PayPal;"));
+            var checkout = Store.Scalar("SELECT SettingValue FROM Commerce_Settings WHERE SettingName = 'CheckoutTabId'").ToString();
+            Assert.Contains("success", Admin(51, "Currency", "USD", "PaymentOptions", "Visa;BANK TRANSFER;OTHER;PO;PayPal;", "CheckoutTabId", "999"));
+            Assert.Equal("999", Store.Scalar("SELECT SettingValue FROM Commerce_Settings WHERE SettingName = 'CheckoutTabId'"));
+            Admin(51, "CheckoutTabId", checkout);
             Assert.Contains("\"ProductSKU\"", Admin(38, "source", "Commerce_Products"));
             Assert.Contains("Invalid Source Name", Admin(38, "source", "Commerce_Products; DROP TABLE x"));
             Admin(39, "source", "Commerce_Products", "pid", "ProductSKU", "pn", "ProductName", "pp", "Price");

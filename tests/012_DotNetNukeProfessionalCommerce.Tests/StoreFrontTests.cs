@@ -40,6 +40,7 @@ namespace Commerce.Tests
         {
             Assert.Contains("The store is not set up yet", _store.BeforeFirstRun);
             Assert.DoesNotContain("The store is not set up yet", _store.AfterFirstRun);
+            Assert.Contains("Welcome to your new store: check its settings.", _store.ControlPanel);
             Assert.Equal("True", Store.Scalar("SELECT SettingValue FROM Commerce_Settings WHERE PortalId = 0 AND SettingName = 'IsInstalled'"));
         }
 
@@ -144,6 +145,26 @@ namespace Commerce.Tests
             var html = visitor.Page("apv=mini_cart");
             Assert.Contains("<span class=\"apMiniCount\">2</span>", html);
             Assert.Contains("<span class=\"apMiniTotal\">$55.00</span>", html);
+        }
+            [Fact]
+        public void AutomaticDiscount_AppliesOnlyWhereItsRoleRuleHolds()
+        {
+            Store.Execute("INSERT INTO Commerce_Discounts (PortalId, ModuleId, Description, DiscountAmount, UserMaxUsage, TotalMaxUsage, Active, DiscountCode, DiscountCodeRequired) VALUES (0, -1, 'Members save', 3, 100, 1000, 1, 'MEMBERS', 0)");
+            Store.Execute("INSERT INTO Commerce_DiscountProducts (DiscountId, ProductId) SELECT DiscountId, '22222222-2222-2222-2222-222222222222' FROM Commerce_Discounts WHERE DiscountCode = 'MEMBERS'");
+            Store.Execute("INSERT INTO Commerce_DiscountReqRoles (DiscountId, RoleId) SELECT DiscountId, 1 FROM Commerce_Discounts WHERE DiscountCode = 'MEMBERS'");
+            try
+            {
+                var visitor = Store.Open();
+                visitor.Service("action", "add", "sku", "SOFT1");
+                Assert.Contains("\"SubTotal\":\"$15.00\"", visitor.Service("action", "cart"));
+                var member = Store.Open("user1", "user123!");
+                member.Service("action", "add", "sku", "SOFT1");
+                Assert.Contains("\"SubTotal\":\"$12.00\"", member.Service("action", "cart"));
+            }
+            finally
+            {
+                Store.Execute("UPDATE Commerce_Discounts SET Active = 0 WHERE DiscountCode = 'MEMBERS'");
+            }
         }
     }
 }

@@ -70,6 +70,7 @@ Public Class HealthMonitorTests
         Dim link = WebUtility.HtmlDecode(Regex.Match(home, "<a[^>]*href=""([^""]*)""[^>]*>\s*Health Monitor\s*</a>").Groups(1).Value)
         Dim page = client.GetStringAsync(New Uri(New Uri(SiteUrl), link)).Result
         Assert.Contains("This module needs a valid licence or trial.", page)
+        Assert.DoesNotContain("An error has occurred", page)
         Assert.DoesNotContain("healthCheckNow", page)
     End Sub
 

@@ -12,10 +12,11 @@ namespace SearchCrawler.Tests
 {
     /// <summary>
     /// The site after the host has set the crawler up on its settings page (this site's URL, a portal
-    /// directory with a text, an HTML and a PDF file, the Document Library with two documents) and run it
-    /// from the scheduler: once crawling anonymously, once as the role Administrators.
+    /// directory with text, HTML, PDF, Word 2007 and Word 97 files, the Document Library with two documents) and run it
+    /// from the scheduler: once crawling anonymously, once as the role Subscribers (user1), the only role
+    /// that may see the page "Members Lounge".
     /// </summary>
-    public class CrawledSite
+    public class CrawledSite : IDisposable
     {
         public const string Directory = "SearchCrawlerTest";
 
@@ -32,12 +33,23 @@ namespace SearchCrawler.Tests
             Host.PostBack("cmdUpdate", new Dictionary<string, string> { { "ddlDirectoryRootUrl", new Uri(Site).Authority } });
             SettingsSaved = Host.Html;
             AnonymousCrawl = Crawl();
-            AdminPageWithoutRole = Search(Host, "title:Admin");
+            LoungeWithoutRole = Search(Host, "title:Lounge");
 
             Settings();
-            Host.PostBack(null, new Dictionary<string, string> { { "cmdEdit.x", "1" }, { "cmdEdit.y", "1" } });
-            Host.PostBack("cmdUpdateUrlConfig", new Dictionary<string, string> { { "rblDORVATORRoles", "Administrators" } });
+            string edit = Host.Name("cmdEdit");
+            Host.PostBack(null, new Dictionary<string, string> { { edit + ".x", "1" }, { edit + ".y", "1" } });
+            Host.PostBack("cmdUpdateUrlConfig", new Dictionary<string, string> { { "rblDORVATORRoles", "Subscribers" } });
             RoleCrawl = Crawl();
+        }
+
+        /// <summary>Takes the page, the role membership and the library documents out again for the tests that follow.</summary>
+        public void Dispose()
+        {
+            SiteDatabase.Execute("DELETE FROM TabPermission WHERE TabID IN (SELECT TabID FROM Tabs WHERE TabName = 'Members Lounge')");
+            SiteDatabase.Execute("DELETE FROM Tabs WHERE TabName = 'Members Lounge'");
+            SiteDatabase.Execute("DELETE FROM UserRoles WHERE UserID = 3 AND RoleID = 2");
+            SiteDatabase.Execute("DELETE FROM dl_Document WHERE FolderId IN (SELECT FolderId FROM dl_Folder WHERE FolderName = 'Crawled')");
+            SiteDatabase.Execute("DELETE FROM dl_Folder WHERE FolderName = 'Crawled'");
         }
 
         public string Site { get; private set; }
@@ -45,7 +57,7 @@ namespace SearchCrawler.Tests
         public string SettingsSaved { get; private set; }
         public Dictionary<string, object> AnonymousCrawl { get; private set; }
         public Dictionary<string, object> RoleCrawl { get; private set; }
-        public string AdminPageWithoutRole { get; private set; }
+        public string LoungeWithoutRole { get; private set; }
 
         public static string SiteFolder
         {
@@ -80,10 +92,21 @@ namespace SearchCrawler.Tests
         private static void WriteFiles()
         {
             string docs = Path.Combine(SiteFolder, "Portals", "0", Directory);
+            if (System.IO.Directory.Exists(docs)) System.IO.Directory.Delete(docs, true);
             System.IO.Directory.CreateDirectory(docs);
             File.WriteAllText(Path.Combine(docs, "notes.txt"), "Field notes about the quokkaplain animal.");
             File.WriteAllText(Path.Combine(docs, "page.html"), "<html><head><title>Wombat page</title></head><body><script>var hidden='scriptword';</script><p>wombathtml burrows</p></body></html>");
             File.WriteAllBytes(Path.Combine(docs, "report.pdf"), Pdf("Numbat report", "numbatpdf termites"));
+            File.WriteAllBytes(Path.Combine(docs, "memo.doc"), new byte[] { 0xD0, 0xCF, 0x11, 0xE0, 0xA1, 0xB1, 0x1A, 0xE1 });
+            using (var zip = System.IO.Compression.ZipFile.Open(Path.Combine(docs, "letter.docx"), System.IO.Compression.ZipArchiveMode.Create))
+            using (var writer = new StreamWriter(zip.CreateEntry("word/document.xml").Open()))
+            {
+                writer.Write("<w:document xmlns:w=\"http://schemas.openxmlformats.org/wordprocessingml/2006/main\"><w:body><w:p><w:r><w:t>Dear bilbydocx reader</w:t></w:r></w:p></w:body></w:document>");
+            }
+
+            SiteDatabase.Execute("INSERT IGNORE INTO UserRoles (UserID, RoleID) VALUES (3, 2)");
+            SiteDatabase.Execute("INSERT INTO Tabs (PortalID, TabOrder, TabName, Title, TabPath, IsVisible, Level, UniqueId) VALUES (0, 9000, 'Members Lounge', 'Members Lounge', '//MembersLounge', 1, 0, UUID())");
+            SiteDatabase.Execute("INSERT INTO TabPermission (TabID, PermissionKey, RoleID) SELECT TabID, 'VIEW', 2 FROM Tabs WHERE TabName = 'Members Lounge'");
 
             string library = Path.Combine(SiteFolder, "Portals", "0", "SearchCrawlerLibrary");
             System.IO.Directory.CreateDirectory(library);

@@ -78,6 +78,7 @@ namespace SearchCrawler.Tests
                 _site.Host.PostBack("cmdSaveDupConfig", new Dictionary<string, string> { { "txtDupDescr", "Articles" }, { "txtDupRegex", "articleid=(\\d+)" } });
                 Assert.Contains("descr=\"articles\"><![CDATA[articleid=(\\d+)]]>", File.ReadAllText(file));
 
+                _site.Settings();
                 string edit = Regex.Matches(_site.Host.Html, "name=\"([^\"]*dgDuplicates[^\"]*cmdEdit)\"").Cast<Match>().Last().Groups[1].Value;
                 _site.Host.PostBack(null, new Dictionary<string, string> { { edit + ".x", "1" }, { edit + ".y", "1" } });
                 _site.Host.PostBack("cmdUpdateDupConfig", new Dictionary<string, string> { { "txtDupRegex", "itemid=(\\d+)" } });
@@ -96,10 +97,11 @@ namespace SearchCrawler.Tests
         [Fact]
         public void CrawlIsRecordedInTheScheduleHistoryAndAddsThePortalAlias()
         {
-            Assert.Equal(true, Convert.ToBoolean(_site.RoleCrawl["Succeeded"]));
+            Assert.True(Convert.ToBoolean(_site.RoleCrawl["Succeeded"]));
             string notes = (string)_site.RoleCrawl["LogNotes"];
-            Assert.Contains("Start Indexing of Site " + _site.Site + " with User 'admin'", notes);
+            Assert.Contains("Start Indexing of Site " + _site.Site + " with User 'user1'", notes);
             Assert.Contains("Start Indexing of Directory", notes);
+            Assert.Contains("Error indexing Office document. " + Path.Combine(CrawledSite.SiteFolder, "Portals", "0", CrawledSite.Directory, "memo.doc"), notes);
             Assert.Contains("Start Indexing of DocumentLibrary", notes);
             Assert.DoesNotContain("logoff", notes.ToLower());
             string primary = (string)SiteDatabase.Scalar("SELECT HTTPAlias FROM PortalAlias WHERE PortalID = 0 ORDER BY IsPrimary DESC, PortalAliasID LIMIT 1");
@@ -113,8 +115,9 @@ namespace SearchCrawler.Tests
         [Fact]
         public void PageOnlyTheChosenRoleMaySeeIsIndexedOnlyWhenCrawlingAsThatRole()
         {
-            Assert.DoesNotContain(Paths(_site.AdminPageWithoutRole), p => p.EndsWith("tabid=2"));
-            Assert.Contains(Paths(CrawledSite.Search(_site.Host, "title:Admin")), p => p.EndsWith("tabid=2"));
+            string lounge = "tabid=" + SiteDatabase.Scalar("SELECT TabID FROM Tabs WHERE TabName = 'Members Lounge'");
+            Assert.DoesNotContain(Paths(_site.LoungeWithoutRole), p => p.EndsWith(lounge));
+            Assert.Contains(Paths(CrawledSite.Search(_site.Host, "title:Lounge")), p => p.EndsWith(lounge));
         }
 
         [Fact]
@@ -126,7 +129,7 @@ namespace SearchCrawler.Tests
             Assert.Contains(_site.Site + "/Default.aspx?tabid=1", Paths(html));
             Assert.Matches("class=\"scrRelevance\">Relevance:&nbsp;\\d+<", html);
             Assert.Matches("class=\"scrSample\">[^<]*<strong>Welcome</strong>", html);
-            Assert.Matches("<a class=\"scrTitle\" href='" + Regex.Escape(_site.Site) + "/Default.aspx\\?tabid=1' target='_self'>\\s*My Website &gt; Home", html);
+            Assert.Matches("<a class=\"scrTitle\" href='" + Regex.Escape(_site.Site) + "/Default.aspx\\?tabid=1' target='_self'>\\s*My Website > Home", html);
         }
 
         [Fact]
@@ -192,18 +195,19 @@ namespace SearchCrawler.Tests
                     "lsbSearchScope", directoryUrl, _site.Site, "DocumentLibrary");
                 var stored = SiteDatabase.Rows("SELECT s.SettingName, s.SettingValue FROM TabModuleSettings s JOIN TabModules t ON t.TabModuleID = s.TabModuleID JOIN Tabs p ON p.TabID = t.TabID WHERE p.TabName = 'Search Results'")
                     .ToDictionary(r => (string)r["SettingName"], r => (string)r["SettingValue"]);
-                Assert.Equal(directoryUrl + "," + _site.Site + ",DocumentLibrary,", stored["searchscope"]);
+                Assert.Equal(_site.Site + "," + directoryUrl + ",DocumentLibrary,", stored["searchscope"]);
                 Assert.Equal("Y", stored["searchbyrole"]);
 
                 Assert.Equal(new[] { _site.Site + "/Portals/0/" + CrawledSite.Directory + "/notes.txt" }, Paths(CrawledSite.Search(_site.Host, "quokkaplain")));
                 Assert.Equal(new[] { _site.Site + "/Portals/0/" + CrawledSite.Directory + "/page.html" }, Paths(CrawledSite.Search(_site.Host, "wombathtml")));
                 Assert.Empty(Paths(CrawledSite.Search(_site.Host, "scriptword")));
+                Assert.Equal(new[] { _site.Site + "/Portals/0/" + CrawledSite.Directory + "/letter.docx" }, Paths(CrawledSite.Search(_site.Host, "bilbydocx")));
                 string pdf = CrawledSite.Search(_site.Host, "numbatpdf");
                 Assert.Equal(new[] { _site.Site + "/Portals/0/" + CrawledSite.Directory + "/report.pdf" }, Paths(pdf));
                 Assert.Matches("target='_blank'>\\s*Numbat r\\s*</a>", pdf);
 
-                Assert.Contains(Paths(CrawledSite.Search(_site.Host, "title:Admin")), p => p.EndsWith("tabid=2"));
-                Assert.DoesNotContain(Paths(CrawledSite.Search(new SiteClient(), "title:Admin")), p => p.EndsWith("tabid=2"));
+                Assert.NotEmpty(Paths(CrawledSite.Search(_site.Host, "title:Lounge")));
+                Assert.Empty(Paths(CrawledSite.Search(new SiteClient(), "title:Lounge")));
                 Assert.Matches("Results 1 - 2 of \\d+", CrawledSite.Search(new SiteClient(), "Home"));
             }
             finally

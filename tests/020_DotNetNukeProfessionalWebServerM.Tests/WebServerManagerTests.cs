@@ -11,6 +11,7 @@ namespace LicenseActivation.Tests
             var host = SiteClient.SignedIn("host", "host123!");
             host.Get(host.PageUrl("Web Server Manager"));
             Assert.Contains("This module needs a valid licence or trial.", host.Html);
+            Assert.DoesNotContain("An error has occurred", host.Html);
             Assert.DoesNotContain("lstServers", host.Html);
             Assert.DoesNotContain("cmdExpire", host.Html);
         }

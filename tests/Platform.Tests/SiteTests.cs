@@ -27,6 +27,19 @@ namespace Platform.Tests
             Assert.Contains("Host", host);
         }
 
+        [Fact]
+        public void AdminPage_AnonymousIsSentToLoginAndUsersAreRefused()
+        {
+            var url = SiteClient.SignedIn("admin", "admin123!").PageUrl("Admin");
+            var visitor = new SiteClient();
+            visitor.Get(url);
+            Assert.Contains("ctl=Login", visitor.Url);
+            var user = SiteClient.SignedIn("user1", "user123!");
+            user.Get(url);
+            Assert.Equal(System.Net.HttpStatusCode.Forbidden, user.StatusCode);
+            Assert.Contains("Access Denied", user.Html);
+        }
+
         [Theory]
         [InlineData("admin", "admin123!", "Administrator Account")]
         [InlineData("host", "host123!", "SuperUser Account")]

@@ -88,7 +88,7 @@ namespace TestSupport
                 var isBox = m.Value.Contains("type=\"checkbox\"") || m.Value.Contains("type=\"radio\"");
                 if ((!isBox || m.Value.Contains("checked=\"checked\"")) && Attribute(m.Value, "name") != null)
                 {
-                    form[Attribute(m.Value, "name")] = WebUtility.HtmlDecode(Attribute(m.Value, "value") ?? "on");
+                    form[Attribute(m.Value, "name")] = WebUtility.HtmlDecode(Attribute(m.Value, "value") ?? (isBox ? "on" : ""));
                 }
             }
             foreach (Match m in Regex.Matches(Html, "<textarea[^>]*name=\"([^\"]+)\"[^>]*>(.*?)</textarea>", RegexOptions.Singleline))

@@ -84,9 +84,9 @@ namespace DotNetNuke.Professional.PortalGroups.Presenters
 				}
 
 				// The redirect reads portalGroup.PortalGroupId even when the group was null and
-				// nothing was added; the throw and the redirect's abort both end in the catch
-				// below.
-				Response.Redirect(string.Format(View.Model.EditPortalGroupUrlFormatString, portalGroup.PortalGroupId), true);
+				// nothing was added; the throw ends in the catch below. The request goes on, so that
+				// the view can raise this event for the next portal.
+				Response.Redirect(string.Format(View.Model.EditPortalGroupUrlFormatString, portalGroup.PortalGroupId), false);
 			}
 			catch (Exception exc)
 			{
@@ -199,7 +199,7 @@ namespace DotNetNuke.Professional.PortalGroups.Presenters
 					_portalGroupController.RemovePortalFromGroup(portal, portalGroup, e.CopyUsers, UserRemovedFromPortal);
 				}
 
-				Response.Redirect(string.Format(View.Model.EditPortalGroupUrlFormatString, portalGroup.PortalGroupId), true);
+				Response.Redirect(string.Format(View.Model.EditPortalGroupUrlFormatString, portalGroup.PortalGroupId), false);
 			}
 			catch (Exception exc)
 			{

@@ -43,11 +43,10 @@ namespace DotNetNuke.Professional.Entities.Modules
                     msg = "This module needs a valid licence or trial. A host user can add one on the Licence Activation page.";
                 }
                 Skin.AddModuleMessage(this, msg, ModuleMessage.ModuleMessageType.RedError);
-                // Without its controls, the module renders nothing and no postback reaches its handlers.
-                Controls.Clear();
             }
         }
 
+        /// <summary>Renders nothing while unlicensed; so the page's event validation lets no postback reach the module's controls.</summary>
         protected override void Render(HtmlTextWriter writer)
         {
             if (IsLicensed)

@@ -1,14 +1,11 @@
 <%@ Control Language="C#" AutoEventWireup="true" Inherits="DotNetNuke.Professional.DocumentLibrary.FileUploader" %>
 <%@ Register TagPrefix="dnn" Namespace="DotNetNuke.UI.WebControls" Assembly="DotNetNuke" %>
 <%@ Register TagPrefix="nu" Namespace="DotNetNuke.Professional.Brettle.Web.NeatUpload" Assembly="DotNetNuke.Professional.Brettle.Web.NeatUpload" %>
-<table id="tbFileUpload" class="dlUpload">
-  <tr><td class="SubHead"><asp:Label ID="DocumentFile" runat="server" /><br /><asp:Label ID="DocumentFileHelp" runat="server" CssClass="Help" /></td>
-      <td><input type="file" id="fileUpload" runat="server" /><nu:InputFile ID="bigFileUpload" runat="server" /></td></tr>
-  <tr><td class="SubHead"><asp:Label ID="DocumentUnzip" runat="server" /><br /><asp:Label ID="DocumentUnzipHelp" runat="server" CssClass="Help" /></td>
-      <td><asp:CheckBox ID="chxDocumentUnzip" runat="server" /></td></tr>
-  <tr><td class="SubHead"><asp:Label ID="DocumentOverwrite" runat="server" /><br /><asp:Label ID="DocumentOverwriteHelp" runat="server" CssClass="Help" /></td>
-      <td><asp:CheckBox ID="chxDocumentOverwrite" runat="server" /></td></tr>
-  <tr id="progressBarItem" runat="server"><td class="SubHead"><asp:Label ID="UploadProgress" runat="server" /><br /><asp:Label ID="UploadProgressHelp" runat="server" CssClass="Help" /></td>
-      <td><nu:ProgressBar ID="progressBarId" runat="server" /></td></tr>
-  <tr><td colspan="2"><dnn:CommandButton ID="cmdUpload" runat="server" /> <dnn:CommandButton ID="cmdCancel" runat="server" /></td></tr>
-</table>
+<div id="tbFileUpload" class="dlUpload">
+  <div class="dlRow"><asp:Label ID="DocumentFile" runat="server" CssClass="SubHead" /> <asp:Label ID="DocumentFileHelp" runat="server" CssClass="Help" />
+    <input type="file" id="fileUpload" runat="server" /><nu:InputFile ID="bigFileUpload" runat="server" /></div>
+  <div class="dlRow"><asp:Label ID="DocumentUnzip" runat="server" CssClass="SubHead" /> <asp:Label ID="DocumentUnzipHelp" runat="server" CssClass="Help" /> <asp:CheckBox ID="chxDocumentUnzip" runat="server" /></div>
+  <div class="dlRow"><asp:Label ID="DocumentOverwrite" runat="server" CssClass="SubHead" /> <asp:Label ID="DocumentOverwriteHelp" runat="server" CssClass="Help" /> <asp:CheckBox ID="chxDocumentOverwrite" runat="server" /></div>
+  <div id="progressBarItem" runat="server" class="dlRow"><asp:Label ID="UploadProgress" runat="server" CssClass="SubHead" /> <asp:Label ID="UploadProgressHelp" runat="server" CssClass="Help" /> <nu:ProgressBar ID="progressBarId" runat="server" /></div>
+  <div class="dlRow"><dnn:CommandButton ID="cmdUpload" runat="server" /> <dnn:CommandButton ID="cmdCancel" runat="server" /></div>
+</div>

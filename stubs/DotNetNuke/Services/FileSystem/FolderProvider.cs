@@ -3,7 +3,6 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
-using System.Web.Compilation;
 using DotNetNuke.Framework.Providers;
 
 namespace DotNetNuke.Services.FileSystem
@@ -17,7 +16,7 @@ namespace DotNetNuke.Services.FileSystem
             {
                 throw new InvalidOperationException("No folder provider is configured under the name " + friendlyName + ".");
             }
-            return (FolderProvider) Activator.CreateInstance(BuildManager.GetType(provider.Type, true, true));
+            return (FolderProvider) Activator.CreateInstance(Type.GetType(provider.Type, true, true));
         }
 
         public abstract void AddFile(IFolderInfo folder, string fileName, Stream content);

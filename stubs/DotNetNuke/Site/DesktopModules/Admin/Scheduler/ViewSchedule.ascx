@@ -1,4 +1,5 @@
 <%@ Control Language="C#" AutoEventWireup="false" Inherits="DotNetNuke.Modules.Admin.Scheduler.ViewSchedule" %>
+<%-- Stand-in for the platform's scheduler page (host only): schedule items, their last runs, "Run Now". --%>
 <asp:Label ID="lblMessage" runat="server" CssClass="scheduleMessage" />
 <asp:Repeater ID="rptSchedule" runat="server">
     <ItemTemplate>

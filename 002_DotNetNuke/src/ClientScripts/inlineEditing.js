@@ -1,0 +1,1 @@
+// Placeholder of the inline editing script: advancedmode.js posts the edited block.

@@ -1,0 +1,1 @@
+// Placeholder of the rich text editor: the host has no inline rich text editor.

@@ -1,0 +1,1 @@
+// Placeholder of the platform's shared script dorvator.jquery.extensions.js: the pages that register it run without it.

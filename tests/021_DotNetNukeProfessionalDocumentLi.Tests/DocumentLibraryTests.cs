@@ -1,0 +1,265 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Net;
+using System.Net.Http;
+using System.Text.RegularExpressions;
+using TestSupport;
+using Xunit;
+
+namespace DotNetNuke.Professional.DocumentLibrary.Tests
+{
+    /// <summary>Folders on disk that the library takes in from the portal's home folder on its next visit.</summary>
+    public class LibraryFolders
+    {
+        public static readonly string Home = Path.Combine(SiteClient.BuildFolder(), "site", "Portals", "0");
+
+        public LibraryFolders()
+        {
+            if (Directory.Exists(Path.Combine(Home, "T021"))) Directory.Delete(Path.Combine(Home, "T021"), true);
+            Directory.CreateDirectory(Path.Combine(Home, "T021", "T021Browse"));
+            Directory.CreateDirectory(Path.Combine(Home, "T021", "T021Empty", "T021Inner"));
+            Directory.CreateDirectory(Path.Combine(Home, "T021", "T021Queue"));
+            File.WriteAllText(Path.Combine(Home, "T021", "T021Browse", "alpha.txt"), "alpha content");
+            File.WriteAllText(Path.Combine(Home, "T021", "T021Browse", "beta.txt"), "beta");
+            // The library syncs the disk in when it finds no root folder of the portal.
+            SiteDatabase.Execute("CALL dl_DeleteFolderAll(0)");
+            var admin = new SiteClient().AsBrowser();
+            admin.Login("admin", "admin123!");
+            admin.Get("Default.aspx?tabid=" + TabId);
+        }
+
+        public static int TabId
+        {
+            get { return Convert.ToInt32(SiteDatabase.Scalar("SELECT TabID FROM Tabs WHERE TabName = 'DocumentLibrary'")); }
+        }
+
+        public static int FolderId(string name)
+        {
+            return Convert.ToInt32(SiteDatabase.Scalar("SELECT FolderId FROM dl_Folder WHERE FolderName = @p0", name));
+        }
+
+        public static int DocumentId(string name)
+        {
+            return Convert.ToInt32(SiteDatabase.Scalar("SELECT DocumentId FROM dl_Document WHERE DocumentName = @p0 ORDER BY DocumentId DESC LIMIT 1", name));
+        }
+    }
+
+    public class DocumentLibraryTests : IClassFixture<LibraryFolders>
+    {
+        private static SiteClient Open(string user, string password)
+        {
+            var client = new SiteClient().AsBrowser();
+            if (user != null) client.Login(user, password);
+            client.Get("Default.aspx?tabid=" + LibraryFolders.TabId);
+            return client;
+        }
+
+        private static string ClientId(SiteClient client, string variable)
+        {
+            return Regex.Match(client.Html, "var " + variable + " = '([^']*)'").Groups[1].Value;
+        }
+
+        // The download link of a document as the grid shows it to the administrator.
+        private static string DownloadUrl(string documentName)
+        {
+            var admin = Open("admin", "admin123!");
+            admin.Callback(ClientId(admin, "g_sGridDocumentClientId"), "BindData", LibraryFolders.FolderId("T021Browse"), true);
+            var link = Regex.Match(admin.CallbackHtml, "<a[^>]*href=\"([^\"]*FileDownloaderPage.aspx[^\"]*)\"[^>]*>" + Regex.Escape(documentName));
+            return WebUtility.HtmlDecode(link.Groups[1].Value).Replace("//DesktopModules", "/DesktopModules");
+        }
+
+        [Fact]
+        public void Browse_FolderTreeAndGrid_ListDocumentsOrSubfolders()
+        {
+            var admin = Open("admin", "admin123!");
+            Assert.Contains(">T021Browse</a>", admin.Html);
+            var grid = ClientId(admin, "g_sGridDocumentClientId");
+            var views = Convert.ToInt32(SiteDatabase.Scalar("SELECT COUNT(*) FROM dl_FolderStats WHERE FolderId = @p0", LibraryFolders.FolderId("T021Browse")));
+
+            admin.Callback(grid, "BindData", LibraryFolders.FolderId("T021Browse"), true);
+            Assert.Contains("alpha.txt", admin.CallbackHtml);
+            Assert.Contains("beta.txt", admin.CallbackHtml);
+            Assert.Contains("FileDownloaderPage.aspx", admin.CallbackHtml);
+            Assert.Equal(views + 1, Convert.ToInt32(SiteDatabase.Scalar("SELECT COUNT(*) FROM dl_FolderStats WHERE FolderId = @p0", LibraryFolders.FolderId("T021Browse"))));
+
+            admin.Callback(grid, "BindData", LibraryFolders.FolderId("T021Empty"), true);
+            Assert.Contains(">T021Inner</a>", admin.CallbackHtml);
+        }
+
+        [Fact]
+        public void Visitor_WithoutViewRight_SeesNoFolderAndCannotDownload()
+        {
+            var visitor = Open(null, null);
+            Assert.DoesNotContain(">T021Browse</a>", visitor.Html);
+            visitor.Get(DownloadUrl("alpha.txt"));
+            Assert.DoesNotContain("alpha content", visitor.Html);
+            Assert.Contains("Access Denied", visitor.Html);
+
+            // The folder gets rights of its own: view for all users.
+            SiteDatabase.Execute("UPDATE dl_Folder SET FolderInheritSecurity = 0 WHERE FolderId = @p0", LibraryFolders.FolderId("T021Browse"));
+            SiteDatabase.Execute("CALL dl_UpdateFolderDORVATORRoleAssoc(@p0, @p1)", LibraryFolders.FolderId("T021Browse"), "'All Users',1,0,0,0,0,0,0,0,0,0");
+            try
+            {
+                visitor = Open(null, null);
+                Assert.Contains(">T021Browse</a>", visitor.Html);
+                Assert.DoesNotContain(">T021Empty</a>", visitor.Html);
+                visitor.Get(DownloadUrl("alpha.txt"));
+                Assert.Equal("alpha content", visitor.Html);
+            }
+            finally
+            {
+                SiteDatabase.Execute("CALL dl_UpdateFolderDORVATORRoleAssoc(@p0, '')", LibraryFolders.FolderId("T021Browse"));
+                SiteDatabase.Execute("UPDATE dl_Folder SET FolderInheritSecurity = 1 WHERE FolderId = @p0", LibraryFolders.FolderId("T021Browse"));
+            }
+        }
+
+        [Fact]
+        public void Track_FolderAndDocument_StoredAndUndone()
+        {
+            var admin = Open("admin", "admin123!");
+            var folder = LibraryFolders.FolderId("T021Browse");
+            admin.Callback(ClientId(admin, "g_sGridDocumentClientId"), "BindData", folder, true);
+            var userId = SiteDatabase.Scalar("SELECT UserID FROM Users WHERE Username = 'admin'");
+
+            admin.CallbackEvent("dgDocument$ctl01$cmdTrack");
+            Assert.Equal(1L, SiteDatabase.Scalar("SELECT COUNT(*) FROM dl_FolderTrack WHERE FolderId = @p0 AND DORVATORUserId = @p1", folder, userId));
+            admin.CallbackEvent("dgDocument$ctl02$cmdTrackDoc");
+            Assert.Equal(1L, SiteDatabase.Scalar("SELECT COUNT(*) FROM dl_DocumentTrack WHERE DORVATORUserId = @p0", userId));
+
+            admin.CallbackEvent("dgDocument$ctl01$cmdTrack");
+            admin.CallbackEvent("dgDocument$ctl02$cmdTrackDoc");
+            Assert.Equal(0L, SiteDatabase.Scalar("SELECT COUNT(*) FROM dl_FolderTrack WHERE FolderId = @p0", folder));
+            Assert.Equal(0L, SiteDatabase.Scalar("SELECT COUNT(*) FROM dl_DocumentTrack WHERE DORVATORUserId = @p0", userId));
+        }
+
+        [Fact]
+        public void Download_Document_ComesBackWithNameAndContent()
+        {
+            var admin = Open("admin", "admin123!");
+            admin.Get(DownloadUrl("alpha.txt"));
+            Assert.Equal("alpha content", admin.Html);
+            Assert.True(Convert.ToInt32(SiteDatabase.Scalar("SELECT COUNT(*) FROM dl_DocumentStats WHERE DocumentId = @p0", LibraryFolders.DocumentId("alpha.txt"))) > 0);
+        }
+
+        [Fact]
+        public void Upload_StoresAllowedFile_RefusesBlockedExtension()
+        {
+            var admin = Open("admin", "admin123!");
+            var src = UploaderUrl(admin);
+
+            Assert.Contains("fileUploaderExecuted(", Upload(admin, src, "gamma.txt", "gamma content"));
+            Assert.Equal("gamma content", File.ReadAllText(Path.Combine(LibraryFolders.Home, "T021", "T021Browse", "gamma.txt")));
+            Assert.Equal(1L, SiteDatabase.Scalar("SELECT COUNT(*) FROM dl_Document WHERE DocumentName = 'gamma.txt'"));
+
+            Upload(admin, src, "tool.exe", "MZ");
+            Assert.False(File.Exists(Path.Combine(LibraryFolders.Home, "T021", "T021Browse", "tool.exe")));
+            Assert.Equal(0L, SiteDatabase.Scalar("SELECT COUNT(*) FROM dl_Document WHERE DocumentName = 'tool.exe'"));
+        }
+
+        [Fact]
+        public void EditDocument_RenamesAndDescribes_ThenDeletes()
+        {
+            var admin = Open("admin", "admin123!");
+            var src = UploaderUrl(admin);
+            Upload(admin, src, "delta.txt", "delta");
+            admin = Open("admin", "admin123!");
+            var editor = ClientId(admin, "g_sEditDocumentClientId");
+            admin.Callback(editor, "BindData", LibraryFolders.DocumentId("delta.txt"), "E");
+            admin.CallbackEvent("ctlEditDocument$cmdUpdate", new Dictionary<string, string> { { "ctlEditDocument$txtDocumentName", "epsilon.txt" }, { "ctlEditDocument$txtDocumentDescription", "Renamed" } });
+            Assert.Equal("Renamed", SiteDatabase.Scalar("SELECT DocumentDescription FROM dl_Document WHERE DocumentName = 'epsilon.txt'"));
+            Assert.True(File.Exists(Path.Combine(LibraryFolders.Home, "T021", "T021Browse", "epsilon.txt")));
+
+            admin.Callback(editor, "BindData", LibraryFolders.DocumentId("epsilon.txt"), "E");
+            admin.CallbackEvent("ctlEditDocument$cmdDelete");
+            Assert.Equal(0L, SiteDatabase.Scalar("SELECT COUNT(*) FROM dl_Document WHERE DocumentName = 'epsilon.txt'"));
+            Assert.False(File.Exists(Path.Combine(LibraryFolders.Home, "T021", "T021Browse", "epsilon.txt")));
+        }
+
+        [Fact]
+        public void Versions_UploadOverKeepsOldOne_RestoreSwapsThem()
+        {
+            var moduleId = SiteDatabase.Scalar("SELECT ModuleID FROM TabModules WHERE TabID = @p0", LibraryFolders.TabId);
+            SiteDatabase.Execute("INSERT INTO ModuleSettings (ModuleID, SettingName, SettingValue) VALUES (@p0, 'dl_VersioningEnabled', 'true') ON DUPLICATE KEY UPDATE SettingValue = 'true'", moduleId);
+            var admin = Open("admin", "admin123!");
+            var src = UploaderUrl(admin);
+            Upload(admin, src, "zeta.txt", "zeta one");
+            Upload(admin, src, "zeta.txt", "zeta two", true);
+            var documentId = LibraryFolders.DocumentId("zeta.txt");
+            Assert.Equal(1L, SiteDatabase.Scalar("SELECT COUNT(*) FROM dl_Document WHERE DocumentName = 'zeta.txt'"));
+            Assert.Equal(1L, SiteDatabase.Scalar("SELECT COUNT(*) FROM dl_DocumentVersion WHERE DocumentId = @p0", documentId));
+            Assert.Equal("zeta two", File.ReadAllText(Path.Combine(LibraryFolders.Home, "T021", "T021Browse", "zeta.txt")));
+
+            admin = Open("admin", "admin123!");
+            admin.Callback(ClientId(admin, "g_sEditDocumentVersionClientId"), "BindData", documentId);
+            Assert.Contains("cmdRestore", admin.CallbackHtml);
+            admin.CallbackEvent("dgDocument$ctl02$cmdRestore");
+            Assert.Equal("zeta one", File.ReadAllText(Path.Combine(LibraryFolders.Home, "T021", "T021Browse", "zeta.txt")));
+            Assert.Equal(2L, SiteDatabase.Scalar("SELECT COUNT(*) FROM dl_DocumentVersion WHERE DocumentId = @p0", documentId));
+        }
+
+        [Fact]
+        public void Category_AddedOnce_DuplicateNameRefused()
+        {
+            var admin = Open("admin", "admin123!");
+            var editor = ClientId(admin, "g_sEditCategoryClientId");
+            admin.Callback(editor, "BindData", -1, -1, "A");
+            admin.CallbackEvent("ctlEditCategory$cmdUpdate", new Dictionary<string, string> { { "ctlEditCategory$txtCategoryName", "T021Reports" } });
+            Assert.Equal(1L, SiteDatabase.Scalar("SELECT COUNT(*) FROM dl_Category WHERE CategoryName = 'T021Reports'"));
+
+            admin = Open("admin", "admin123!");
+            admin.Callback(editor, "BindData", -1, -1, "A");
+            admin.CallbackEvent("ctlEditCategory$cmdUpdate", new Dictionary<string, string> { { "ctlEditCategory$txtCategoryName", "T021Reports" } });
+            Assert.Equal(1L, SiteDatabase.Scalar("SELECT COUNT(*) FROM dl_Category WHERE CategoryName = 'T021Reports'"));
+            Assert.Contains("showErrorStatus", string.Join(";", ((System.Collections.ArrayList)admin.CallbackResult["script"]).ToArray()));
+        }
+
+        [Fact]
+        public void Moderation_UploadGoesToQueue_AcceptMakesDocumentAndMailsAuthor()
+        {
+            var folder = LibraryFolders.FolderId("T021Queue");
+            SiteDatabase.Execute("UPDATE dl_Folder SET FolderInheritSecurity = 0 WHERE FolderId = @p0", folder);
+            SiteDatabase.Execute("CALL dl_UpdateFolderDORVATORRoleAssoc(@p0, @p1)", folder, "'Registered Users',1,0,0,0,0,0,0,1,0,0|'Administrators',1,1,1,1,1,1,1,1,1,1");
+            var user = Open("user1", "user123!");
+            var src = UploaderUrl(Open("admin", "admin123!"), folder).Replace("un=admin", "un=user1");
+            src = Regex.Replace(src, "uid=\\d+", "uid=" + SiteDatabase.Scalar("SELECT UserID FROM Users WHERE Username = 'user1'"));
+            var name = "report" + DateTime.Now.Ticks + ".txt";
+            Upload(user, src, name, "for review");
+            Assert.Equal(1L, SiteDatabase.Scalar("SELECT COUNT(*) FROM dl_DocumentModerate WHERE DocumentName = @p0 AND DocumentModerateStatus = 1", name));
+            Assert.Equal(0L, SiteDatabase.Scalar("SELECT COUNT(*) FROM dl_Document WHERE DocumentName = @p0", name));
+
+            var mails = Directory.Exists(Path.Combine(SiteClient.BuildFolder(), "mail")) ? Directory.GetFiles(Path.Combine(SiteClient.BuildFolder(), "mail")).Length : 0;
+            var admin = Open("admin", "admin123!");
+            admin.Get("Default.aspx?tabid=" + LibraryFolders.TabId + "&ctl=moderate&mid=" + SiteDatabase.Scalar("SELECT ModuleID FROM TabModules WHERE TabID = @p0", LibraryFolders.TabId));
+            Assert.Contains(name, admin.Html);
+            var review = Regex.Match(admin.Html, "name=\"([^\"]*cmdReview)\"").Groups[1].Value;
+            admin.PostBack(null, new Dictionary<string, string> { { review + ".x", "1" }, { review + ".y", "1" } });
+            admin.PostBack(Regex.Match(admin.Html, "([^;&\"]*\\$cmdModerateAccept)&quot;").Groups[1].Value, null);
+            Assert.Equal(0L, SiteDatabase.Scalar("SELECT COUNT(*) FROM dl_DocumentModerate WHERE DocumentName = @p0", name));
+            Assert.Equal(folder, Convert.ToInt32(SiteDatabase.Scalar("SELECT FolderId FROM dl_Document WHERE DocumentName = @p0", name)));
+            Assert.Equal("for review", File.ReadAllText(Path.Combine(LibraryFolders.Home, "T021", "T021Queue", name)));
+            for (var i = 0; i < 50 && Directory.GetFiles(Path.Combine(SiteClient.BuildFolder(), "mail")).Length == mails; i++) System.Threading.Thread.Sleep(100);
+            Assert.Contains(Directory.GetFiles(Path.Combine(SiteClient.BuildFolder(), "mail")).Select(File.ReadAllText), m => m.Contains("To: user1@localhost"));
+        }
+
+        private static string UploaderUrl(SiteClient admin, int folderId = 0)
+        {
+            admin.Callback(ClientId(admin, "g_sUploadDocumentClientId"), "BindData", -1, folderId == 0 ? LibraryFolders.FolderId("T021Browse") : folderId);
+            return WebUtility.HtmlDecode(Regex.Match(admin.CallbackHtml, "<iframe[^>]*src=\"([^\"]*)\"").Groups[1].Value);
+        }
+
+        private static string Upload(SiteClient client, string uploaderUrl, string fileName, string content, bool overwrite = false)
+        {
+            client.Get(uploaderUrl);
+            var form = client.Form("cmdUpload", overwrite ? new Dictionary<string, string> { { "chxDocumentOverwrite", "on" } } : null);
+            var multipart = new MultipartFormDataContent();
+            foreach (var field in form)
+            {
+                multipart.Add(new StringContent(field.Value), field.Key);
+            }
+            multipart.Add(new ByteArrayContent(System.Text.Encoding.UTF8.GetBytes(content)), client.Name("fileUpload"), fileName);
+            return client.PostMultipart(multipart);
+        }
+    }
+}
