@@ -14,9 +14,9 @@
     </p>
     <asp:DataGrid ID="grdUsers" runat="server" AutoGenerateColumns="false" CssClass="dnnGrid" GridLines="None">
         <Columns>
-            <dnn:ImageCommandColumn CommandName="Impersonate" KeyField="UserID" ImageURL="~/images/action_right.gif" />
+            <dnn:ImageCommandColumn CommandName="Impersonate" KeyField="UserID" />
             <asp:TemplateColumn>
-                <ItemTemplate><asp:Image ID="imgOnline" runat="server" ImageUrl="~/images/userOnline.gif" /></ItemTemplate>
+                <ItemTemplate><asp:Image ID="imgOnline" runat="server" ImageUrl="images/online.gif" AlternateText="Online" /></ItemTemplate>
             </asp:TemplateColumn>
             <asp:BoundColumn DataField="Username" HeaderText="Username" />
             <asp:BoundColumn DataField="FirstName" HeaderText="FirstName" />

@@ -137,7 +137,7 @@ namespace DotNetNuke.Professional.FolderProviders.AmazonS3FolderProvider
                             Key = folder.FolderPath + fileName
                         };
 
-                    // Only success matters here. The metadata response is disposed immediately.
+                    // Only success matters here.
                     amazonS3Client.GetObjectMetadata(getObjectMetadataRequest);
                     return true;
                 }

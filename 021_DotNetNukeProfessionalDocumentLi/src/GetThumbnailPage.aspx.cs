@@ -71,7 +71,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
                         if (Security.IsPicture(oDocument.DocumentName))
                         {
                             string sFolderPath = Security.GetFolderPath(oDocument.FolderId);
-                            string sFileFullPath = sFolderPath + "\\" + oDocument.DocumentNameInternal;
+                            string sFileFullPath = Path.Combine(sFolderPath, oDocument.DocumentNameInternal);
 
                             Color oBackgroundColor = GetThumbnailBackgroundColor(iTabModuleId);
 

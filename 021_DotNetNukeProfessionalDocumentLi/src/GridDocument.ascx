@@ -53,7 +53,7 @@
         <ItemTemplate><asp:ImageButton ID="cmdTrackDoc" runat="server" CommandArgument="TrackDoc" /></ItemTemplate>
       </asp:TemplateColumn>
       <asp:TemplateColumn HeaderText="Download">
-        <ItemTemplate><asp:HyperLink ID="lnkDownload" runat="server" /><asp:HyperLink ID="lnkWebDav" runat="server" /><asp:HyperLink ID="lnkPlay" runat="server" /></ItemTemplate>
+        <ItemTemplate><asp:HyperLink ID="lnkDownload" runat="server" /><asp:HyperLink ID="lnkWebDav" runat="server" /><asp:HyperLink ID="lnkPlayThumbnail" runat="server" /></ItemTemplate>
       </asp:TemplateColumn>
     </Columns>
   </Anthem:DataGrid>

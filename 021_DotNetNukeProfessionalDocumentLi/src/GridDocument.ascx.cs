@@ -1076,9 +1076,9 @@ namespace DotNetNuke.Professional.DocumentLibrary
                     if (DisplayMedia && Security.IsMultimedia(oDocumentLibraryInfoDocument.DocumentName))
                     {
                         if (bTB && Security.IsPicture(oDocumentLibraryInfoDocument.DocumentName))
-                            lnkPlay.ImageUrl = TemplateSourceDirectory + "/components/thumbnails/getthumbnailpage.aspx?did=" +
+                            lnkPlay.ImageUrl = TemplateSourceDirectory + "/Components/Thumbnails/GetThumbnailPage.aspx?did=" +
                                                    Security.URLEncode(oDocumentLibraryInfoDocument.DocumentId.ToString()) + 
-                                                   "&width=" + ThumbnailWidth + "&height=" + ThumbnailHeight + "&tmid=" + TabModuleId;
+                                                   "&width=" + ThumbnailWidth + "&height=" + ThumbnailHeight + "&tmid=" + TabModuleId + "&pid=" + PortalId;
                         else
                             lnkPlay.ImageUrl = Localization.GetString("imgPlay.ImageUrl", LocalResourceFile);
                         lnkPlay.ToolTip = Localization.GetString("imgPlay.Text", LocalResourceFile);
@@ -1116,7 +1116,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
                                         oDocumentLibraryInfoDocument.DocumentId, UserId);
                                 sSourcePath = Security.GetFolderPath(oDocumentLibraryInfoDocumentTemp.FolderId);
                             }
-                            string sFilename = sSourcePath + "\\" + oDocumentLibraryInfoDocument.DocumentNameInternal;
+                            string sFilename = Path.Combine(sSourcePath, oDocumentLibraryInfoDocument.DocumentNameInternal);
 
                             System.Drawing.Image oImage = null;
 

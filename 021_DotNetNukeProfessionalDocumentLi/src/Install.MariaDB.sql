@@ -1072,3 +1072,7 @@ CALL RegisterModuleControl('DocumentLibrary', 'statscat', 'DesktopModules/DrameT
 
 -- The host's list of allowed file extensions, when the host has none yet.
 INSERT IGNORE INTO HostSettings (SettingName, SettingValue) VALUES ('FileExtensions', 'jpg,jpeg,jpe,gif,png,bmp,txt,pdf,doc,docx,xls,xlsx,ppt,pptx,rtf,csv,xml,htm,html,css,zip,mp3,mp4,flv,swf,wmv');
+
+-- The business controller the host calls for upgrades and search items.
+UPDATE DesktopModules SET BusinessControllerClass = 'DotNetNuke.Professional.DocumentLibrary.DocumentLibraryController, DotNetNuke.Professional.DocumentLibrary'
+WHERE ModuleName = 'DocumentLibrary';

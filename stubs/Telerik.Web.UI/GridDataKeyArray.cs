@@ -4,18 +4,13 @@ using System.Collections.Generic;
 
 namespace Telerik.Web.UI
 {
-    public partial class GridDataKeyArray : IEnumerable
+    public partial class GridDataKeyArray
     {
         private readonly List<Hashtable> _keys = new List<Hashtable>();
 
         public Hashtable this[int index]
         {
             get { return _keys[index]; }
-        }
-
-        public int Count
-        {
-            get { return _keys.Count; }
         }
 
         internal void Add(Hashtable keys)
@@ -26,11 +21,6 @@ namespace Telerik.Web.UI
         internal void Clear()
         {
             _keys.Clear();
-        }
-
-        public IEnumerator GetEnumerator()
-        {
-            return _keys.GetEnumerator();
         }
     }
 }

@@ -36,24 +36,6 @@ namespace Telerik.Web.UI
 
         public object DataSource { get; set; }
 
-        public bool AllowPaging
-        {
-            get { return MasterTableView.AllowPaging; }
-            set { MasterTableView.AllowPaging = value; }
-        }
-
-        public bool AllowSorting
-        {
-            get { return MasterTableView.AllowSorting; }
-            set { MasterTableView.AllowSorting = value; }
-        }
-
-        public int PageSize
-        {
-            get { return MasterTableView.PageSize; }
-            set { MasterTableView.PageSize = value; }
-        }
-
         internal StateBag State
         {
             get { return ViewState; }

@@ -112,6 +112,8 @@ namespace LicenseActivation.Tests
             Assert.Contains("Development", host.Html);
 
             host.PostBack(null, Fields("cmdDeactivate", "Deactivate"));
+            // Deactivating touches web.config: let the application restart before the next request.
+            System.Threading.Thread.Sleep(5000);
             host.Get(page);
             Assert.DoesNotContain("INV-DEV", host.Html);
         }

@@ -8,6 +8,8 @@ using System.Text.RegularExpressions;
 using TestSupport;
 using Xunit;
 
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
+
 namespace DotNetNuke.Professional.DocumentLibrary.Tests
 {
     /// <summary>Folders on disk that the library takes in from the portal's home folder on its next visit.</summary>
@@ -241,6 +243,192 @@ namespace DotNetNuke.Professional.DocumentLibrary.Tests
             Assert.Equal("for review", File.ReadAllText(Path.Combine(LibraryFolders.Home, "T021", "T021Queue", name)));
             for (var i = 0; i < 50 && Directory.GetFiles(Path.Combine(SiteClient.BuildFolder(), "mail")).Length == mails; i++) System.Threading.Thread.Sleep(100);
             Assert.Contains(Directory.GetFiles(Path.Combine(SiteClient.BuildFolder(), "mail")).Select(File.ReadAllText), m => m.Contains("To: user1@localhost"));
+        }
+
+        private static string ModuleId
+        {
+            get { return Convert.ToString(SiteDatabase.Scalar("SELECT ModuleID FROM TabModules WHERE TabID = @p0", LibraryFolders.TabId)); }
+        }
+
+        private static SiteClient Screen(string controlKey)
+        {
+            var admin = Open("admin", "admin123!");
+            admin.Get("Default.aspx?tabid=" + LibraryFolders.TabId + "&ctl=" + controlKey + "&mid=" + ModuleId);
+            return admin;
+        }
+
+        private static string Target(SiteClient client, string id)
+        {
+            return Regex.Match(client.Html, "([^;&\"]*\\$" + Regex.Escape(id) + ")(?:&quot;|&#39;)").Groups[1].Value;
+        }
+
+        [Fact]
+        public void Statistics_ListDownloads_RefuseUnknownUser()
+        {
+            var admin = Open("admin", "admin123!");
+            admin.Get(DownloadUrl("beta.txt"));
+            admin = Screen("statsdoc");
+            admin.PostBack(Target(admin, "cmdViewStatistics"), null);
+            Assert.Contains("beta.txt", admin.Html);
+            Assert.Contains("T021Browse", admin.Html);
+
+            admin.PostBack(Target(admin, "cmdViewStatistics"), new Dictionary<string, string> { { "txtUser", "nosuchuser" } });
+            Assert.Contains("Unknown user name", admin.Html);
+
+            admin = Screen("statsfol");
+            admin.PostBack(Target(admin, "cmdViewStatistics"), null);
+            Assert.Contains("T021Browse", admin.Html);
+        }
+
+        [Fact]
+        public void TrackedDocuments_ListedAndUntracked()
+        {
+            var userId = SiteDatabase.Scalar("SELECT UserID FROM Users WHERE Username = 'admin'");
+            SiteDatabase.Execute("CALL dl_InsertDocumentTrack(@p0, @p1)", LibraryFolders.DocumentId("beta.txt"), userId);
+            var admin = Screen("track");
+            admin.PostBack(Target(admin, "cmdViewTrack"), null);
+            Assert.Contains("beta.txt", admin.Html);
+            var untrack = Regex.Match(admin.Html, "name=\"([^\"]*cmdTrack)\"").Groups[1].Value;
+            admin.PostBack(null, new Dictionary<string, string> { { untrack + ".x", "1" }, { untrack + ".y", "1" } });
+            Assert.Equal(0L, SiteDatabase.Scalar("SELECT COUNT(*) FROM dl_DocumentTrack WHERE DocumentId = @p0", LibraryFolders.DocumentId("beta.txt")));
+        }
+
+        [Fact]
+        public void Settings_UpdateStoresOnTabModuleAndModule_AndShowsThemAgain()
+        {
+            var admin = Open("admin", "admin123!");
+            admin.Get("Default.aspx?tabid=" + LibraryFolders.TabId + "&ctl=Module&ModuleId=" + ModuleId);
+            admin.PostBack("cmdUpdate", new Dictionary<string, string> { { "cboItemsPerPage", "25" }, { "txtStatsLogDays", "45" } });
+            Assert.Equal("25", SiteDatabase.Scalar("SELECT SettingValue FROM TabModuleSettings WHERE SettingName = 'dl_ItemsPerPage'"));
+            Assert.Equal("45", SiteDatabase.Scalar("SELECT SettingValue FROM ModuleSettings WHERE ModuleID = @p0 AND SettingName = 'dl_StatsLogDays'", ModuleId));
+            admin.Get("Default.aspx?tabid=" + LibraryFolders.TabId + "&ctl=Module&ModuleId=" + ModuleId);
+            Assert.Matches("<option selected=\"selected\" value=\"25\">", admin.Html);
+        }
+
+        [Fact]
+        public void RootFolderChange_RebuildsFolders_ThenSyncNowFollowsTheDisk()
+        {
+            var root = Path.Combine(LibraryFolders.Home, "T021");
+            var admin = Open("admin", "admin123!");
+            admin.Get("Default.aspx?tabid=" + LibraryFolders.TabId + "&ctl=Module&ModuleId=" + ModuleId);
+            try
+            {
+                var enable = admin.Name("cmdRootFolderEnable");
+                admin.PostBack(null, new Dictionary<string, string> { { enable + ".x", "1" }, { enable + ".y", "1" } });
+                admin.PostBack("cboRootFolder", new Dictionary<string, string> { { "cboRootFolder", root } });
+                admin.PostBack("cmdUpdate", new Dictionary<string, string> { { "cboRootFolder", root } });
+                for (var i = 0; i < 50 && Convert.ToInt64(SiteDatabase.Scalar("SELECT COUNT(*) FROM dl_Folder WHERE FolderName = 'T021Browse'")) == 0; i++) System.Threading.Thread.Sleep(100);
+                Assert.Equal("T021", SiteDatabase.Scalar("SELECT FolderName FROM dl_Folder WHERE FolderParentId IS NULL"));
+                Assert.Equal(1L, SiteDatabase.Scalar("SELECT COUNT(*) FROM dl_Folder WHERE FolderName = 'T021Browse'"));
+
+                Directory.CreateDirectory(Path.Combine(root, "T021Synced"));
+                File.WriteAllText(Path.Combine(root, "T021Synced", "eta.txt"), "eta");
+                File.Delete(Path.Combine(root, "T021Browse", "beta.txt"));
+                admin.Get("Default.aspx?tabid=" + LibraryFolders.TabId + "&ctl=Module&ModuleId=" + ModuleId);
+                var sync = admin.Name("cmdRootFolderSync");
+                admin.PostBack(null, new Dictionary<string, string> { { sync + ".x", "1" }, { sync + ".y", "1" } });
+                for (var i = 0; i < 50 && Convert.ToInt64(SiteDatabase.Scalar("SELECT COUNT(*) FROM dl_Document WHERE DocumentName = 'beta.txt'")) > 0; i++) System.Threading.Thread.Sleep(100);
+                Assert.Equal(1L, SiteDatabase.Scalar("SELECT COUNT(*) FROM dl_Document WHERE DocumentName = 'eta.txt'"));
+                Assert.Equal(0L, SiteDatabase.Scalar("SELECT COUNT(*) FROM dl_Document WHERE DocumentName = 'beta.txt'"));
+                Assert.Contains("eta.txt", File.ReadAllText(Path.Combine(SiteClient.BuildFolder(), "site", "DesktopModules", "DrameTra", "DocumentLibrary", "logs", "SyncLog_p0.htm")));
+            }
+            finally
+            {
+                // Back to the portal's home folder as root, as on first use.
+                File.WriteAllText(Path.Combine(root, "T021Browse", "beta.txt"), "beta");
+                SiteDatabase.Execute("DELETE FROM ModuleSettings WHERE SettingName IN ('dl_RootFolderPath', 'dl_RootFolderName')");
+                SiteDatabase.Execute("CALL dl_DeleteFolderAll(0)");
+                Open("admin", "admin123!");
+            }
+        }
+
+        [Fact]
+        public void Thumbnail_OfPicture_CachedOnDisk_TamperedTokenRefused()
+        {
+            SiteDatabase.Execute("INSERT INTO TabModuleSettings (TabModuleID, SettingName, SettingValue) SELECT TabModuleID, 'dl_DisplayMedia', 'true' FROM TabModules WHERE TabID = @p0 ON DUPLICATE KEY UPDATE SettingValue = 'true'", LibraryFolders.TabId);
+            var admin = Open("admin", "admin123!");
+            using (var bitmap = new System.Drawing.Bitmap(200, 100))
+            {
+                var picture = Path.Combine(Path.GetTempPath(), "iota.png");
+                bitmap.Save(picture, System.Drawing.Imaging.ImageFormat.Png);
+                var upload = new MultipartFormDataContent();
+                admin.Get(UploaderUrl(admin));
+                foreach (var field in admin.Form("cmdUpload", null)) upload.Add(new StringContent(field.Value), field.Key);
+                upload.Add(new ByteArrayContent(File.ReadAllBytes(picture)), admin.Name("fileUpload"), "iota.png");
+                admin.PostMultipart(upload);
+            }
+            admin = Open("admin", "admin123!");
+            admin.Callback(ClientId(admin, "g_sGridDocumentClientId"), "BindData", LibraryFolders.FolderId("T021Browse"), true);
+            var thumbnail = WebUtility.HtmlDecode(Regex.Match(admin.CallbackHtml, "src=\"([^\"]*GetThumbnailPage.aspx[^\"]*)\"").Groups[1].Value);
+            Assert.NotEqual("", thumbnail);
+            var url = Regex.Replace(thumbnail, "&width=[^&]*&height=[^&]*", "&width=60&height=40");
+            using (var http = new HttpClient())
+            {
+                var answer = http.GetAsync(new Uri(new Uri(SiteClient.SiteUrl), url)).Result;
+                Assert.Equal("image/jpeg", answer.Content.Headers.ContentType.MediaType);
+                using (var image = System.Drawing.Image.FromStream(answer.Content.ReadAsStreamAsync().Result))
+                {
+                    Assert.Equal(60, image.Width);
+                }
+                Assert.NotEmpty(Directory.GetFiles(Path.Combine(LibraryFolders.Home, "_dlThumbnail"), "*_" + LibraryFolders.DocumentId("iota.png") + "_60_40.jpg"));
+                var tampered = http.GetAsync(new Uri(new Uri(SiteClient.SiteUrl), Regex.Replace(url, "did=[^&]*", "did=" + LibraryFolders.DocumentId("iota.png")))).Result;
+                Assert.NotEqual("image/jpeg", tampered.Content.Headers.ContentType == null ? "" : tampered.Content.Headers.ContentType.MediaType);
+            }
+        }
+
+        [Fact]
+        public void UploadZip_UnpacksIntoFoldersAndDocuments()
+        {
+            var admin = Open("admin", "admin123!");
+            var zip = new MemoryStream();
+            using (var archive = new System.IO.Compression.ZipArchive(zip, System.IO.Compression.ZipArchiveMode.Create, true))
+            {
+                using (var writer = new StreamWriter(archive.CreateEntry("T021Zipped/kappa.txt").Open())) writer.Write("kappa");
+                using (var writer = new StreamWriter(archive.CreateEntry("lambda.txt").Open())) writer.Write("lambda");
+            }
+            admin.Get(UploaderUrl(admin));
+            var upload = new MultipartFormDataContent();
+            foreach (var field in admin.Form("cmdUpload", new Dictionary<string, string> { { "chxDocumentUnzip", "on" } })) upload.Add(new StringContent(field.Value), field.Key);
+            upload.Add(new ByteArrayContent(zip.ToArray()), admin.Name("fileUpload"), "pack.zip");
+            Assert.Contains("fileUploaderExecutedUnzip(", admin.PostMultipart(upload));
+            Assert.Equal("kappa", File.ReadAllText(Path.Combine(LibraryFolders.Home, "T021", "T021Browse", "t021zipped", "kappa.txt")));
+            Assert.Equal(LibraryFolders.FolderId("T021Browse"), Convert.ToInt32(SiteDatabase.Scalar("SELECT FolderParentId FROM dl_Folder WHERE FolderName = 't021zipped'")));
+            Assert.Equal(1L, SiteDatabase.Scalar("SELECT COUNT(*) FROM dl_Document WHERE DocumentName = 'lambda.txt'"));
+            Assert.Equal(0L, SiteDatabase.Scalar("SELECT COUNT(*) FROM dl_Document WHERE DocumentName = 'pack.zip'"));
+        }
+
+        [Fact]
+        public void TrackMail_SentToFolderTrackerWhenDocumentChanges()
+        {
+            var admin = Open("admin", "admin123!");
+            admin.Callback(ClientId(admin, "g_sGridDocumentClientId"), "BindData", LibraryFolders.FolderId("T021Browse"), true);
+            admin.CallbackEvent("dgDocument$ctl01$cmdTrack");
+            var mailFolder = Path.Combine(SiteClient.BuildFolder(), "mail");
+            var before = Directory.Exists(mailFolder) ? Directory.GetFiles(mailFolder).Length : 0;
+            try
+            {
+                admin.Callback(ClientId(admin, "g_sEditDocumentClientId"), "BindData", LibraryFolders.DocumentId("alpha.txt"), "E");
+                admin.CallbackEvent("ctlEditDocument$cmdUpdate", new Dictionary<string, string> { { "ctlEditDocument$txtDocumentDescription", "Tracked change" } });
+                for (var i = 0; i < 50 && (!Directory.Exists(mailFolder) || Directory.GetFiles(mailFolder).Length == before); i++) System.Threading.Thread.Sleep(100);
+                Assert.Contains(Directory.GetFiles(mailFolder).Select(File.ReadAllText), m => m.Contains("To: admin@localhost") && m.Contains("Subject: Document changed"));
+            }
+            finally
+            {
+                SiteDatabase.Execute("DELETE FROM dl_FolderTrack WHERE FolderId = @p0", LibraryFolders.FolderId("T021Browse"));
+            }
+        }
+
+        [Fact]
+        public void UserPicker_FiltersByLetter_AndPicksIntoOpener()
+        {
+            var admin = Open("admin", "admin123!");
+            admin.Get("DesktopModules/DrameTra/DocumentLibrary/Components/UserPicker/UserPickerPage.aspx?tabid=" + LibraryFolders.TabId +
+                      "&pid=0&lrf=/DesktopModules/DrameTra/DocumentLibrary/App_LocalResources/DocumentLibraryStatsDoc.ascx&rccid=txtUser&ulf=U&cpi=0");
+            Assert.Contains("user1@localhost", admin.Html);
+            Assert.DoesNotContain("admin@localhost", admin.Html);
+            var select = admin.Name("cmdSelect");
+            admin.PostBack(null, new Dictionary<string, string> { { select + ".x", "1" }, { select + ".y", "1" } });
+            Assert.Contains("window.opener.document.getElementById('txtUser').value='user1'", admin.Html);
         }
 
         private static string UploaderUrl(SiteClient admin, int folderId = 0)

@@ -1,4 +1,5 @@
 using System;
+using System.IO;
 using System.Text.RegularExpressions;
 using TestSupport;
 using Xunit;
@@ -63,6 +64,29 @@ namespace Navigation.Tests
             Assert.Matches(">Services</a><ul><li><div class=\"menuTemplate\">\\s*<ul><li><a href=\"[^\"]*\">Support</a></li></ul>", menu);
             Assert.Contains(">Plain</a></li>", menu);
             Assert.Single(Regex.Matches(html, "<link[^>]*href=\"/Providers/NavigationProviders/TemplatedDORVATORMenuNavigationProvider/Default.css\""));
+        }
+
+        [Theory]
+        [InlineData("skin:", "Portals/_default/Skins/Plain")]
+        [InlineData("portal:", "Portals/0")]
+        public void MenuTemplateMeta_WithSkinOrPortalPrefix_LoadsTheTemplateFromThatFolder(string prefix, string folder)
+        {
+            // A copy of the default template, with a mark of its own, in the skin's or the portal's folder.
+            var site = Path.Combine(SiteClient.BuildFolder(), "site");
+            var template = Path.Combine(site, folder, "MenuTestTemplate.ascx");
+            File.WriteAllText(template, File.ReadAllText(Path.Combine(site, "Providers/NavigationProviders/TemplatedDORVATORMenuNavigationProvider/Default.ascx"))
+                                            .Replace("class=\"menuTemplate\"", "class=\"menuTemplate " + prefix.TrimEnd(':') + "\""));
+            try
+            {
+                var parent = AddPage("Located", null, "<meta name=\"menuTemplate\" content=\"" + prefix + "MenuTestTemplate\"/>");
+                AddPage("Child", parent, "");
+                var menu = Menu(new SiteClient().Get("Default.aspx"));
+                Assert.Matches(">Located</a><ul><li><div class=\"menuTemplate " + prefix.TrimEnd(':') + "\">\\s*<ul><li><a href=\"[^\"]*\">Child</a>", menu);
+            }
+            finally
+            {
+                File.Delete(template);
+            }
         }
 
         [Fact]

@@ -96,6 +96,7 @@ namespace DotNetNuke.Framework
         protected override void OnLoad(EventArgs e)
         {
             base.OnLoad(e);
+            RegisterJQuery();
             if (settingsControl != null && !IsPostBack)
             {
                 try
@@ -112,6 +113,12 @@ namespace DotNetNuke.Framework
         protected override void OnPreRender(EventArgs e)
         {
             base.OnPreRender(e);
+            RegisterJQuery();
+        }
+
+        // jQuery goes in before the plugin scripts that controls register in their Load (requests made later still get it).
+        private void RegisterJQuery()
+        {
             if (Context.Items["jquery_registered"] != null)
             {
                 ClientScript.RegisterClientScriptInclude(typeof(DefaultPage), "jquery", ResolveUrl(jQuery.JQueryFile));
