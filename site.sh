@@ -24,9 +24,10 @@ export DOTNET_CLI_TELEMETRY_OPTOUT=1 DOTNET_NOLOGO=1 DOTNET_SKIP_FIRST_TIME_EXPE
 log() { echo "[site] $*"; }
 
 projects() {
-  # Every project the build knows: the stand-ins, then each part (019 stays out: 004 is its fuller copy).
+  # Every project the build knows: the stand-ins, each part (019 stays out: 004 is its fuller copy), the tests.
   ls "$ROOT"/stubs/*/*.csproj "$ROOT"/stubs/*/*.vbproj 2>/dev/null
   ls "$ROOT"/[0-9][0-9][0-9]_*/src/*.csproj "$ROOT"/[0-9][0-9][0-9]_*/src/*.vbproj 2>/dev/null | grep -v '/019_'
+  ls "$ROOT"/tests/*/*.csproj "$ROOT"/tests/*/*.vbproj 2>/dev/null
 }
 
 build() {
@@ -83,7 +84,7 @@ start_s3() {
   rm -rf "${BUILD}s3"; mkdir -p "${BUILD}s3"
   log "starting the S3 server (s3rver) on 127.0.0.1:$S3_PORT"
   node "$ROOT/stubs/S3/node_modules/s3rver/bin/s3rver.js" -d "${BUILD}s3" -a 127.0.0.1 -p "$S3_PORT" \
-    --configure-bucket dnn-files --silent >"$RUN/s3rver.log" 2>&1 &
+    --configure-bucket dnn-files --silent </dev/null >"$RUN/s3rver.log" 2>&1 &
   echo $! >"$RUN/s3rver.pid"
   sql dnn -e "UPDATE FolderMappingsSettings SET SettingValue = 'http://127.0.0.1:$S3_PORT' WHERE SettingName = 'ServiceURL';"
 }
@@ -139,16 +140,18 @@ http {
 EOF
   log "starting nginx on 127.0.0.1:$PORT"
   nginx -c "$RUN/nginx.conf" -p "$RUN" -e "$RUN/nginx-error.log" </dev/null || return 1
+  # Wait until the application answers (its first request compiles the pages); a home page that answers
+  # with an error is reported, and the site stays up for the tests of the other pages.
   local i code=000
   for i in $(seq 1 120); do
     code=$(curl -s -o /dev/null -w '%{http_code}' --max-time 60 "http://127.0.0.1:$PORT/Default.aspx" || true)
-    [ "$code" = 200 ] && break
-    sleep 1
+    case "$code" in 000|502|503|504) sleep 1 ;; *) break ;; esac
   done
-  if [ "$code" != 200 ]; then
-    log "the home page answered $code; see $RUN/fastcgi.log"
-    return 1
-  fi
+  case "$code" in
+    000|502|503|504) log "the site does not answer ($code); see $RUN/fastcgi.log"; return 1 ;;
+    200) ;;
+    *) log "WARNING: the home page answered $code; see $RUN/fastcgi.log" ;;
+  esac
   log "site running at http://127.0.0.1:$PORT/ (mail goes to $MAIL)"
 }
 
@@ -179,7 +182,10 @@ run_tests() {
   export SITE_URL="http://127.0.0.1:$PORT/" DB_PORT
   for p in $(ls "$ROOT"/tests/*/*.csproj "$ROOT"/tests/*/*.vbproj 2>/dev/null | grep -v '/TestSupport/'); do
     log "testing ${p#$ROOT/}"
-    dotnet test "$p" -nologo 2>&1 | tee "$RUN/test.out"
+    # A project that the build step built is not built again (nothing new lands in the running site's bin).
+    local nobuild=--no-build
+    [ ! -f "$ROOT/Enterprise.sln" ] || grep -q "$(basename "$p")" "$ROOT/Enterprise.sln" || nobuild=
+    dotnet test "$p" -nologo $nobuild 2>&1 | tee "$RUN/test.out"
     [ "${PIPESTATUS[0]}" = 0 ] || failed=1
     line=$(grep -E 'Failed: +[0-9]+, Passed: +[0-9]+' "$RUN/test.out" | tail -1)
     [ -n "$line" ] || failed=1

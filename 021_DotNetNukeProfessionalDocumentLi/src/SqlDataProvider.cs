@@ -1,6 +1,7 @@
 using System;
 using System.Data;
 using System.Data.SqlClient;
+using MySqlConnector;
 using Microsoft.ApplicationBlocks.Data;
 using DotNetNuke.Framework.Providers;
 using DotNetNuke.Common.Utilities;
@@ -978,18 +979,18 @@ namespace DotNetNuke.Professional.DocumentLibrary
         #region Upgrade3651_Implementation
 
         /// <summary>
-        /// Copies every table from the "xsdl_" names into the "dl_" names inside one transaction.
+        /// Copies every table from the "xsdl_" names into the "dl_" names inside one transaction (on MariaDB).
         /// Either all tables are replaced or, on any error, none are; the exception is then
         /// rethrown to the caller.
         /// </summary>
         public override void CopyDBDataFromPreviousVersion()
         {
-            using (var sqlConnection = new SqlConnection(ConnectionString))
+            using (var sqlConnection = new MySqlConnection(ConnectionString))
             {
                 sqlConnection.Open();
                 // Every import step receives this transaction, so each delete, read and insert
                 // commits or rolls back as one unit.
-                var sqlTransaction = sqlConnection.BeginTransaction("ImportDLData");
+                var sqlTransaction = sqlConnection.BeginTransaction();
 
                 try
                 {
@@ -1020,7 +1021,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
                 {
                     // Undoes every table already copied in this run, so the destination keeps its
                     // earlier contents.
-                    sqlTransaction.Rollback("ImportDLData");
+                    sqlTransaction.Rollback();
                     throw;
                 }
             }
@@ -1068,13 +1069,11 @@ namespace DotNetNuke.Professional.DocumentLibrary
         /// Empties the destination table first, so a second run replaces the rows instead of
         /// duplicating them.
         /// </summary>
-        private void ImportTableData(SqlTransaction oTrans, string tableName, bool tableHasIdentityColumn)
+        private void ImportTableData(MySqlTransaction oTrans, string tableName, bool tableHasIdentityColumn)
         {
             this.DeleteDataFromDestinationTable(oTrans, tableName);
 
-            // Identity insert lets the copied rows keep their original ids, so references between
-            // tables still line up. SQL Server allows it on only one table per session at a time,
-            // so it is switched off again before the next table.
+            // The copied rows keep their original ids, so references between tables still line up.
             if (tableHasIdentityColumn)
             {
                 this.SetIdentityInsert(oTrans, tableName, true);
@@ -1088,7 +1087,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
             }
         }
 
-        private void CopyTableData(SqlTransaction oTrans, string tableName)
+        private void CopyTableData(MySqlTransaction oTrans, string tableName)
         {
             // The read runs in the same transaction as the inserts. The old table's column names
             // are reused as-is for the new table, so both tables must share those names.
@@ -1108,16 +1107,16 @@ namespace DotNetNuke.Professional.DocumentLibrary
             {
                 // Builds one parameterised INSERT per row. For example, columns Id and Name give
                 // "INSERT INTO dbo.dorvator_dl_Category ([Id], [Name]) VALUES (@Id, @Name)".
-                var sqlParams = new SqlParameter[colCount];
+                var sqlParams = new MySqlParameter[colCount];
                 var sbColumnNames = new System.Text.StringBuilder();
                 var sbParameters = new System.Text.StringBuilder();
                 for (var col = 0; col < colCount; col++)
                 {
                     var columnName = dataTable.Columns[col].ColumnName;
                     sqlParams[col] = GetParameter(dataRow[col], columnName);
-                    // Brackets let column names that are reserved words or contain spaces still
+                    // Back quotes let column names that are reserved words (View, Add, Delete) still
                     // parse.
-                    sbColumnNames.Append("[" + columnName + "]");
+                    sbColumnNames.Append("`" + columnName + "`");
                     sbParameters.Append("@" + columnName);
                     // A separator goes only between items, never after the last one.
                     if (col < (colCount - 1))
@@ -1130,21 +1129,20 @@ namespace DotNetNuke.Professional.DocumentLibrary
             }
         }
 
-        private static SqlParameter GetParameter(object value, string parameterName)
+        private static MySqlParameter GetParameter(object value, string parameterName)
         {
             // The parameter name must equal "@" plus the column name, to match the placeholders
             // built in CopyTableData.
-            return new SqlParameter("@" + parameterName, value);
+            return new MySqlParameter("@" + parameterName, value);
         }
 
-        private void SetIdentityInsert(SqlTransaction oTrans, string tableName, bool enable)
+        private void SetIdentityInsert(MySqlTransaction oTrans, string tableName, bool enable)
         {
-            // Every ON must be followed by an OFF for the same table before another table can be
-            // switched on.
-            SqlHelper.ExecuteNonQuery(oTrans, CommandType.Text, enable ? string.Format("SET IDENTITY_INSERT {0} ON", this.GetFullyQualifiedName(tableName)) : string.Format("SET IDENTITY_INSERT {0} OFF", this.GetFullyQualifiedName(tableName)));
+            // MariaDB takes explicit values for AUTO_INCREMENT columns as they are: there is no
+            // IDENTITY_INSERT switch to run.
         }
 
-        private void DeleteDataFromDestinationTable(SqlTransaction oTrans, string tableName)
+        private void DeleteDataFromDestinationTable(MySqlTransaction oTrans, string tableName)
         {
             // Removes every row of the destination table. It runs inside the import transaction,
             // so a failed import restores those rows.

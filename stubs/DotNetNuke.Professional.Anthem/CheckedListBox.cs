@@ -1,4 +1,5 @@
-// Stand-in for the Anthem callback library: a CheckBoxList whose HTML is sent back after a callback when UpdateAfterCallBack is set.
+// Stand-in for the Anthem callback library: a CheckBoxList whose HTML is sent back after a callback when UpdateAfterCallBack is set;
+// the checked items are read back from the posted form (a hidden field marks that the list was on it).
 using System.Web.UI;
 
 namespace DotNetNuke.Professional.Anthem
@@ -19,9 +20,26 @@ namespace DotNetNuke.Professional.Anthem
             Manager.HookRender(Page);
         }
 
+        protected override void OnLoad(System.EventArgs e)
+        {
+            base.OnLoad(e);
+            var form = Page == null ? null : Page.Request.Form;
+            if (form != null && Page.IsPostBack && IsEnabled && form[UniqueID + "$present"] != null)
+            {
+                for (var i = 0; i < Items.Count; i++)
+                {
+                    Items[i].Selected = form[UniqueID + "$" + i] != null;
+                }
+            }
+        }
+
         protected override void Render(HtmlTextWriter writer)
         {
-            Manager.WriteControl(this, writer, ViewState["AnthemVisible"] as bool? != false, base.Render);
+            Manager.WriteControl(this, writer, ViewState["AnthemVisible"] as bool? != false, w =>
+            {
+                base.Render(w);
+                w.Write("<input type=\"hidden\" name=\"" + UniqueID + "$present\" value=\"1\" />");
+            });
         }
     }
 }

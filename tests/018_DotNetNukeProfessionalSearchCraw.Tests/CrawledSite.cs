@@ -42,7 +42,7 @@ namespace SearchCrawler.Tests
             RoleCrawl = Crawl();
         }
 
-        /// <summary>Takes the page, the role membership and the library documents out again for the tests that follow.</summary>
+        /// <summary>Takes the page, the role membership, the library documents and the files out again for the tests that follow.</summary>
         public void Dispose()
         {
             SiteDatabase.Execute("DELETE FROM TabPermission WHERE TabID IN (SELECT TabID FROM Tabs WHERE TabName = 'Members Lounge')");
@@ -50,6 +50,8 @@ namespace SearchCrawler.Tests
             SiteDatabase.Execute("DELETE FROM UserRoles WHERE UserID = 3 AND RoleID = 2");
             SiteDatabase.Execute("DELETE FROM dl_Document WHERE FolderId IN (SELECT FolderId FROM dl_Folder WHERE FolderName = 'Crawled')");
             SiteDatabase.Execute("DELETE FROM dl_Folder WHERE FolderName = 'Crawled'");
+            System.IO.Directory.Delete(Path.Combine(SiteFolder, "Portals", "0", Directory), true);
+            System.IO.Directory.Delete(Path.Combine(SiteFolder, "Portals", "0", "SearchCrawlerLibrary"), true);
         }
 
         public string Site { get; private set; }

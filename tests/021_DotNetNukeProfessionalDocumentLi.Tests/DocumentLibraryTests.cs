@@ -85,6 +85,9 @@ namespace DotNetNuke.Professional.DocumentLibrary.Tests
             Assert.Contains("beta.txt", admin.CallbackHtml);
             Assert.Contains("FileDownloaderPage.aspx", admin.CallbackHtml);
             Assert.Equal(views + 1, Convert.ToInt32(SiteDatabase.Scalar("SELECT COUNT(*) FROM dl_FolderStats WHERE FolderId = @p0", LibraryFolders.FolderId("T021Browse"))));
+            Assert.True(admin.CallbackHtml.IndexOf("alpha.txt") < admin.CallbackHtml.IndexOf("beta.txt"));
+            admin.CallbackEvent("dgDocument$ctl01$ctl00");
+            Assert.True(admin.CallbackHtml.IndexOf("beta.txt") < admin.CallbackHtml.IndexOf("alpha.txt"));
 
             admin.Callback(grid, "BindData", LibraryFolders.FolderId("T021Empty"), true);
             Assert.Contains(">T021Inner</a>", admin.CallbackHtml);
@@ -180,7 +183,7 @@ namespace DotNetNuke.Professional.DocumentLibrary.Tests
         }
 
         [Fact]
-        public void Versions_UploadOverKeepsOldOne_RestoreSwapsThem()
+        public void Versions_UploadOverKeepsOldOne_RestoreSwapsThem_DestroyRemovesOne()
         {
             var moduleId = SiteDatabase.Scalar("SELECT ModuleID FROM TabModules WHERE TabID = @p0", LibraryFolders.TabId);
             SiteDatabase.Execute("INSERT INTO ModuleSettings (ModuleID, SettingName, SettingValue) VALUES (@p0, 'dl_VersioningEnabled', 'true') ON DUPLICATE KEY UPDATE SettingValue = 'true'", moduleId);
@@ -199,10 +202,15 @@ namespace DotNetNuke.Professional.DocumentLibrary.Tests
             admin.CallbackEvent("dgDocument$ctl02$cmdRestore");
             Assert.Equal("zeta one", File.ReadAllText(Path.Combine(LibraryFolders.Home, "T021", "T021Browse", "zeta.txt")));
             Assert.Equal(2L, SiteDatabase.Scalar("SELECT COUNT(*) FROM dl_DocumentVersion WHERE DocumentId = @p0", documentId));
+
+            admin = Open("admin", "admin123!");
+            admin.Callback(ClientId(admin, "g_sEditDocumentVersionClientId"), "BindData", documentId);
+            admin.CallbackEvent("dgDocument$ctl02$cmdDestroy");
+            Assert.Equal(1L, SiteDatabase.Scalar("SELECT COUNT(*) FROM dl_DocumentVersion WHERE DocumentId = @p0", documentId));
         }
 
         [Fact]
-        public void Category_AddedOnce_DuplicateNameRefused()
+        public void Category_AddedOnce_DuplicateRefused_ListsItsDocuments()
         {
             var admin = Open("admin", "admin123!");
             var editor = ClientId(admin, "g_sEditCategoryClientId");
@@ -215,6 +223,17 @@ namespace DotNetNuke.Professional.DocumentLibrary.Tests
             admin.CallbackEvent("ctlEditCategory$cmdUpdate", new Dictionary<string, string> { { "ctlEditCategory$txtCategoryName", "T021Reports" } });
             Assert.Equal(1L, SiteDatabase.Scalar("SELECT COUNT(*) FROM dl_Category WHERE CategoryName = 'T021Reports'"));
             Assert.Contains("showErrorStatus", string.Join(";", ((System.Collections.ArrayList)admin.CallbackResult["script"]).ToArray()));
+
+            // A document put into the category is listed from the category tree.
+            admin = Open("admin", "admin123!");
+            admin.Callback(ClientId(admin, "g_sEditDocumentClientId"), "BindData", LibraryFolders.DocumentId("alpha.txt"), "E");
+            var box = Regex.Match(admin.CallbackHtml, "name=\"([^\"]*clbDocumentCategories\\$\\d+)\"[^>]*/><label[^>]*>(?:\\.\\.\\. )*T021Reports<").Groups[1].Value;
+            admin.CallbackEvent("ctlEditDocument$cmdUpdate", new Dictionary<string, string> { { box, "on" } });
+            var category = Convert.ToInt32(SiteDatabase.Scalar("SELECT CategoryId FROM dl_Category WHERE CategoryName = 'T021Reports'"));
+            admin = Open("admin", "admin123!");
+            admin.Callback(ClientId(admin, "g_sGridDocumentClientId"), "BindData", category, false);
+            Assert.Contains("alpha.txt", admin.CallbackHtml);
+            Assert.DoesNotContain("beta.txt", admin.CallbackHtml);
         }
 
         [Fact]
@@ -423,12 +442,41 @@ namespace DotNetNuke.Professional.DocumentLibrary.Tests
         {
             var admin = Open("admin", "admin123!");
             admin.Get("DesktopModules/DrameTra/DocumentLibrary/Components/UserPicker/UserPickerPage.aspx?tabid=" + LibraryFolders.TabId +
-                      "&pid=0&lrf=/DesktopModules/DrameTra/DocumentLibrary/App_LocalResources/DocumentLibraryStatsDoc.ascx&rccid=txtUser&ulf=U&cpi=0");
+                      "&pid=0&lrf=/DesktopModules/DrameTra/DocumentLibrary/App_LocalResources/DocumentLibraryStatsDoc.ascx&l=en-US&mcs=/DesktopModules/DrameTra/DocumentLibrary/&rccid=txtUser&ulf=U&cpi=0");
             Assert.Contains("user1@localhost", admin.Html);
             Assert.DoesNotContain("admin@localhost", admin.Html);
             var select = admin.Name("cmdSelect");
             admin.PostBack(null, new Dictionary<string, string> { { select + ".x", "1" }, { select + ".y", "1" } });
             Assert.Contains("window.opener.document.getElementById('txtUser').value='user1'", admin.Html);
+        }
+
+        [Fact]
+        public void Upgrade_FromOldEdition_CopiesData_RenamesSettings_RemovesOldModule()
+        {
+            var tables = new[] { "Category", "CategoryDORVATORRoleAssoc", "CategoryStats", "Folder", "FolderDORVATORRoleAssoc", "FolderDORVATORUserAssoc", "FolderStats", "FolderTrack",
+                                 "Document", "DocumentCategoryAssoc", "DocumentDORVATORUserAssoc", "DocumentModerate", "DocumentModerateCategoryAssoc", "DocumentStats", "DocumentTrack", "DocumentVersion" };
+            foreach (var table in tables)
+            {
+                SiteDatabase.Execute("DROP TABLE IF EXISTS xsdl_" + table);
+                SiteDatabase.Execute("CREATE TABLE xsdl_" + table + " LIKE dl_" + table);
+                SiteDatabase.Execute("INSERT INTO xsdl_" + table + " SELECT * FROM dl_" + table);
+            }
+            SiteDatabase.Execute("DELETE FROM xsdl_Category WHERE CategoryId = 9021");
+            SiteDatabase.Execute("DELETE FROM TabModuleSettings WHERE SettingName IN ('dl_T021Option', 'xsdl_T021Option')");
+            SiteDatabase.Execute("INSERT INTO xsdl_Category (CategoryId, CategoryName, PortalId) VALUES (9021, 'T021FromOldEdition', 0)");
+            SiteDatabase.Execute("CALL RegisterModuleControl('Open-DocumentLibrary', '', 'DesktopModules/XSDocumentLibrary/XSDocumentLibrary.ascx', 'Old Document Library', 0)");
+            SiteDatabase.Execute("UPDATE DesktopModules SET Version = '04.01.03' WHERE ModuleName = 'Open-DocumentLibrary'");
+            SiteDatabase.Execute("INSERT INTO TabModuleSettings (TabModuleID, SettingName, SettingValue) SELECT TabModuleID, 'xsdl_T021Option', 'old' FROM TabModules WHERE TabID = @p0", LibraryFolders.TabId);
+
+            var host = new SiteClient().AsBrowser();
+            host.Login("host", "host123!");
+            host.Get(host.PageUrl("Module Tools"));
+            host.PostBack("cmdUpgrade", new Dictionary<string, string> { { "txtModuleId", ModuleId }, { "txtVersion", "04.01.03" } });
+            Assert.Contains("True", host.Html);
+            Assert.Equal("T021FromOldEdition", SiteDatabase.Scalar("SELECT CategoryName FROM dl_Category WHERE CategoryId = 9021"));
+            Assert.Equal("old", SiteDatabase.Scalar("SELECT SettingValue FROM TabModuleSettings WHERE SettingName = 'dl_T021Option'"));
+            Assert.Equal(0L, SiteDatabase.Scalar("SELECT COUNT(*) FROM DesktopModules WHERE ModuleName = 'Open-DocumentLibrary'"));
+            Assert.Equal(1L, SiteDatabase.Scalar("SELECT COUNT(*) FROM DesktopModules WHERE ModuleName = 'DocumentLibrary'"));
         }
 
         private static string UploaderUrl(SiteClient admin, int folderId = 0)

@@ -23,9 +23,13 @@ namespace DotNetNuke.Framework
             txtPassword = new TextBox { ID = "txtPassword", TextMode = TextBoxMode.Password };
             cmdLogin = new Button { ID = "cmdLogin", Text = "Login" };
             cmdLogin.Click += cmdLogin_Click;
-            Controls.Add(new LiteralControl("<div class=\"login\"><label for=\"" + "txtUsername" + "\">User Name:</label> "));
+            Controls.Add(new LiteralControl("<div class=\"login\">"));
+            Controls.Add(new Label { Text = "User Name:", AssociatedControlID = "txtUsername" });
+            Controls.Add(new LiteralControl(" "));
             Controls.Add(txtUsername);
-            Controls.Add(new LiteralControl("<br/><label>Password:</label> "));
+            Controls.Add(new LiteralControl("<br/>"));
+            Controls.Add(new Label { Text = "Password:", AssociatedControlID = "txtPassword" });
+            Controls.Add(new LiteralControl(" "));
             Controls.Add(txtPassword);
             Controls.Add(new LiteralControl("<br/>"));
             Controls.Add(cmdLogin);

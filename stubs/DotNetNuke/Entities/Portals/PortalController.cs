@@ -28,7 +28,18 @@ namespace DotNetNuke.Entities.Portals
             // Requests other than the host page (web services, handlers) get the portal of their alias.
             if (context.Items["PortalSettings"] == null)
             {
-                context.Items["PortalSettings"] = new PortalSettings(-1, GetPortalAliasByRequest(context.Request));
+                HttpRequest request;
+                try
+                {
+                    request = context.Request;
+                }
+                catch (HttpException)
+                {
+                    return null;
+                }
+                int tabId;
+                if (!int.TryParse(request.QueryString["tabid"], out tabId)) tabId = -1;
+                context.Items["PortalSettings"] = new PortalSettings(tabId, GetPortalAliasByRequest(request));
             }
             return context.Items["PortalSettings"] as PortalSettings;
         }
