@@ -74,7 +74,9 @@ start_db() {
     log "running ${f#$ROOT/}"
     sql dnn <"$f" || { log "FAILED: ${f#$ROOT/}"; [ "${f#$ROOT/stubs/}" = "$f" ] || return 1; }
   done
-  sql dnn -e "INSERT IGNORE INTO PortalAlias (PortalID, HTTPAlias, IsPrimary) VALUES (0, '127.0.0.1:$PORT', 0), (0, 'localhost:$PORT', 0);"
+  # The running site's alias is the primary one, so that the absolute links built from it reach this site.
+  sql dnn -e "UPDATE PortalAlias SET IsPrimary = 0 WHERE PortalID = 0;
+    INSERT IGNORE INTO PortalAlias (PortalID, HTTPAlias, IsPrimary) VALUES (0, '127.0.0.1:$PORT', 1), (0, 'localhost:$PORT', 0);"
 }
 
 start_s3() {

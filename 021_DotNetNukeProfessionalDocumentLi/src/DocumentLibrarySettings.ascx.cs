@@ -2889,8 +2889,8 @@ namespace DotNetNuke.Professional.DocumentLibrary
 		/// </summary>
 		private void RenameFiles()
 		{
-			// Portal : cboRootFolder.SelectedValue ; UNC Share : txtRootFolder.Text
-			var directoryInfo = RootFolderModePortal ? new DirectoryInfo(cboRootFolder.SelectedValue) : new DirectoryInfo(txtRootFolder.Text);
+			// Portal : cboRootFolder.SelectedValue, or the library's root when none is chosen (the portal's home folder) ; UNC Share : txtRootFolder.Text
+			var directoryInfo = RootFolderModePortal ? new DirectoryInfo(cboRootFolder.SelectedValue != "" ? cboRootFolder.SelectedValue : RootFolderPrevious) : new DirectoryInfo(txtRootFolder.Text);
 			RenameFilesDisk(directoryInfo);
 			RenameFilesDatabase();
 			SyncThreadStart();
@@ -2898,7 +2898,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
 
 		/// <summary>
 		/// Recurses through subfolders and moves each file to the name Security derives under the
-		/// current secure-files setting, in lower case. A move that fails is skipped, so the disk
+		/// current secure-files setting, keeping the case of its path (the stored names keep it too). A move that fails is skipped, so the disk
 		/// may end up partly renamed.
 		/// </summary>
 		private static void RenameFilesDisk(FileSystemInfo oFileParentSystemInfo)
@@ -2915,7 +2915,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
 				{
 					// document : oFileSystemInfo
 					var sFileName = Security.GetFileName(oFileSystemInfo.FullName.TrimEnd());
-					var sOriginalFilenameMapNew = Security.GetFileNameInternal(sFileName).ToLower();
+					var sOriginalFilenameMapNew = Security.GetFileNameInternal(sFileName);
 					try
 					{
 						// Paths are compared without case, so a file differing only in case is not

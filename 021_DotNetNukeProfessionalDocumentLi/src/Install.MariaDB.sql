@@ -105,7 +105,7 @@ BEGIN
   DECLARE vId INT DEFAULT pFolderId;
   WHILE vId IS NOT NULL DO
     IF vId = pAncestorId THEN RETURN 1; END IF;
-    SELECT FolderParentId INTO vId FROM dl_Folder WHERE FolderId = vId;
+    SET vId = (SELECT FolderParentId FROM dl_Folder WHERE FolderId = vId);
   END WHILE;
   RETURN 0;
 END //
@@ -116,7 +116,7 @@ BEGIN
   DECLARE vId INT DEFAULT pCategoryId;
   WHILE vId IS NOT NULL DO
     IF vId = pAncestorId THEN RETURN 1; END IF;
-    SELECT CategoryParentId INTO vId FROM dl_Category WHERE CategoryId = vId;
+    SET vId = (SELECT CategoryParentId FROM dl_Category WHERE CategoryId = vId);
   END WHILE;
   RETURN 0;
 END //
@@ -1073,6 +1073,9 @@ CALL RegisterModuleControl('DocumentLibrary', 'statscat', 'DesktopModules/DrameT
 -- The host's list of allowed file extensions, when the host has none yet.
 INSERT IGNORE INTO HostSettings (SettingName, SettingValue) VALUES ('FileExtensions', 'jpg,jpeg,jpe,gif,png,bmp,txt,pdf,doc,docx,xls,xlsx,ppt,pptx,rtf,csv,xml,htm,html,css,zip,mp3,mp4,flv,swf,wmv');
 
--- The business controller the host calls for upgrades and search items.
-UPDATE DesktopModules SET BusinessControllerClass = 'DotNetNuke.Professional.DocumentLibrary.DocumentLibraryController, DotNetNuke.Professional.DocumentLibrary'
+-- The business controller the host calls for upgrades and search items; the module's friendly name and version, the ones the
+-- Search Crawler looks for (its definition keeps the name "DocumentLibrary" that the search items and the import look for),
+-- the version being the one whose upgrade step the controller holds.
+UPDATE DesktopModules SET BusinessControllerClass = 'DotNetNuke.Professional.DocumentLibrary.DocumentLibraryController, DotNetNuke.Professional.DocumentLibrary',
+  FriendlyName = 'Document Library', Version = '04.01.03'
 WHERE ModuleName = 'DocumentLibrary';

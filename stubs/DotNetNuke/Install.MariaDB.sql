@@ -393,3 +393,18 @@ BEGIN
 END //
 
 DELIMITER ;
+
+-- Follow-up of part 021: the items that the Module Tools page's search action takes from an ISearchable module (one per module and key).
+CREATE TABLE SearchItem (
+  SearchItemID INT AUTO_INCREMENT PRIMARY KEY,
+  ModuleID INT NOT NULL,
+  SearchKey VARCHAR(100) NOT NULL,
+  Title VARCHAR(200) NULL,
+  Description VARCHAR(2000) NULL,
+  Author INT NULL,
+  PubDate DATETIME NULL,
+  Content TEXT NULL,
+  GUID VARCHAR(200) NULL,
+  ImageFileID INT NULL,
+  UNIQUE KEY IX_SearchItem (ModuleID, SearchKey)
+);

@@ -22,15 +22,28 @@ namespace MyModules.Tests
             return Regex.Matches(html, "<td><a href=\"[^\"]*#\\d+\">([^<]*)</a></td>").Cast<Match>().Select(m => WebUtility.HtmlDecode(m.Groups[1].Value)).ToList();
         }
 
+        /// <summary>The grid page, from the first one on, that holds the fragment: admin may edit more modules than a page shows.</summary>
+        private static string PageTo(SiteClient client, string fragment)
+        {
+            var html = client.Get(PageUrl());
+            Assert.Equal(HttpStatusCode.OK, client.StatusCode);
+            for (var page = 2; !html.Contains(fragment); page++)
+            {
+                var link = Regex.Match(html, "__doPostBack\\(&#39;([^&]*)&#39;,&#39;&#39;\\)\">" + page + "</a>");
+                Assert.True(link.Success, "No page of the grid holds " + fragment);
+                html = client.PostBack(link.Groups[1].Value, null);
+            }
+            return html;
+        }
+
         [Fact]
         public void Admin_SeesTheModulesHeMayEdit_WithPageTitleTypeAndActionLinks()
         {
             var admin = SiteClient.SignedIn("admin", "admin123!");
-            var html = admin.Get(PageUrl());
-            Assert.Equal(HttpStatusCode.OK, admin.StatusCode);
             var myModulesTab = SiteDatabase.Scalar("SELECT TabID FROM Tabs WHERE TabName = 'My Modules'");
             var myModulesModule = SiteDatabase.Scalar("SELECT ModuleID FROM TabModules WHERE TabID = @p0", myModulesTab);
             // Page link, module link (page#module), type and the settings link of the page's own module.
+            var html = PageTo(admin, "<a href=\"/Default.aspx?tabid=" + myModulesTab + "#" + myModulesModule + "\">");
             Assert.Contains("<td><a href=\"/Default.aspx?tabid=" + myModulesTab + "\">My Modules</a></td>", html);
             Assert.Contains("<a href=\"/Default.aspx?tabid=" + myModulesTab + "#" + myModulesModule + "\">My Modules</a>", html);
             Assert.Contains("<td>My Modules Module</td>", html);
@@ -40,6 +53,7 @@ namespace MyModules.Tests
                                           "JOIN DesktopModules dm ON dm.DesktopModuleID = md.DesktopModuleID WHERE dm.ModuleName = 'DORVATOR_HTML' LIMIT 1");
             if (html1.Count > 0)
             {
+                html = PageTo(admin, "<a href=\"/Default.aspx?tabid=" + html1[0]["TabID"] + "#" + html1[0]["ModuleID"] + "\">");
                 Assert.Contains("tabid=" + html1[0]["TabID"] + "&amp;ctl=edit&amp;mid=" + html1[0]["ModuleID"] + "\">[Edit] </a>", html);
             }
         }

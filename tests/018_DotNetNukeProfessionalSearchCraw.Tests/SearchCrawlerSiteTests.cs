@@ -33,6 +33,8 @@ namespace SearchCrawler.Tests
             Assert.EndsWith("Portals/0/" + CrawledSite.Directory, settings["IndexBaseDirectories"]);
             Assert.Equal(new Uri(_site.Site).Authority, settings["IndexBaseDirectoriesRootUrl"]);
             Assert.Equal(".pdf", settings["IndexPdfExtension"]);
+            // The Document Library (021) is offered: it is registered under the friendly name and version that the page looks for.
+            Assert.Matches("<input[^>]*chkEnableDL\"[^>]*checked=\"checked\"", _site.Settings());
         }
 
         [Fact]

@@ -336,7 +336,8 @@ namespace DotNetNuke.Professional.DocumentLibrary.Tests
                 admin.PostBack(null, new Dictionary<string, string> { { enable + ".x", "1" }, { enable + ".y", "1" } });
                 admin.PostBack("cboRootFolder", new Dictionary<string, string> { { "cboRootFolder", root } });
                 admin.PostBack("cmdUpdate", new Dictionary<string, string> { { "cboRootFolder", root } });
-                for (var i = 0; i < 50 && Convert.ToInt64(SiteDatabase.Scalar("SELECT COUNT(*) FROM dl_Folder WHERE FolderName = 'T021Browse'")) == 0; i++) System.Threading.Thread.Sleep(100);
+                // The background sync has reached T021Browse's files before the disk changes under it.
+                for (var i = 0; i < 50 && Convert.ToInt64(SiteDatabase.Scalar("SELECT COUNT(*) FROM dl_Document WHERE DocumentName = 'beta.txt'")) == 0; i++) System.Threading.Thread.Sleep(100);
                 Assert.Equal("T021", SiteDatabase.Scalar("SELECT FolderName FROM dl_Folder WHERE FolderParentId IS NULL"));
                 Assert.Equal(1L, SiteDatabase.Scalar("SELECT COUNT(*) FROM dl_Folder WHERE FolderName = 'T021Browse'"));
 
@@ -359,6 +360,28 @@ namespace DotNetNuke.Professional.DocumentLibrary.Tests
                 SiteDatabase.Execute("CALL dl_DeleteFolderAll(0)");
                 Open("admin", "admin123!");
             }
+        }
+
+        [Fact]
+        public void SecureFiles_RenamesFilesBothWays_DownloadStillWorks()
+        {
+            var alpha = Path.Combine(LibraryFolders.Home, "T021", "T021Browse", "alpha.txt");
+            var admin = Open("admin", "admin123!");
+            admin.Get("Default.aspx?tabid=" + LibraryFolders.TabId + "&ctl=Module&ModuleId=" + ModuleId);
+            admin.PostBack("cmdUpdate", new Dictionary<string, string> { { "chxSecureFiles", "on" } });
+            Assert.True(File.Exists(alpha + ".dl.resx") && !File.Exists(alpha));
+            Assert.Equal("alpha.txt.dl.resx", SiteDatabase.Scalar("SELECT DocumentNameInternal FROM dl_Document WHERE DocumentId = @p0", LibraryFolders.DocumentId("alpha.txt")));
+            Assert.Equal("alpha content", admin.Get(DownloadUrl("alpha.txt")));
+
+            // Off again: the settings form posted without the box.
+            admin = Open("admin", "admin123!");
+            admin.Get("Default.aspx?tabid=" + LibraryFolders.TabId + "&ctl=Module&ModuleId=" + ModuleId);
+            var form = new MultipartFormDataContent();
+            foreach (var field in admin.Form("cmdUpdate", null).Where(f => f.Key != admin.Name("chxSecureFiles"))) form.Add(new StringContent(field.Value), field.Key);
+            admin.PostMultipart(form);
+            Assert.True(File.Exists(alpha) && !File.Exists(alpha + ".dl.resx"));
+            Assert.Equal("alpha.txt", SiteDatabase.Scalar("SELECT DocumentNameInternal FROM dl_Document WHERE DocumentId = @p0", LibraryFolders.DocumentId("alpha.txt")));
+            Assert.Equal("alpha content", admin.Get(DownloadUrl("alpha.txt")));
         }
 
         [Fact]
@@ -477,6 +500,32 @@ namespace DotNetNuke.Professional.DocumentLibrary.Tests
             Assert.Equal("old", SiteDatabase.Scalar("SELECT SettingValue FROM TabModuleSettings WHERE SettingName = 'dl_T021Option'"));
             Assert.Equal(0L, SiteDatabase.Scalar("SELECT COUNT(*) FROM DesktopModules WHERE ModuleName = 'Open-DocumentLibrary'"));
             Assert.Equal(1L, SiteDatabase.Scalar("SELECT COUNT(*) FROM DesktopModules WHERE ModuleName = 'DocumentLibrary'"));
+        }
+
+        [Fact]
+        public void SearchIndexing_OneItemPerDocumentOfThePortal_ItemsDeletedWhenSearchIsOff()
+        {
+            var host = new SiteClient().AsBrowser();
+            host.Login("host", "host123!");
+            try
+            {
+                SiteDatabase.Execute("REPLACE INTO ModuleSettings (ModuleID, SettingName, SettingValue) VALUES (@p0, 'dl_DORVATORSearchEnabled', 'True')", ModuleId);
+                host.Get(host.PageUrl("Module Tools"));
+                host.PostBack("cmdIndex", new Dictionary<string, string> { { "txtModuleId", ModuleId } });
+                var documents = SiteDatabase.Scalar("SELECT COUNT(*) FROM dl_Document d JOIN dl_Folder f ON f.FolderId = d.FolderId WHERE f.PortalId = 0");
+                Assert.Contains(documents + " search item(s).", host.Html);
+                Assert.Equal(documents, SiteDatabase.Scalar("SELECT COUNT(*) FROM SearchItem WHERE ModuleID = @p0", ModuleId));
+                Assert.Equal("fid=" + LibraryFolders.FolderId("T021Browse"), SiteDatabase.Scalar("SELECT GUID FROM SearchItem WHERE Title LIKE '% - alpha.txt'"));
+
+                SiteDatabase.Execute("UPDATE ModuleSettings SET SettingValue = 'False' WHERE ModuleID = @p0 AND SettingName = 'dl_DORVATORSearchEnabled'", ModuleId);
+                host.PostBack("cmdIndex", new Dictionary<string, string> { { "txtModuleId", ModuleId } });
+                Assert.Contains("No search items.", host.Html);
+                Assert.Equal(0L, SiteDatabase.Scalar("SELECT COUNT(*) FROM SearchItem WHERE ModuleID = @p0", ModuleId));
+            }
+            finally
+            {
+                SiteDatabase.Execute("DELETE FROM ModuleSettings WHERE SettingName = 'dl_DORVATORSearchEnabled'");
+            }
         }
 
         private static string UploaderUrl(SiteClient admin, int folderId = 0)

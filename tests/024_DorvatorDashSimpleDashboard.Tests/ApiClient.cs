@@ -71,11 +71,11 @@ namespace SiteTests
             return Send(request);
         }
 
-        /// <summary>Headers of a Web API call about a module: its tab and module, and the anti-forgery token (also set as the cookie).</summary>
+        /// <summary>Headers of a Web API call about a module: its tab and module, and the anti-forgery token that its page gave as a cookie.</summary>
         public IDictionary<string, string> ModuleHeaders(int tabId, int moduleId)
         {
-            const string token = "test-anti-forgery-token";
-            _cookies.Add(new Uri(SiteUrl), new Cookie("__RequestVerificationToken", token));
+            Get("Default.aspx?tabid=" + tabId);
+            var token = (_cookies.GetCookies(new Uri(SiteUrl))["__RequestVerificationToken"] ?? new Cookie("t", "")).Value;
             return new Dictionary<string, string> { { "TabId", tabId.ToString() }, { "ModuleId", moduleId.ToString() }, { "RequestVerificationToken", token } };
         }
 

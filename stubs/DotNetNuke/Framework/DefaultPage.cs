@@ -114,6 +114,19 @@ namespace DotNetNuke.Framework
         {
             base.OnPreRender(e);
             RegisterJQuery();
+            RegisterAntiForgeryToken();
+        }
+
+        // A signed-in user's page carries the anti-forgery token that the web API's check compares: the cookie the
+        // modules' scripts send back as the RequestVerificationToken header, and the same value in a hidden field.
+        private void RegisterAntiForgeryToken()
+        {
+            if (!Request.IsAuthenticated) return;
+            var name = DotNetNuke.Web.Api.ValidateAntiForgeryTokenAttribute.CookieName;
+            var cookie = Request.Cookies[name];
+            var token = cookie == null || string.IsNullOrEmpty(cookie.Value) ? Guid.NewGuid().ToString("N") : cookie.Value;
+            if (cookie == null || cookie.Value != token) Response.Cookies.Add(new HttpCookie(name, token) { Path = Request.ApplicationPath });
+            ClientScript.RegisterHiddenField(name, token);
         }
 
         // jQuery goes in before the plugin scripts that controls register in their Load (requests made later still get it).

@@ -1,13 +1,15 @@
 // Stand-in for the platform's host tools of a module's business controller (host only): export a module's content, import it
 // into another module, list the search documents changed since a date, run the controller's upgrade for a version, and publish,
-// roll back or delete a version of the module's content (page versioning).
+// roll back or delete a version of the module's content (page versioning); an ISearchable module's items go to the SearchItem table.
 using System;
 using System.Globalization;
 using System.Linq;
 using System.Web.UI.WebControls;
 using DotNetNuke.Common.Utilities;
+using DotNetNuke.Data;
 using DotNetNuke.Entities.Modules;
 using DotNetNuke.Framework;
+using DotNetNuke.Services.Search;
 
 namespace DotNetNuke.Modules.Admin.Modules
 {
@@ -34,6 +36,10 @@ namespace DotNetNuke.Modules.Admin.Modules
             cmdImport.Click += (s, a) => Run(c => ((IPortable)c).ImportModule(TargetModule.ModuleID, txtContent.Text, txtVersion.Text, UserId));
             cmdIndex.Click += (s, a) => Run(c =>
             {
+                if (c is ISearchable)
+                {
+                    return StoreSearchItems(((ISearchable)c).GetSearchItems(TargetModule));
+                }
                 var documents = ((ModuleSearchBase)c).GetModifiedSearchDocuments(TargetModule, DateTime.Parse(txtBeginDate.Text, CultureInfo.InvariantCulture));
                 rptDocuments.DataSource = documents;
                 rptDocuments.DataBind();
@@ -48,6 +54,21 @@ namespace DotNetNuke.Modules.Admin.Modules
         private ModuleInfo TargetModule
         {
             get { return ModuleController.Instance.GetModule(int.Parse(txtModuleId.Text.Trim(), CultureInfo.InvariantCulture)); }
+        }
+
+        /// <summary>The host's indexer for an ISearchable module: each item replaces the one stored under its module and key.</summary>
+        private static string StoreSearchItems(SearchItemInfoCollection items)
+        {
+            if (items == null)
+            {
+                return "No search items.";
+            }
+            foreach (SearchItemInfo item in items)
+            {
+                DataProvider.Instance().Execute("REPLACE INTO SearchItem (ModuleID, SearchKey, Title, Description, Author, PubDate, Content, GUID, ImageFileID) " +
+                    "VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8)", item.ModuleId, item.SearchKey, item.Title, item.Description, item.Author, item.PubDate, item.Content, item.GUID, item.ImageFileId);
+            }
+            return items.Count.ToString(CultureInfo.InvariantCulture) + " search item(s).";
         }
 
         private int Version
