@@ -23,27 +23,9 @@ export DOTNET_CLI_TELEMETRY_OPTOUT=1 DOTNET_NOLOGO=1 DOTNET_SKIP_FIRST_TIME_EXPE
 
 log() { echo "[site] $*"; }
 
-projects() {
-  # Every project the build knows: the stand-ins, each part (019 stays out: 004 is its fuller copy), the tests.
-  ls "$ROOT"/stubs/*/*.csproj "$ROOT"/stubs/*/*.vbproj 2>/dev/null
-  ls "$ROOT"/[0-9][0-9][0-9]_*/src/*.csproj "$ROOT"/[0-9][0-9][0-9]_*/src/*.vbproj 2>/dev/null | grep -v '/019_'
-  ls "$ROOT"/tests/*/*.csproj "$ROOT"/tests/*/*.vbproj 2>/dev/null
-}
-
 build() {
-  if [ -f "$ROOT/Enterprise.sln" ]; then
-    log "building Enterprise.sln into $SITE"
-    dotnet build "$ROOT/Enterprise.sln" -nologo -v:q -clp:ErrorsOnly || return 1
-  else
-    # No solution file yet: one made for this build tag lists every project, so that they build in one go.
-    local sln="${BUILD}all.sln"
-    mkdir -p "$BUILD"
-    rm -f "$sln"
-    dotnet new sln -n all -o "$BUILD" --format sln >/dev/null 2>&1 || dotnet new sln -n all -o "$BUILD" >/dev/null || return 1
-    dotnet sln "$sln" add $(projects) >/dev/null || return 1
-    log "building every project into $SITE"
-    dotnet build "$sln" -nologo -v:q -clp:ErrorsOnly || return 1
-  fi
+  log "building Enterprise.sln into $SITE"
+  dotnet build "$ROOT/Enterprise.sln" -nologo -v:q -clp:ErrorsOnly || return 1
   mkdir -p "$SITE/Portals/0" "$MAIL"
 }
 
@@ -186,7 +168,7 @@ run_tests() {
     log "testing ${p#$ROOT/}"
     # A project that the build step built is not built again (nothing new lands in the running site's bin).
     local nobuild=--no-build
-    [ ! -f "$ROOT/Enterprise.sln" ] || grep -q "$(basename "$p")" "$ROOT/Enterprise.sln" || nobuild=
+    grep -q "$(basename "$p")" "$ROOT/Enterprise.sln" || nobuild=
     dotnet test "$p" -nologo $nobuild 2>&1 | tee "$RUN/test.out"
     [ "${PIPESTATUS[0]}" = 0 ] || failed=1
     line=$(grep -E 'Failed: +[0-9]+, Passed: +[0-9]+' "$RUN/test.out" | tail -1)

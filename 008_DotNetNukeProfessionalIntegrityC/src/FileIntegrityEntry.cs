@@ -56,7 +56,7 @@ namespace DotNetNuke.Professional.IntegrityChecker.FileIntegrity
                     {
                         // Matches first by code base, then falls back to the simple assembly name,
                         // so a same-named assembly loaded from elsewhere also counts as a match.
-                        if (string.Equals(new Uri(assembly.CodeBase).LocalPath, entryFile.FullName, StringComparison.OrdinalIgnoreCase))
+                        if (string.Equals(assembly.CodeBase, entryFile.FullName, StringComparison.OrdinalIgnoreCase))
                         {
                             matchingAssembly = assembly;
                             break;

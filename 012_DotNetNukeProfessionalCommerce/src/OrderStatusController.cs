@@ -1,5 +1,4 @@
 using System.Collections.Generic;
-using System.Text;
 using DotNetNuke.Common.Utilities;
 using DotNetNuke.Professional.Commerce.Data;
 using DotNetNuke.Professional.Commerce.Utilities;
@@ -15,13 +14,7 @@ namespace DotNetNuke.Professional.Commerce
 
         public string OrderStatus_ListJSON(int PortalId, int ModuleId)
         {
-            StringBuilder sb = new StringBuilder("[");
-            foreach (OrderStatusInfo s in OrderStatus_List(PortalId, ModuleId))
-            {
-                if (sb.Length > 1) sb.Append(",");
-                sb.Append(JSON.ConvertFromObjectToJSON(s));
-            }
-            return sb.Append("]").ToString();
+            return JSON.ConvertFromListToJSON(OrderStatus_List(PortalId, ModuleId), null);
         }
 
         public string OrderStatus_GetJSON(int PortalId, int OrderStatusId)

@@ -1,5 +1,4 @@
 using System.Collections.Generic;
-using System.Text;
 using DotNetNuke.Common.Utilities;
 using DotNetNuke.Professional.Commerce.Data;
 using DotNetNuke.Professional.Commerce.Utilities;
@@ -15,13 +14,7 @@ namespace DotNetNuke.Professional.Commerce
 
         public string ProductGroups_ListJSON(int PortalId, int ModuleId)
         {
-            StringBuilder sb = new StringBuilder("[");
-            foreach (ProductGroupInfo g in ProductGroups_List(PortalId, ModuleId))
-            {
-                if (sb.Length > 1) sb.Append(",");
-                sb.Append(JSON.ConvertFromObjectToJSON(g));
-            }
-            return sb.Append("]").ToString();
+            return JSON.ConvertFromListToJSON(ProductGroups_List(PortalId, ModuleId), null);
         }
 
         public int ProductGroups_Save(ProductGroupInfo g)

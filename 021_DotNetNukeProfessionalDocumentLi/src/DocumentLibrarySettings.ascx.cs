@@ -212,7 +212,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
 
 		public string PortalRootFolderPath
 		{
-			// Lower case with no trailing backslash, so it compares equal to the list values built
+			// No trailing backslash, so it compares equal to the list values built
 			// by GetRootFolderList.
 			get { return _sPortalRootFolderPath ?? (_sPortalRootFolderPath = PortalSettings.HomeDirectoryMapPath.TrimEnd('\\')); }
 		}
@@ -441,7 +441,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
 
 			// insert at the top 'All Categories' option to allow a user to completely
 			// remove this restriction.
-			var oLI = new ListItem(Localization.GetString("cboRestrictCategoryAll.Text", LocalResourceFile), "-1") { Selected = true };
+			var oLI = new ListItem(Localization.GetString("cboRestrictFolderAll.Text", LocalResourceFile), "-1") { Selected = true };
 			cboRestrictCategory.Items.Insert(0, oLI);
 
 			// current setting
@@ -1065,7 +1065,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
 
 		/// <summary>
 		/// Adds every subfolder depth-first, one "... " prefix per level, as in "... a", "... ...
-		/// a\b". Values are full paths in lower case with no trailing backslash, which matches how
+		/// a\b". Values are full paths with no trailing backslash, which matches how
 		/// PortalRootFolderPath and the stored paths are compared. A folder that cannot be read is
 		/// logged and skipped.
 		/// </summary>
@@ -1945,7 +1945,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
 				RootFolderCurrent = txtRootFolder.Text;
 				txtRootFolder.Enabled = !txtRootFolder.Enabled;
 				// The share path is compared case-insensitively. The portal branch compares
-				// exactly, but its values are already lower case.
+				// exactly, its values keeping the case of the disk.
 				if (txtRootFolder.Enabled || RootFolderCurrent.ToLower() != RootFolderPrevious.ToLower())
 				{
 					if (!txtRootFolder.Enabled)
@@ -2792,13 +2792,10 @@ namespace DotNetNuke.Professional.DocumentLibrary
 						}
 					}
 				}
-				// The second argument ends the response after the redirect; the
-				// ThreadAbortException this raises is let through, not logged as an error.
+				// The second argument ends the response after the redirect. The
+				// ThreadAbortException this raises is caught below and passed to
+				// ProcessModuleLoadException.
 				Response.Redirect(Globals.NavigateURL(), true);
-			}
-			catch (ThreadAbortException)
-			{
-				throw;
 			}
 			catch (Exception ex)
 			{

@@ -163,7 +163,8 @@ namespace DotNetNuke.Professional.DocumentLibrary
                 foreach (System.IO.FileSystemInfo oFileSystemInfo in oDirectory.GetFileSystemInfos())
                 {
                     if (((int)oFileSystemInfo.Attributes & (int)FileAttributes.Hidden) <= 0
-                            && ((int)oFileSystemInfo.Attributes & (int)FileAttributes.System) <= 0) // not hidden/system
+                            && ((int)oFileSystemInfo.Attributes & (int)FileAttributes.System) <= 0 // not hidden/system
+                            && !(oFileSystemInfo is DirectoryInfo && oFileSystemInfo.Name.StartsWith("_dl"))) // nor the library's own _dlModerate/_dlVersioning/_dlThumbnail
                     {
                         iCount++;
                         if (bChildLevel && iCount == iTotal) sImage = sLastImage;

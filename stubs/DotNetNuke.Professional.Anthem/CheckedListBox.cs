@@ -10,7 +10,7 @@ namespace DotNetNuke.Professional.Anthem
 
         public override bool Visible
         {
-            get { return (Manager.IsRendering || ViewState["AnthemVisible"] as bool? != false) && (Parent == null || Parent.Visible); }
+            get { return Manager.IsVisible(this, ViewState); }
             set { ViewState["AnthemVisible"] = value; }
         }
 
@@ -35,7 +35,7 @@ namespace DotNetNuke.Professional.Anthem
 
         protected override void Render(HtmlTextWriter writer)
         {
-            Manager.WriteControl(this, writer, ViewState["AnthemVisible"] as bool? != false, w =>
+            Manager.WriteControl(this, writer, ViewState, w =>
             {
                 base.Render(w);
                 w.Write("<input type=\"hidden\" name=\"" + UniqueID + "$present\" value=\"1\" />");

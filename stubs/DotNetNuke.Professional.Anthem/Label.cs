@@ -9,7 +9,7 @@ namespace DotNetNuke.Professional.Anthem
 
         public override bool Visible
         {
-            get { return (Manager.IsRendering || ViewState["AnthemVisible"] as bool? != false) && (Parent == null || Parent.Visible); }
+            get { return Manager.IsVisible(this, ViewState); }
             set { ViewState["AnthemVisible"] = value; }
         }
 
@@ -21,7 +21,7 @@ namespace DotNetNuke.Professional.Anthem
 
         protected override void Render(HtmlTextWriter writer)
         {
-            Manager.WriteControl(this, writer, ViewState["AnthemVisible"] as bool? != false, base.Render);
+            Manager.WriteControl(this, writer, ViewState, base.Render);
         }
     }
 }

@@ -119,12 +119,18 @@ namespace DotNetNuke.Professional.Anthem
             page.PreRender += (sender, e) => items["Anthem.Rendering"] = true;
         }
 
+        /// <summary>The Visible of each Anthem control: what was set (shown by default), and shown anyway from PreRender on, below a visible parent.</summary>
+        internal static bool IsVisible(Control control, StateBag viewState)
+        {
+            return (IsRendering || viewState["AnthemVisible"] as bool? != false) && (control.Parent == null || control.Parent.Visible);
+        }
+
         /// <summary>Called by each Anthem control as it renders (an empty container when hidden, so a callback can show it): keeps its HTML when it is to be updated.</summary>
-        internal static void WriteControl(Control control, HtmlTextWriter writer, bool visible, Action<HtmlTextWriter> render)
+        internal static void WriteControl(Control control, HtmlTextWriter writer, StateBag viewState, Action<HtmlTextWriter> render)
         {
             var updatable = control as IUpdatableControl;
             var sb = new StringBuilder();
-            if (visible)
+            if (viewState["AnthemVisible"] as bool? != false)
             {
                 using (var inner = new HtmlTextWriter(new StringWriter(sb)))
                 {

@@ -15,7 +15,5 @@ namespace Telerik.Web.UI
         public GridItem Item { get; private set; }
 
         public object CommandSource { get; private set; }
-
-        public bool Canceled { get; set; }
     }
 }

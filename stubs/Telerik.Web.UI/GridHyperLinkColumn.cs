@@ -26,12 +26,6 @@ namespace Telerik.Web.UI
             set { Props["DataTextField"] = value; }
         }
 
-        public string DataTextFormatString
-        {
-            get { return Get("DataTextFormatString", ""); }
-            set { Props["DataTextFormatString"] = value; }
-        }
-
         public override string SortExpression
         {
             get { return Get("SortExpression", DataTextField); }
@@ -52,7 +46,7 @@ namespace Telerik.Web.UI
                 string format = DataNavigateUrlFormatString.Length > 0 ? DataNavigateUrlFormatString : "{0}";
                 link.NavigateUrl = string.Format(format, values);
             }
-            link.Text = Format(DataTextFormatString, Eval(item.DataItem, DataTextField));
+            link.Text = Format(null, Eval(item.DataItem, DataTextField));
         }
     }
 }

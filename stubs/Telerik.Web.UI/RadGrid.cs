@@ -101,10 +101,6 @@ namespace Telerik.Web.UI
             {
                 ItemCommand(this, e);
             }
-            if (e.Canceled)
-            {
-                return true;
-            }
             GridTableView view = MasterTableView;
             if (e.CommandName == "Sort")
             {

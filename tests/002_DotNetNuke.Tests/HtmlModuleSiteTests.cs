@@ -2,9 +2,9 @@ using System;
 using System.Collections.Generic;
 using System.Net;
 using System.Text.RegularExpressions;
-using MySqlConnector;
 using SiteTests;
 using Xunit;
+using static TestSupport.SiteDatabase;
 
 namespace HtmlPro.Tests
 {
@@ -13,18 +13,6 @@ namespace HtmlPro.Tests
     {
         private const string Api = "DesktopModules/HtmlPro/API/HtmlTextPro/";
         private const int HomeTabId = 1;
-
-        private static object Scalar(string sql, params object[] values)
-        {
-            var port = Environment.GetEnvironmentVariable("DB_PORT") ?? "3307";
-            using (var connection = new MySqlConnection("Server=127.0.0.1;Port=" + port + ";Database=dnn;Uid=dnn;Pwd=dnn"))
-            {
-                connection.Open();
-                var command = new MySqlCommand(sql, connection);
-                for (var i = 0; i < values.Length; i++) command.Parameters.AddWithValue("@p" + i, values[i]);
-                return command.ExecuteScalar();
-            }
-        }
 
         private static int HomeModuleId
         {

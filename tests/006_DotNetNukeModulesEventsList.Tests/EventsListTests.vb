@@ -1,27 +1,15 @@
 Imports System.Text.RegularExpressions
-Imports MySqlConnector
+Imports TestSupport.SiteDatabase
 Imports Xunit
 
 ' The Events List module on the running site's Events List page; the Events module it lists comes with the
 ' part's install script ("Events <id>" instances, the first a master of the second, which is a master of the third).
 Public Class EventsListTests
 
-    Private Shared ReadOnly ConnectionString As String = "Server=127.0.0.1;Port=" & If(Environment.GetEnvironmentVariable("DB_PORT"), "3307") & ";Database=dnn;User ID=dnn;Password=dnn"
     Private ReadOnly site As New SiteClient()
     Private ReadOnly tabId As Integer = CInt(Scalar("SELECT TabID FROM Tabs WHERE TabName = 'Events List'"))
     Private ReadOnly listModule As Integer = CInt(Scalar("SELECT tm.ModuleID FROM TabModules tm JOIN Tabs t ON t.TabID = tm.TabID WHERE t.TabName = 'Events List' ORDER BY tm.TabModuleID LIMIT 1"))
     Private ReadOnly masterModule As Integer = CInt(Scalar("SELECT MIN(m.ModuleID) FROM Modules m JOIN ModuleDefinitions md ON md.ModuleDefID = m.ModuleDefID JOIN DesktopModules dm ON dm.DesktopModuleID = md.DesktopModuleID WHERE dm.ModuleName = 'Events'"))
-
-    Private Shared Function Scalar(ByVal sql As String, ParamArray values() As Object) As Object
-        Using connection As New MySqlConnection(ConnectionString)
-            connection.Open()
-            Dim command As New MySqlCommand(sql, connection)
-            For i = 0 To values.Length - 1
-                command.Parameters.AddWithValue("@p" & i, values(i))
-            Next
-            Return command.ExecuteScalar()
-        End Using
-    End Function
 
     Private Function Setting(ByVal name As String) As String
         Return CStr(Scalar("SELECT SettingValue FROM ModuleSettings WHERE ModuleID = @p0 AND SettingName = @p1", listModule, name))

@@ -13,7 +13,7 @@ namespace IntegrityChecker.Tests
         [Fact]
         public void Controls_ShowsModifiedAndMissingSignedFiles_AndABrokenDatabase()
         {
-            var site = ApiClient.SiteFolder();
+            var site = Path.Combine(TestSupport.SiteClient.BuildFolder(), "site");
             var css = Path.Combine(site, "Portals/_default/Skins/Plain/skin.css");
             var placeholder = Path.Combine(site, "Portals/0/placeholder.txt");
             var database = Path.Combine(site, "DotNetNuke.signatures");
@@ -46,13 +46,7 @@ namespace IntegrityChecker.Tests
         [Fact]
         public void IntegrityPage_ShowsTheLicenceMessageToTheHost()
         {
-            var port = System.Environment.GetEnvironmentVariable("DB_PORT") ?? "3307";
-            object tabId;
-            using (var connection = new MySqlConnector.MySqlConnection("Server=127.0.0.1;Port=" + port + ";Database=dnn;Uid=dnn;Pwd=dnn"))
-            {
-                connection.Open();
-                tabId = new MySqlConnector.MySqlCommand("SELECT TabID FROM Tabs WHERE TabName = 'Integrity Checker'", connection).ExecuteScalar();
-            }
+            var tabId = TestSupport.SiteDatabase.Scalar("SELECT TabID FROM Tabs WHERE TabName = 'Integrity Checker'");
             var html = ApiClient.SignedIn("host", "host123!").Get("Default.aspx?tabid=" + tabId);
             Assert.Contains("needs a valid licence", html);
             Assert.DoesNotContain("unmodifiedFiles", html);

@@ -27,7 +27,7 @@ namespace IntegrityChecker.Tests
                 Write(Path.Combine(_site, file), file);
             }
             Write(Path.Combine(_site, "bin/DotNetNuke.dll"), "assembly");
-            var script = Path.Combine(FindRepositoryRoot(), "008_DotNetNukeProfessionalIntegrityC/src/MakeCoreSignatures.sh");
+            var script = Path.Combine(TestSupport.SiteClient.RepositoryRoot(), "008_DotNetNukeProfessionalIntegrityC/src/MakeCoreSignatures.sh");
             var process = Process.Start(new ProcessStartInfo("bash", string.Format("\"{0}\" \"{1}\" \"{2}\" \"{3}\"", script, _site, platform, Path.Combine(_root, "keys"))) { UseShellExecute = false });
             process.WaitForExit();
             Assert.Equal(0, process.ExitCode);
@@ -103,16 +103,6 @@ namespace IntegrityChecker.Tests
         {
             Directory.CreateDirectory(Path.GetDirectoryName(path));
             File.WriteAllText(path, content);
-        }
-
-        private static string FindRepositoryRoot()
-        {
-            var dir = new DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory);
-            while (dir != null && !Directory.Exists(Path.Combine(dir.FullName, "008_DotNetNukeProfessionalIntegrityC")))
-            {
-                dir = dir.Parent;
-            }
-            return dir.FullName;
         }
 
         private sealed class FakeView : IIntegrityView

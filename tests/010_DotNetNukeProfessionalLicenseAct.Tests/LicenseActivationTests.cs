@@ -5,6 +5,7 @@ using System.Linq;
 using System.Security.Cryptography;
 using System.Text;
 using System.Text.RegularExpressions;
+using TestSupport;
 using DotNetNuke.Professional.LicenseActivation.Licensing;
 using Xunit;
 
@@ -111,10 +112,10 @@ namespace LicenseActivation.Tests
             Assert.Contains("INV-DEV", host.Html);
             Assert.Contains("Development", host.Html);
 
-            host.PostBack(null, Fields("cmdDeactivate", "Deactivate"));
+            host.PostBackRestarting(null, Fields("cmdDeactivate", "Deactivate"));
             // Deactivating touches web.config: let the application restart before the next request.
             System.Threading.Thread.Sleep(5000);
-            host.Get(page);
+            host.GetAfterRestart(page);
             Assert.DoesNotContain("INV-DEV", host.Html);
         }
 

@@ -3,7 +3,7 @@ Imports System.Web.UI
 Imports System.Web.UI.WebControls
 Imports DotNetNuke.Entities.Modules.Communications
 Imports DotNetNuke.Modules.Help
-Imports MySqlConnector
+Imports TestSupport
 Imports Xunit
 
 ' The site tests and these share the Help tables: one at a time.
@@ -45,7 +45,6 @@ Public Class HelpCommunicationTests
         End Sub
     End Class
 
-    Private ReadOnly connectionString As String = "Server=127.0.0.1;Port=" & If(Environment.GetEnvironmentVariable("DB_PORT"), "3307") & ";Database=dnn;User ID=dnn;Password=dnn"
     Private ReadOnly marker As String = "T" & Guid.NewGuid().ToString("N").Substring(0, 8)
     Private ReadOnly categoryId As Integer
     Private ReadOnly tutorialIds As New List(Of Integer)
@@ -54,12 +53,12 @@ Public Class HelpCommunicationTests
         ' The test's configuration file plays the site's web.config for the platform's data provider.
         Dim config = ConfigurationManager.OpenMappedExeConfiguration(New ExeConfigurationFileMap With {.ExeConfigFilename = AppDomain.CurrentDomain.SetupInformation.ConfigurationFile}, ConfigurationUserLevel.None)
         config.ConnectionStrings.ConnectionStrings.Remove("SiteSqlServer")
-        config.ConnectionStrings.ConnectionStrings.Add(New ConnectionStringSettings("SiteSqlServer", connectionString))
+        config.ConnectionStrings.ConnectionStrings.Add(New ConnectionStringSettings("SiteSqlServer", SiteDatabase.ConnectionString))
         config.Save()
         ConfigurationManager.RefreshSection("connectionStrings")
 
-        Sql("INSERT INTO Help_Categories (CategoryGUID, ModuleID, Name, Description) VALUES (UUID(), -1, @p, 'Scratch category')", marker)
-        categoryId = CInt(Sql("SELECT CategoryID FROM Help_Categories WHERE Name = @p", marker))
+        SiteDatabase.Execute("INSERT INTO Help_Categories (CategoryGUID, ModuleID, Name, Description) VALUES (UUID(), -1, @p0, 'Scratch category')", marker)
+        categoryId = CInt(SiteDatabase.Scalar("SELECT CategoryID FROM Help_Categories WHERE Name = @p0", marker))
         Dim controller As New HelpController()
         For Each title In {"Second", "First", "Other"}
             Dim id = controller.Add(New TutorialInfo With {.ModuleID = -1, .Title = marker & " " & title, .ShortDesc = "Short", .Description = "Long", .KeyWords = marker})
@@ -72,17 +71,8 @@ Public Class HelpCommunicationTests
         For Each id In tutorialIds
             Call New HelpController().Delete(id)
         Next
-        Sql("DELETE FROM Help_Categories WHERE CategoryID = @p", categoryId)
+        SiteDatabase.Execute("DELETE FROM Help_Categories WHERE CategoryID = @p0", categoryId)
     End Sub
-
-    Private Function Sql(ByVal text As String, ByVal value As Object) As Object
-        Using connection As New MySqlConnection(connectionString)
-            connection.Open()
-            Dim command As New MySqlCommand(text, connection)
-            command.Parameters.AddWithValue("@p", value)
-            Return command.ExecuteScalar()
-        End Using
-    End Function
 
     <Fact>
     Public Sub CategoryCommunication_ListsThatCategoryInViewOrder()

@@ -1,25 +1,13 @@
 Imports System.Net
 Imports System.Text.RegularExpressions
-Imports MySqlConnector
+Imports TestSupport.SiteDatabase
 Imports Xunit
 
 ' The Help module on the running site's Help page, as admin.
 Public Class HelpSiteTests
 
-    Private Shared ReadOnly ConnectionString As String = "Server=127.0.0.1;Port=" & If(Environment.GetEnvironmentVariable("DB_PORT"), "3307") & ";Database=dnn;User ID=dnn;Password=dnn"
     Private ReadOnly name As String = "Tutorial " & Guid.NewGuid().ToString("N").Substring(0, 8)
     Private ReadOnly site As New SiteClient()
-
-    Private Shared Function Scalar(ByVal sql As String, ParamArray values() As Object) As Object
-        Using connection As New MySqlConnection(ConnectionString)
-            connection.Open()
-            Dim command As New MySqlCommand(sql, connection)
-            For i = 0 To values.Length - 1
-                command.Parameters.AddWithValue("@p" & i, values(i))
-            Next
-            Return command.ExecuteScalar()
-        End Using
-    End Function
 
     Private Shared Function CategoryId(ByVal category As String) As Integer
         Return CInt(Scalar("SELECT CategoryID FROM Help_Categories WHERE Name = @p0 ORDER BY CategoryID LIMIT 1", category))

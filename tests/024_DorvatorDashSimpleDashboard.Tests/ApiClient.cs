@@ -1,6 +1,5 @@
 using System;
 using System.Collections.Generic;
-using System.IO;
 using System.Linq;
 using System.Net;
 using System.Net.Http;
@@ -109,14 +108,6 @@ namespace SiteTests
         {
             var m = Regex.Match(tag, "\\b" + name + "=\"([^\"]*)\"");
             return m.Success ? m.Groups[1].Value : null;
-        }
-
-        /// <summary>The site's folder, build/$BuildTag/site under the checkout.</summary>
-        public static string SiteFolder()
-        {
-            var dir = new DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory);
-            while (dir != null && !File.Exists(Path.Combine(dir.FullName, "site.sh"))) dir = dir.Parent;
-            return Path.Combine(dir.FullName, "build", Environment.GetEnvironmentVariable("BuildTag") ?? "", "site");
         }
     }
 }

@@ -4,6 +4,7 @@ using System.IO;
 using System.Net;
 using System.Net.Http;
 using System.Text.RegularExpressions;
+using System.Threading;
 
 namespace TestSupport
 {
@@ -130,9 +131,9 @@ namespace TestSupport
             return match.Success ? match.Groups[1].Value : id;
         }
 
-        private string Send(HttpRequestMessage request)
+        private string Send(HttpRequestMessage request, CancellationToken cancel = default(CancellationToken))
         {
-            using (var response = _http.SendAsync(request).Result)
+            using (var response = _http.SendAsync(request, cancel).Result)
             {
                 StatusCode = response.StatusCode;
                 Url = response.RequestMessage.RequestUri.ToString();

@@ -37,12 +37,7 @@ namespace DotNetNuke.Professional.Entities.Modules
             base.OnInit(e);
             if (!IsLicensed)
             {
-                string msg = Localization.GetString("Error.LicenseRequired", SharedResourceFile);
-                if (string.IsNullOrEmpty(msg))
-                {
-                    msg = "This module needs a valid licence or trial. A host user can add one on the Licence Activation page.";
-                }
-                Skin.AddModuleMessage(this, msg, ModuleMessage.ModuleMessageType.RedError);
+                Skin.AddModuleMessage(this, Localization.GetString("Error.LicenseRequired", SharedResourceFile), ModuleMessage.ModuleMessageType.RedError);
             }
         }
 

@@ -1,12 +1,8 @@
 namespace DotNetNuke.Professional.Commerce.Enums
 {
-    /// <summary>Product kinds as stored in ProductInfo.ProductType (ProductTypes plus recurring donations).</summary>
+    /// <summary>Product kinds as stored in ProductInfo.ProductType beyond ProductTypes (0-3): recurring donations.</summary>
     public enum ProductType
     {
-        Product = 0,
-        Service = 1,
-        Subscription = 2,
-        Other = 3,
         Donation = 4
     }
 }

@@ -1,6 +1,5 @@
 using System;
 using System.Collections.Generic;
-using System.Text;
 using DotNetNuke.Common.Utilities;
 using DotNetNuke.Professional.Commerce.Data;
 using DotNetNuke.Professional.Commerce.Utilities;
@@ -37,14 +36,8 @@ namespace DotNetNuke.Professional.Commerce.Files
 
         public string FilesListByProductAsJSON(Guid ProductId)
         {
-            StringBuilder sb = new StringBuilder("[");
-            foreach (FileInfo fi in CBO.FillCollection<FileInfo>(DataProvider.Instance().FilesListByProduct(ProductId)))
-            {
-                fi.FileData = null;
-                if (sb.Length > 1) sb.Append(",");
-                sb.Append(JSON.ConvertFromObjectToJSON(fi));
-            }
-            return sb.Append("]").ToString();
+            // the list's procedure leaves out the files' data
+            return JSON.ConvertFromListToJSON(CBO.FillCollection<FileInfo>(DataProvider.Instance().FilesListByProduct(ProductId)), null);
         }
 
         public void FilesDelete(Guid FileId)

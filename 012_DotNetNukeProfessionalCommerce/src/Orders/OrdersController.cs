@@ -83,13 +83,7 @@ namespace DotNetNuke.Professional.Commerce.Orders
 
         public string Orders_ListAsJSON(int ModuleId, int PortalId, int PageIndex, int PageSize, string Sort, string SortColumn, string Search, int Status, string Currency)
         {
-            StringBuilder sb = new StringBuilder("[");
-            foreach (OrderInfo o in CBO.FillCollection<OrderInfo>(DataProvider.Instance().Orders_List(ModuleId, PortalId, PageIndex, PageSize, Sort, SortColumn, Search, Status)))
-            {
-                if (sb.Length > 1) sb.Append(",");
-                sb.Append(JSON.ConvertFromObjectToJSON(o, Currency));
-            }
-            return sb.Append("]").ToString();
+            return JSON.ConvertFromListToJSON(CBO.FillCollection<OrderInfo>(DataProvider.Instance().Orders_List(ModuleId, PortalId, PageIndex, PageSize, Sort, SortColumn, Search, Status)), Currency);
         }
 
         public List<OrderInfo> OrdersSearch(int PortalId, int RowIndex, int MaxRows, string SortColumn, string SortDirection, string Query, int PaidOnly)

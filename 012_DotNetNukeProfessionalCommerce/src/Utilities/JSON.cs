@@ -4,6 +4,7 @@ using System.Collections.Generic;
 using System.Globalization;
 using System.Reflection;
 using System.Text;
+using System.Web;
 using System.Web.Script.Serialization;
 
 namespace DotNetNuke.Professional.Commerce.Utilities
@@ -59,6 +60,21 @@ namespace DotNetNuke.Professional.Commerce.Utilities
                 sb.Append(Value(p.Name, value, currency, dateFormat));
             }
             return sb.Append("}").ToString();
+        }
+
+        /// <summary>A JSON array of the objects, each as ConvertFromObjectToJSON writes it.</summary>
+        public static string ConvertFromListToJSON(IEnumerable list, string currency)
+        {
+            StringBuilder sb = new StringBuilder("[");
+            foreach (object item in list)
+            {
+                if (sb.Length > 1)
+                {
+                    sb.Append(",");
+                }
+                sb.Append(ConvertFromObjectToJSON(item, currency));
+            }
+            return sb.Append("]").ToString();
         }
 
         public static string HashtableToJSON(Hashtable table)
@@ -187,27 +203,7 @@ namespace DotNetNuke.Professional.Commerce.Utilities
 
         private static string Escape(string value)
         {
-            if (string.IsNullOrEmpty(value))
-            {
-                return string.Empty;
-            }
-            StringBuilder sb = new StringBuilder();
-            foreach (char c in value)
-            {
-                switch (c)
-                {
-                    case '"': sb.Append("\\\""); break;
-                    case '\\': sb.Append("\\\\"); break;
-                    case '\n': sb.Append("\\n"); break;
-                    case '\r': sb.Append("\\r"); break;
-                    case '\t': sb.Append("\\t"); break;
-                    default:
-                        if (c < ' ' || c == '<' || c == '>') sb.AppendFormat("\\u{0:x4}", (int)c);
-                        else sb.Append(c);
-                        break;
-                }
-            }
-            return sb.ToString();
+            return HttpUtility.JavaScriptStringEncode(value);
         }
     }
 }

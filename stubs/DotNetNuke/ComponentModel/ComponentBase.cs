@@ -9,10 +9,5 @@ namespace DotNetNuke.ComponentModel
         {
             get { return _instance; }
         }
-
-        public static void RegisterInstance(TContract instance)
-        {
-            _instance = instance;
-        }
     }
 }

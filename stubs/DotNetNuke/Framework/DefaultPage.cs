@@ -32,11 +32,7 @@ namespace DotNetNuke.Framework
         protected override void OnInit(EventArgs e)
         {
             base.OnInit(e);
-            var alias = PortalController.GetPortalAliasByRequest(Request);
-            int tabId;
-            if (!int.TryParse(Request.QueryString["tabid"], out tabId)) tabId = -1;
-            var settings = new PortalSettings(tabId, alias);
-            Context.Items["PortalSettings"] = settings;
+            var settings = PortalController.GetCurrentPortalSettings();
             var user = UserController.GetCurrentUserInfo();
             Title = settings.PortalName + " > " + settings.ActiveTab.TabName;
 

@@ -3,6 +3,7 @@ using System;
 using System.Web.UI;
 using System.Web.UI.WebControls;
 using DotNetNuke.Common;
+using DotNetNuke.Common.Utilities;
 using DotNetNuke.Entities.Portals;
 using DotNetNuke.Entities.Users;
 using DotNetNuke.Security.Membership;
@@ -48,8 +49,7 @@ namespace DotNetNuke.Framework
                 return;
             }
             UserController.UserLogin(settings.PortalId, user, settings.PortalName, Page.Request.UserHostAddress, false);
-            var returnUrl = Page.Request.QueryString["returnurl"];
-            if (string.IsNullOrEmpty(returnUrl) || !returnUrl.StartsWith("/")) returnUrl = Globals.NavigateURL(settings.HomeTabId);
+            var returnUrl = UrlUtils.ValidReturnUrl(Page.Request.QueryString["returnurl"]) ?? Globals.NavigateURL(settings.HomeTabId);
             Page.Response.Redirect(returnUrl, false);
             Context.ApplicationInstance.CompleteRequest();
         }

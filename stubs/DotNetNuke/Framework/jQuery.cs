@@ -5,8 +5,7 @@ namespace DotNetNuke.Framework
 {
     public partial class jQuery
     {
-        public const string JQueryFile = "~/Resources/Shared/Scripts/jquery/jquery.min.js";
-        public const string JQueryUIFile = "~/Resources/Shared/Scripts/jquery/jquery-ui.min.js";
+        public const string JQueryFile = "~/Resources/Shared/scripts/jquery/jquery.min.js";
 
         public static void RequestRegistration()
         {

@@ -20,15 +20,5 @@ namespace DotNetNuke.Common.Utilities
         {
             return ConfigurationManager.AppSettings[setting];
         }
-
-        public static string GetDataBaseOwner()
-        {
-            return "";
-        }
-
-        public static string GetObjectQualifer()
-        {
-            return "";
-        }
     }
 }

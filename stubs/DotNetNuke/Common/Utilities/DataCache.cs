@@ -61,21 +61,6 @@ namespace DotNetNuke.Common.Utilities
             RemoveCache("UserInfo_" + PortalId + "_" + username);
         }
 
-        public static void ClearModuleCache(int TabId)
-        {
-            ClearCache();
-        }
-
-        public static void ClearTabsCache(int PortalId)
-        {
-            ClearCache();
-        }
-
-        public static void ClearPortalCache(int PortalId, bool Cascade)
-        {
-            ClearCache();
-        }
-
         public static void ClearCache()
         {
             if (HttpRuntime.Cache != null)

@@ -49,11 +49,6 @@ namespace DotNetNuke.Common.Utilities
             return objValue == null || objValue == DBNull.Value ? (objField is DateTime ? (object)NullDate : SetNull(objField == null ? typeof(object) : objField.GetType())) : objValue;
         }
 
-        public static int SetNullInteger(object objValue) { return objValue == null || objValue == DBNull.Value ? NullInteger : Convert.ToInt32(objValue); }
-        public static string SetNullString(object objValue) { return objValue == null || objValue == DBNull.Value ? NullString : Convert.ToString(objValue); }
-        public static DateTime SetNullDateTime(object objValue) { return objValue == null || objValue == DBNull.Value ? NullDate : Convert.ToDateTime(objValue); }
-        public static bool SetNullBoolean(object objValue) { return objValue != null && objValue != DBNull.Value && Convert.ToBoolean(objValue); }
-
         public static object GetNull(object objField, object objDBNull)
         {
             return IsNull(objField) ? objDBNull : objField;

@@ -13,11 +13,6 @@ namespace DotNetNuke.Entities.Modules
                 "SELECT * FROM ModuleControls WHERE ControlKey = @p0 AND (ModuleDefID = @p1 OR (@p1 = -1 AND ModuleDefID IS NULL)) ORDER BY ModuleControlID", controlKey ?? "", moduleDefID));
         }
 
-        public static ModuleControlInfo GetModuleControl(int moduleControlID)
-        {
-            return CBO.FillObject<ModuleControlInfo>(DataProvider.Instance().Query("SELECT * FROM ModuleControls WHERE ModuleControlID = @p0", moduleControlID));
-        }
-
         public static Dictionary<string, ModuleControlInfo> GetModuleControlsByModuleDefinitionID(int moduleDefID)
         {
             var controls = new Dictionary<string, ModuleControlInfo>();

@@ -42,11 +42,6 @@ namespace DotNetNuke.Entities.Modules
             return CBO.FillObject<ModuleInfo>(DataProvider.Instance().Query(ModuleSelect + "WHERE m.ModuleID = @p0 AND tm.TabID = @p1", moduleID, tabID)) ?? GetModule(moduleID);
         }
 
-        public ModuleInfo GetTabModule(int tabModuleID)
-        {
-            return CBO.FillObject<ModuleInfo>(DataProvider.Instance().Query(ModuleSelect + "WHERE tm.TabModuleID = @p0", tabModuleID));
-        }
-
         public Dictionary<int, ModuleInfo> GetTabModules(int tabID)
         {
             var modules = new Dictionary<int, ModuleInfo>();
@@ -60,11 +55,6 @@ namespace DotNetNuke.Entities.Modules
         public ArrayList GetModules(int portalID)
         {
             return CBO.FillCollection(DataProvider.Instance().Query(ModuleSelect + "WHERE m.PortalID = @p0 ORDER BY m.ModuleID", portalID), typeof(ModuleInfo));
-        }
-
-        public ArrayList GetModulesByDefinition(int portalID, string friendlyName)
-        {
-            return CBO.FillCollection(DataProvider.Instance().Query(ModuleSelect + "WHERE m.PortalID = @p0 AND md.FriendlyName = @p1 ORDER BY m.ModuleID", portalID, friendlyName), typeof(ModuleInfo));
         }
 
         public ModuleInfo GetModuleByDefinition(int portalId, string friendlyName)
@@ -87,25 +77,6 @@ namespace DotNetNuke.Entities.Modules
             return module.ModuleID;
         }
 
-        public void UpdateModule(ModuleInfo module)
-        {
-            DataProvider.Instance().Execute("UPDATE Modules SET AllTabs = @p1, IsDeleted = @p2, InheritViewPermissions = @p3 WHERE ModuleID = @p0", module.ModuleID, module.AllTabs, module.IsDeleted, module.InheritViewPermissions);
-            DataProvider.Instance().Execute("UPDATE TabModules SET ModuleTitle = @p1, PaneName = @p2, ModuleOrder = @p3, CacheTime = @p4, ContainerSrc = @p5, Header = @p6, Footer = @p7, DisplayTitle = @p8 WHERE TabModuleID = @p0",
-                module.TabModuleID, module.ModuleTitle, module.PaneName, module.ModuleOrder, module.CacheTime, module.ContainerSrc, module.Header, module.Footer, module.DisplayTitle);
-        }
-
-        public void DeleteTabModule(int tabId, int moduleId, bool softDelete)
-        {
-            if (softDelete) DataProvider.Instance().Execute("UPDATE TabModules SET IsDeleted = 1 WHERE TabID = @p0 AND ModuleID = @p1", tabId, moduleId);
-            else DataProvider.Instance().Execute("DELETE FROM TabModules WHERE TabID = @p0 AND ModuleID = @p1", tabId, moduleId);
-        }
-
-        public void DeleteModule(int moduleId)
-        {
-            DataProvider.Instance().Execute("DELETE FROM TabModules WHERE ModuleID = @p0", moduleId);
-            DataProvider.Instance().Execute("DELETE FROM Modules WHERE ModuleID = @p0", moduleId);
-        }
-
         public Hashtable GetModuleSettings(int ModuleId)
         {
             return ReadSettings(DataProvider.Instance().Query("SELECT SettingName, SettingValue FROM ModuleSettings WHERE ModuleID = @p0", ModuleId));
@@ -124,16 +95,6 @@ namespace DotNetNuke.Entities.Modules
         public void UpdateTabModuleSetting(int TabModuleId, string SettingName, string SettingValue)
         {
             DataProvider.Instance().Execute("REPLACE INTO TabModuleSettings (TabModuleID, SettingName, SettingValue) VALUES (@p0, @p1, @p2)", TabModuleId, SettingName, SettingValue);
-        }
-
-        public void DeleteModuleSetting(int ModuleId, string SettingName)
-        {
-            DataProvider.Instance().Execute("DELETE FROM ModuleSettings WHERE ModuleID = @p0 AND SettingName = @p1", ModuleId, SettingName);
-        }
-
-        public void DeleteTabModuleSetting(int TabModuleId, string SettingName)
-        {
-            DataProvider.Instance().Execute("DELETE FROM TabModuleSettings WHERE TabModuleID = @p0 AND SettingName = @p1", TabModuleId, SettingName);
         }
 
         public static void SynchronizeModule(int moduleID)

@@ -97,7 +97,7 @@ namespace DotNetNuke.Entities.Portals
 
         public string DefaultPortalAlias
         {
-            get { return PortalAlias == null ? PrimaryAlias(PortalId) : PortalAlias.HTTPAlias; }
+            get { return PortalAlias != null ? PortalAlias.HTTPAlias : new PortalAliasController().GetPortalAliasArrayByPortalID(PortalId).Cast<PortalAliasInfo>().Select(a => a.HTTPAlias).FirstOrDefault() ?? ""; }
         }
 
         public int DefaultTabId

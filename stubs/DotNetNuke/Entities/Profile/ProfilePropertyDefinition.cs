@@ -15,7 +15,6 @@ namespace DotNetNuke.Entities.Profile
         public int PortalId { get; set; }
         public string PropertyName { get; set; }
         public string PropertyValue { get; set; }
-        public string PropertyCategory { get; set; }
         public string DefaultValue { get; set; }
         public bool Required { get; set; }
         public bool Visible { get; set; }

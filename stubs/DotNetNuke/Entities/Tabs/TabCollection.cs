@@ -7,10 +7,5 @@ namespace DotNetNuke.Entities.Tabs
     [Serializable]
     public partial class TabCollection : Dictionary<int, TabInfo>
     {
-        public TabInfo WithTabId(int tabId)
-        {
-            TabInfo tab;
-            return TryGetValue(tabId, out tab) ? tab : null;
-        }
     }
 }

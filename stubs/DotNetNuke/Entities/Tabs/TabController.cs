@@ -62,11 +62,6 @@ namespace DotNetNuke.Entities.Tabs
             return tabs;
         }
 
-        public ArrayList GetTabsByParentId(int ParentId)
-        {
-            return CBO.FillCollection(DataProvider.Instance().Query(TabSelect + "WHERE t.ParentId = @p0 ORDER BY t.TabOrder", ParentId), typeof(TabInfo));
-        }
-
         // All tabs of a portal in menu order (TabOrder), deleted ones too.
         internal static List<TabInfo> GetTabs(int portalId)
         {

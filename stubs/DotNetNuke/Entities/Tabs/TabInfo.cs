@@ -69,11 +69,6 @@ namespace DotNetNuke.Entities.Tabs
             get { return Globals.ApplicationPath + "/Portals/_default/Skins/Plain/"; }
         }
 
-        public string ContainerPath
-        {
-            get { return Globals.ApplicationPath + "/Portals/_default/Containers/Plain/"; }
-        }
-
         public string FullUrl
         {
             get { return string.IsNullOrEmpty(Url) ? Globals.NavigateURL(TabID) : Url; }

@@ -1,5 +1,4 @@
 // Stand-in for the platform's UserController, part 007's members: online users and the search by a profile property.
-using System;
 using System.Collections;
 using DotNetNuke.Data;
 
@@ -25,21 +24,11 @@ namespace DotNetNuke.Entities.Users
 
         public static ArrayList GetUsersByProfileProperty(int portalId, string propertyName, string propertyValue, int pageIndex, int pageSize, ref int totalRecords)
         {
-            var all = new ArrayList();
             // First and last name are kept with the user, the other properties in Profile.
-            using (var dr = DataProvider.Instance().Query(UserSelect +
+            return Page(UserSelect +
                 "WHERE u.IsDeleted = 0 AND (up.UserId IS NOT NULL OR u.IsSuperUser = 1) AND ((@p1 = 'FirstName' AND u.FirstName LIKE @p2) OR " +
-                "(@p1 = 'LastName' AND u.LastName LIKE @p2) OR EXISTS (SELECT 1 FROM Profile p WHERE p.UserID = u.UserID AND p.PropertyName = @p1 AND p.PropertyValue LIKE @p2)) " +
-                "ORDER BY u.Username", portalId, propertyName, propertyValue))
-            {
-                while (dr.Read())
-                {
-                    all.Add(Read(dr));
-                }
-            }
-            totalRecords = all.Count;
-            int start = Math.Max(0, pageIndex) * pageSize;
-            return start >= all.Count ? new ArrayList() : all.GetRange(start, Math.Min(pageSize, all.Count - start));
+                "(@p1 = 'LastName' AND u.LastName LIKE @p2) OR EXISTS (SELECT 1 FROM Profile p WHERE p.UserID = u.UserID AND p.PropertyName = @p1 AND p.PropertyValue LIKE @p2))",
+                pageIndex, pageSize, ref totalRecords, portalId, propertyName, propertyValue);
         }
     }
 }

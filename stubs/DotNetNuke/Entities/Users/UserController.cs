@@ -80,17 +80,17 @@ namespace DotNetNuke.Entities.Users
 
         public static ArrayList GetUsers(int portalId, int pageIndex, int pageSize, ref int totalRecords)
         {
-            return Page(UserSelect + "WHERE u.IsDeleted = 0 AND up.UserId IS NOT NULL", "", portalId, pageIndex, pageSize, ref totalRecords);
+            return Page(UserSelect + "WHERE u.IsDeleted = 0 AND up.UserId IS NOT NULL", pageIndex, pageSize, ref totalRecords, portalId);
         }
 
         public static ArrayList GetUsersByUserName(int portalId, string userNameToMatch, int pageIndex, int pageSize, ref int totalRecords)
         {
-            return Page(UserSelect + "WHERE u.IsDeleted = 0 AND (up.UserId IS NOT NULL OR u.IsSuperUser = 1) AND u.Username LIKE @p1", userNameToMatch, portalId, pageIndex, pageSize, ref totalRecords);
+            return Page(UserSelect + "WHERE u.IsDeleted = 0 AND (up.UserId IS NOT NULL OR u.IsSuperUser = 1) AND u.Username LIKE @p1", pageIndex, pageSize, ref totalRecords, portalId, userNameToMatch);
         }
 
         public static ArrayList GetUsersByEmail(int portalId, string emailToMatch, int pageIndex, int pageSize, ref int totalRecords)
         {
-            return Page(UserSelect + "WHERE u.IsDeleted = 0 AND (up.UserId IS NOT NULL OR u.IsSuperUser = 1) AND u.Email LIKE @p1", emailToMatch, portalId, pageIndex, pageSize, ref totalRecords);
+            return Page(UserSelect + "WHERE u.IsDeleted = 0 AND (up.UserId IS NOT NULL OR u.IsSuperUser = 1) AND u.Email LIKE @p1", pageIndex, pageSize, ref totalRecords, portalId, emailToMatch);
         }
 
         public static UserInfo ValidateUser(int portalId, string Username, string Password, string VerificationCode, string PortalName, string IP, ref UserLoginStatus loginStatus)
@@ -244,10 +244,10 @@ namespace DotNetNuke.Entities.Users
             return user;
         }
 
-        private static ArrayList Page(string sql, string match, int portalId, int pageIndex, int pageSize, ref int totalRecords)
+        private static ArrayList Page(string sql, int pageIndex, int pageSize, ref int totalRecords, params object[] values)
         {
             var all = new ArrayList();
-            using (var dr = DataProvider.Instance().Query(sql + " ORDER BY u.Username", portalId, match))
+            using (var dr = DataProvider.Instance().Query(sql + " ORDER BY u.Username", values))
             {
                 while (dr.Read()) all.Add(Read(dr));
             }

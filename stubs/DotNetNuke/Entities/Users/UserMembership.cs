@@ -13,12 +13,9 @@ namespace DotNetNuke.Entities.Users
         }
 
         public bool Approved { get; set; }
-        public bool LockedOut { get; set; }
         public bool IsOnLine { get; set; }
         public string Password { get; set; }
-        public string PasswordQuestion { get; set; }
         public string PasswordAnswer { get; set; }
-        public bool UpdatePassword { get; set; }
         public DateTime CreatedDate { get; set; }
         public DateTime LastLoginDate { get; set; }
     }

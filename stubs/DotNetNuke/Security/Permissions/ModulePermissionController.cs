@@ -27,16 +27,6 @@ namespace DotNetNuke.Security.Permissions
             return CanEditModuleContent(module);
         }
 
-        public static bool CanAdminModule(ModuleInfo module)
-        {
-            return IsAdministrator();
-        }
-
-        public static bool HasModulePermission(int moduleId, int tabId, string permissionKey)
-        {
-            return IsAdministrator() || PortalSecurity.IsInRoles(ModuleRoles(moduleId, permissionKey));
-        }
-
         public static bool HasModuleAccess(SecurityAccessLevel accessLevel, string permissionKey, ModuleInfo moduleConfiguration)
         {
             switch (accessLevel)

@@ -30,12 +30,6 @@ namespace DotNetNuke.Security.Permissions
             return ModulePermissionController.IsAdministrator() || (tab != null && PortalSecurity.IsInRoles(tab.AdministratorRoles));
         }
 
-        public static bool HasTabPermission(string permissionKey)
-        {
-            var settings = PortalController.GetCurrentPortalSettings();
-            return settings != null && (ModulePermissionController.IsAdministrator() || PortalSecurity.IsInRoles(TabRoles(settings.ActiveTab.TabID, permissionKey)));
-        }
-
         internal static string TabRoles(int tabId, string permissionKey)
         {
             var roles = new List<string>();

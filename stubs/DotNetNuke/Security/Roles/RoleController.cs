@@ -65,18 +65,6 @@ namespace DotNetNuke.Security.Roles
             return users;
         }
 
-        public UserRoleInfo GetUserRole(int PortalID, int UserId, int RoleId)
-        {
-            return CBO.FillObject<UserRoleInfo>(DataProvider.Instance().Query(UserRoleSelect + "WHERE ur.UserID = @p0 AND ur.RoleID = @p1", UserId, RoleId));
-        }
-
-        public int AddRole(RoleInfo objRoleInfo)
-        {
-            objRoleInfo.RoleID = DataProvider.Instance().Execute("INSERT INTO Roles (PortalID, RoleName, Description, IsPublic, AutoAssignment, RoleGroupID) VALUES (@p0, @p1, @p2, @p3, @p4, @p5)",
-                objRoleInfo.PortalID, objRoleInfo.RoleName, objRoleInfo.Description, objRoleInfo.IsPublic, objRoleInfo.AutoAssignment, objRoleInfo.RoleGroupID);
-            return objRoleInfo.RoleID;
-        }
-
         public void AddUserRole(int PortalID, int UserId, int RoleId, DateTime ExpiryDate)
         {
             AddUserRole(PortalID, UserId, RoleId, Null.NullDate, ExpiryDate);
@@ -87,11 +75,6 @@ namespace DotNetNuke.Security.Roles
             DataProvider.Instance().Execute("DELETE FROM UserRoles WHERE UserID = @p0 AND RoleID = @p1", UserId, RoleId);
             DataProvider.Instance().Execute("INSERT INTO UserRoles (UserID, RoleID, EffectiveDate, ExpiryDate) VALUES (@p0, @p1, @p2, @p3)",
                 UserId, RoleId, Null.IsNull(EffectiveDate) ? (object)DBNull.Value : EffectiveDate, Null.IsNull(ExpiryDate) ? (object)DBNull.Value : ExpiryDate);
-        }
-
-        public bool DeleteUserRole(int PortalId, int UserId, int RoleId)
-        {
-            return DataProvider.Instance().Execute("DELETE FROM UserRoles WHERE UserID = @p0 AND RoleID = @p1", UserId, RoleId) > 0;
         }
     }
 }

@@ -68,11 +68,6 @@ namespace DotNetNuke.Services.Exceptions
             else throw new HttpException(500, exc.Message, exc);
         }
 
-        public static void ProcessSchedulerException(Exception exc)
-        {
-            LogException(exc);
-        }
-
         public static void LogException(Exception exc)
         {
             if (exc == null || exc is ThreadAbortException) return;

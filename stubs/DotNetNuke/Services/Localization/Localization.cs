@@ -22,11 +22,6 @@ namespace DotNetNuke.Services.Localization
 
         private static readonly Dictionary<string, Dictionary<string, string>> files = new Dictionary<string, Dictionary<string, string>>(StringComparer.OrdinalIgnoreCase);
 
-        public static string SystemLocale
-        {
-            get { return "en-US"; }
-        }
-
         public static string CurrentCulture
         {
             get { return CultureInfo.CurrentCulture.Name; }
@@ -78,18 +73,6 @@ namespace DotNetNuke.Services.Localization
         public static void LocalizeDataGrid(ref DataGrid grid, string ResourceFile)
         {
             foreach (DataGridColumn column in grid.Columns)
-            {
-                if (!string.IsNullOrEmpty(column.HeaderText))
-                {
-                    var text = GetString(column.HeaderText + ".Header", ResourceFile);
-                    if (!string.IsNullOrEmpty(text)) column.HeaderText = text;
-                }
-            }
-        }
-
-        public static void LocalizeGridView(ref GridView grid, string ResourceFile)
-        {
-            foreach (DataControlField column in grid.Columns)
             {
                 if (!string.IsNullOrEmpty(column.HeaderText))
                 {

@@ -11,10 +11,5 @@ namespace DotNetNuke.UI.Skins
         {
             get { return PortalController.GetCurrentPortalSettings(); }
         }
-
-        public bool AdminMode
-        {
-            get { return TabPermissionController.CanAdminPage(); }
-        }
     }
 }

@@ -12,7 +12,6 @@ namespace DotNetNuke.Entities.Content.Taxonomy
             ChildTerms = new List<Term>();
         }
 
-        public int TermId { get; set; }
         public string Name { get; set; }
         public List<Term> ChildTerms { get; set; }
     }

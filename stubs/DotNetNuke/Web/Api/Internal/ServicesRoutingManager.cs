@@ -34,7 +34,6 @@ namespace DotNetNuke.Web.Api.Internal
             }
             var config = GlobalConfiguration.Configuration;
             config.Services.Replace(typeof(IHttpControllerSelector), new NamespaceHttpControllerSelector(config));
-            config.MessageHandlers.Add(new PortalContextHandler());
             config.EnsureInitialized();
         }
 
