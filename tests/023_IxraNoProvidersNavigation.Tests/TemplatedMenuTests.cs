@@ -71,22 +71,19 @@ namespace Navigation.Tests
         [InlineData("portal:", "Portals/0")]
         public void MenuTemplateMeta_WithSkinOrPortalPrefix_LoadsTheTemplateFromThatFolder(string prefix, string folder)
         {
-            // A copy of the default template, with a mark of its own, in the skin's or the portal's folder.
+            // A copy of the default template, with a mark of its own, in the skin's or the portal's folder. It stays there:
+            // deleting or rewriting a control that the site has compiled makes Mono restart the application, which breaks
+            // the requests of the tests that follow.
             var site = Path.Combine(SiteClient.BuildFolder(), "site");
             var template = Path.Combine(site, folder, "MenuTestTemplate.ascx");
-            File.WriteAllText(template, File.ReadAllText(Path.Combine(site, "Providers/NavigationProviders/TemplatedDORVATORMenuNavigationProvider/Default.ascx"))
-                                            .Replace("class=\"menuTemplate\"", "class=\"menuTemplate " + prefix.TrimEnd(':') + "\""));
-            try
-            {
-                var parent = AddPage("Located", null, "<meta name=\"menuTemplate\" content=\"" + prefix + "MenuTestTemplate\"/>");
-                AddPage("Child", parent, "");
-                var menu = Menu(new SiteClient().Get("Default.aspx"));
-                Assert.Matches(">Located</a><ul><li><div class=\"menuTemplate " + prefix.TrimEnd(':') + "\">\\s*<ul><li><a href=\"[^\"]*\">Child</a>", menu);
-            }
-            finally
-            {
-                File.Delete(template);
-            }
+            var text = File.ReadAllText(Path.Combine(site, "Providers/NavigationProviders/TemplatedDORVATORMenuNavigationProvider/Default.ascx"))
+                           .Replace("class=\"menuTemplate\"", "class=\"menuTemplate " + prefix.TrimEnd(':') + "\"");
+            if (!File.Exists(template) || File.ReadAllText(template) != text) File.WriteAllText(template, text);
+
+            var parent = AddPage("Located", null, "<meta name=\"menuTemplate\" content=\"" + prefix + "MenuTestTemplate\"/>");
+            AddPage("Child", parent, "");
+            var menu = Menu(new SiteClient().Get("Default.aspx"));
+            Assert.Matches(">Located</a><ul><li><div class=\"menuTemplate " + prefix.TrimEnd(':') + "\">\\s*<ul><li><a href=\"[^\"]*\">Child</a>", menu);
         }
 
         [Fact]
