@@ -25,8 +25,7 @@ log() { echo "[site] $*"; }
 
 build() {
   log "building Enterprise.sln into $SITE"
-  dotnet build "$ROOT/Enterprise.sln" -nologo -v:q -clp:ErrorsOnly || return 1
-  mkdir -p "$SITE/Portals/0" "$MAIL"
+  dotnet build "$ROOT/Enterprise.sln" -nologo -v:q -clp:ErrorsOnly
 }
 
 sql() { mariadb --no-defaults --socket="$RUN/mysql.sock" -uroot "$@"; }

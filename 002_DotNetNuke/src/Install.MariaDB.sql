@@ -222,64 +222,6 @@ BEGIN
   FROM Workflow w WHERE w.PortalID = p_PortalID OR w.PortalID IS NULL ORDER BY w.WorkflowName;
 END //
 
-CREATE PROCEDURE GetWorkflowStates(IN p_WorkflowID INT)
-BEGIN
-  SELECT w.PortalID, w.WorkflowID, w.WorkflowName, w.Description, w.IsDeleted, s.StateID, s.StateName, s.`Order`, s.Notify, s.NotifyAdmin, s.IsActive
-  FROM WorkflowStates s JOIN Workflow w ON w.WorkflowID = s.WorkflowID WHERE s.WorkflowID = p_WorkflowID ORDER BY s.`Order`;
-END //
-
-CREATE PROCEDURE GetWorkflow(IN p_WorkflowID INT)
-BEGIN
-  SELECT * FROM Workflow WHERE WorkflowID = p_WorkflowID;
-END //
-
-CREATE PROCEDURE GetWorkflowState(IN p_StateID INT)
-BEGIN
-  SELECT w.PortalID, w.WorkflowID, w.WorkflowName, w.Description, w.IsDeleted, s.StateID, s.StateName, s.`Order`, s.Notify, s.NotifyAdmin, s.IsActive
-  FROM WorkflowStates s JOIN Workflow w ON w.WorkflowID = s.WorkflowID WHERE s.StateID = p_StateID;
-END //
-
-CREATE PROCEDURE AddWorkflow(IN p_PortalID INT, IN p_WorkflowName VARCHAR(50), IN p_Description VARCHAR(2000), IN p_IsDeleted TINYINT(1))
-BEGIN
-  INSERT INTO Workflow (PortalID, WorkflowName, Description, IsDeleted) VALUES (p_PortalID, p_WorkflowName, p_Description, p_IsDeleted);
-  SELECT LAST_INSERT_ID();
-END //
-
-CREATE PROCEDURE UpdateWorkflow(IN p_WorkflowID INT, IN p_WorkflowName VARCHAR(50), IN p_Description VARCHAR(2000), IN p_IsDeleted TINYINT(1))
-BEGIN
-  UPDATE Workflow SET WorkflowName = p_WorkflowName, Description = p_Description, IsDeleted = p_IsDeleted WHERE WorkflowID = p_WorkflowID;
-END //
-
-CREATE PROCEDURE AddWorkflowState(IN p_WorkflowID INT, IN p_StateName VARCHAR(50), IN p_Order INT, IN p_Notify TINYINT(1), IN p_NotifyAdmin TINYINT(1), IN p_IsActive TINYINT(1))
-BEGIN
-  INSERT INTO WorkflowStates (WorkflowID, StateName, `Order`, Notify, NotifyAdmin, IsActive) VALUES (p_WorkflowID, p_StateName, p_Order, p_Notify, p_NotifyAdmin, p_IsActive);
-  SELECT LAST_INSERT_ID();
-END //
-
-CREATE PROCEDURE UpdateWorkflowState(IN p_StateID INT, IN p_StateName VARCHAR(50), IN p_Order INT, IN p_Notify TINYINT(1), IN p_NotifyAdmin TINYINT(1), IN p_IsActive TINYINT(1))
-BEGIN
-  UPDATE WorkflowStates SET StateName = p_StateName, `Order` = p_Order, Notify = p_Notify, NotifyAdmin = p_NotifyAdmin, IsActive = p_IsActive WHERE StateID = p_StateID;
-END //
-
--- A state can be deleted while no content version is in it.
-CREATE PROCEDURE CanDeleteWorkFlowState(IN p_StateID INT)
-BEGIN
-  SELECT CASE WHEN EXISTS (SELECT 1 FROM HtmlText WHERE StateID = p_StateID) THEN 0 ELSE 1 END;
-END //
-
-CREATE PROCEDURE DeleteWorkflowState(IN p_StateID INT)
-BEGIN
-  DELETE FROM WorkflowStatePermission WHERE StateID = p_StateID;
-  DELETE FROM WorkflowStates WHERE StateID = p_StateID;
-END //
-
-CREATE PROCEDURE GetWorkflowStatePermissions()
-BEGIN
-  SELECT p.*, k.PermissionCode, k.PermissionKey, k.PermissionName, r.RoleName, u.Username, u.DisplayName
-  FROM WorkflowStatePermission p JOIN WorkflowPermissionKeys k ON k.PermissionID = p.PermissionID
-  LEFT JOIN Roles r ON r.RoleID = p.RoleID LEFT JOIN Users u ON u.UserID = p.UserID;
-END //
-
 CREATE PROCEDURE GetWorkflowStatePermissionsByStateID(IN p_StateID INT)
 BEGIN
   SELECT p.WorkflowStatePermissionID, p.StateID, p.PermissionID, IFNULL(p.RoleID, -4) AS RoleID, p.AllowAccess, IFNULL(p.UserID, -1) AS UserID,
@@ -287,48 +229,6 @@ BEGIN
   FROM WorkflowStatePermission p JOIN WorkflowPermissionKeys k ON k.PermissionID = p.PermissionID
   LEFT JOIN Roles r ON r.RoleID = p.RoleID LEFT JOIN Users u ON u.UserID = p.UserID
   WHERE p.StateID = p_StateID;
-END //
-
-CREATE PROCEDURE GetPermissionsByStateID(IN p_StateID INT)
-BEGIN
-  SELECT k.PermissionID, k.PermissionCode, k.PermissionKey, k.PermissionName FROM WorkflowPermissionKeys k
-  WHERE k.PermissionCode = 'SYSTEM_WORKFLOWSTATE' OR k.PermissionID IN (SELECT PermissionID FROM WorkflowStatePermission WHERE StateID = p_StateID);
-END //
-
-CREATE PROCEDURE GetWorkflowStatePermission(IN p_WorkflowStatePermissionID INT)
-BEGIN
-  SELECT p.*, k.PermissionCode, k.PermissionKey, k.PermissionName FROM WorkflowStatePermission p
-  JOIN WorkflowPermissionKeys k ON k.PermissionID = p.PermissionID WHERE p.WorkflowStatePermissionID = p_WorkflowStatePermissionID;
-END //
-
-CREATE PROCEDURE DeleteWorkflowStatePermissionsByStateID(IN p_StateID INT)
-BEGIN
-  DELETE FROM WorkflowStatePermission WHERE StateID = p_StateID;
-END //
-
-CREATE PROCEDURE DeleteWorkflowStatePermissionsByUserID(IN p_UserID INT)
-BEGIN
-  DELETE FROM WorkflowStatePermission WHERE UserID = p_UserID;
-END //
-
-CREATE PROCEDURE DeleteWorkflowStatePermission(IN p_WorkflowStatePermissionID INT)
-BEGIN
-  DELETE FROM WorkflowStatePermission WHERE WorkflowStatePermissionID = p_WorkflowStatePermissionID;
-END //
-
-CREATE PROCEDURE AddWorkflowStatePermission(IN p_StateID INT, IN p_PermissionID INT, IN p_RoleID INT, IN p_AllowAccess TINYINT(1), IN p_UserID INT, IN p_CreatedByUserID INT)
-BEGIN
-  INSERT INTO WorkflowStatePermission (StateID, PermissionID, RoleID, AllowAccess, UserID, CreatedByUserID, CreatedOnDate, LastModifiedByUserID, LastModifiedOnDate)
-  VALUES (p_StateID, p_PermissionID, p_RoleID, p_AllowAccess, p_UserID, p_CreatedByUserID, NOW(), p_CreatedByUserID, NOW());
-  SELECT LAST_INSERT_ID();
-END //
-
-CREATE PROCEDURE UpdateWorkflowStatePermission(IN p_WorkflowStatePermissionID INT, IN p_StateID INT, IN p_PermissionID INT, IN p_RoleID INT,
-                                               IN p_AllowAccess TINYINT(1), IN p_UserID INT, IN p_LastModifiedByUserID INT)
-BEGIN
-  UPDATE WorkflowStatePermission SET StateID = p_StateID, PermissionID = p_PermissionID, RoleID = p_RoleID, AllowAccess = p_AllowAccess, UserID = p_UserID,
-         LastModifiedByUserID = p_LastModifiedByUserID, LastModifiedOnDate = NOW()
-  WHERE WorkflowStatePermissionID = p_WorkflowStatePermissionID;
 END //
 
 -- Copies each HTML workflow that has no content workflow of the same name in its portal, with its states and their permissions.

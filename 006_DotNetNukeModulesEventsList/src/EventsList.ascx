@@ -10,4 +10,3 @@
 </asp:DataGrid>
 <asp:Label ID="NoScheduledEvents" runat="server" />
 <asp:DropDownList ID="cboTimeZone" runat="server" Visible="false" />
-<asp:DataList ID="DataList1" runat="server" Visible="false" />

@@ -72,7 +72,7 @@ namespace DotNetNuke.Professional.IntegrityChecker.FileIntegrity
                     if (matchingAssembly != null)
                         Version = matchingAssembly.GetName().Version.ToString();
                 }
-                catch (System.Security.SecurityException)
+                catch (DotNetNuke.Services.Exceptions.SecurityException)
                 {
                     AttemptToLoadVersion = false;
                 }

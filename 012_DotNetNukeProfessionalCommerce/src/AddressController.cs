@@ -285,8 +285,7 @@ namespace DotNetNuke.Professional.Commerce
         }
 
         /// <summary>
-        /// Uses the given column (BillTo and ShipTo name the order's BillingAddress and
-        /// ShippingAddress) of the customer's newest order, ordered by PurchaseDate DESC with
+        /// Uses the given column of the customer's newest order, ordered by PurchaseDate DESC with
         /// a page size of 1. If there is none, or the read fails, it builds the address from the
         /// shopper's profile, including phone.
         /// </summary>
@@ -304,7 +303,7 @@ namespace DotNetNuke.Professional.Commerce
                     while (r.Read())
                     {
                         // If several rows come back, the last one wins.
-                        x = r[AddressType == "BillTo" ? "BillingAddress" : AddressType == "ShipTo" ? "ShippingAddress" : AddressType].ToString(); ;
+                        x = r[AddressType].ToString(); ;
                     }
                     r.Close();
                 }

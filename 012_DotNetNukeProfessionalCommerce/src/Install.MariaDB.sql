@@ -1,6 +1,6 @@
--- Commerce (part 012): the store's tables and the Commerce_* procedures its SqlDataProvider calls
--- (values by position), the module's registration, and a few products, a discount code, a tax rate
--- and the e-mail templates to start with.
+-- Commerce (part 012): the store's tables and the Commerce_* procedures that its SqlDataProvider calls
+-- for the store's jobs (values by position), the module's registration, and a few products, a discount
+-- code, a tax rate and the e-mail templates to start with.
 
 CREATE TABLE IF NOT EXISTS Commerce_Settings (
   PortalId INT NOT NULL, ModuleId INT NOT NULL, SettingName VARCHAR(100) NOT NULL, SettingValue TEXT NULL,
@@ -103,8 +103,6 @@ CREATE OR REPLACE PROCEDURE Commerce_Settings_List(IN pPortalId INT, IN pModuleI
 BEGIN SELECT SettingName, SettingValue FROM Commerce_Settings WHERE PortalId = pPortalId AND ModuleId = pModuleId; END //
 CREATE OR REPLACE PROCEDURE Commerce_Settings_Get(IN pPortalId INT, IN pModuleId INT, IN pSettingName VARCHAR(100))
 BEGIN SELECT SettingValue FROM Commerce_Settings WHERE PortalId = pPortalId AND ModuleId = pModuleId AND SettingName = pSettingName; END //
-CREATE OR REPLACE PROCEDURE Commerce_Settings_Delete(IN pPortalId INT, IN pModuleId INT, IN pSettingName VARCHAR(100))
-BEGIN DELETE FROM Commerce_Settings WHERE PortalId = pPortalId AND ModuleId = pModuleId AND SettingName = pSettingName; END //
 CREATE OR REPLACE PROCEDURE Commerce_Settings_Save(IN pPortalId INT, IN pModuleId INT, IN pSettingName VARCHAR(100), IN pSettingValue TEXT)
 BEGIN
   INSERT INTO Commerce_Settings (PortalId, ModuleId, SettingName, SettingValue) VALUES (pPortalId, pModuleId, pSettingName, pSettingValue)
@@ -159,11 +157,6 @@ BEGIN
 END //
 CREATE OR REPLACE PROCEDURE Commerce_Product_ChangeSort(IN pPortalId INT, IN pModuleId INT, IN pProductId CHAR(36), IN pSortDirection INT)
 BEGIN UPDATE Commerce_Products SET SortOrder = SortOrder + pSortDirection WHERE PortalId = pPortalId AND ProductId = pProductId; END //
-CREATE OR REPLACE PROCEDURE Commerce_Product_Performance(IN pPortalId INT, IN pModuleId INT, IN pProductId CHAR(36))
-BEGIN
-  SELECT COUNT(d.OrderDetailsId) AS UnitsSold, COALESCE(SUM(d.SubTotal), 0) AS TotalAmount FROM Commerce_OrderDetails d
-  JOIN Commerce_Orders o ON o.OrderId = d.OrderId WHERE o.PortalId = pPortalId AND d.ProductId = pProductId AND o.IsDeleted = 0;
-END //
 CREATE OR REPLACE PROCEDURE Commerce_ProductGroup_Save(IN pProductGroupId INT, IN pPortalId INT, IN pModuleId INT, IN pGroupName VARCHAR(200))
 BEGIN
   IF pProductGroupId > 0 THEN
@@ -177,16 +170,6 @@ BEGIN
 END //
 CREATE OR REPLACE PROCEDURE Commerce_ProductGroup_List(IN pPortalId INT, IN pModuleId INT)
 BEGIN SELECT * FROM Commerce_ProductGroups WHERE PortalId = pPortalId ORDER BY SortOrder, GroupName; END //
-CREATE OR REPLACE PROCEDURE Commerce_ProductGroup_Get(IN pPortalId INT, IN pModuleId INT, IN pProductGroupId INT)
-BEGIN SELECT * FROM Commerce_ProductGroups WHERE PortalId = pPortalId AND ProductGroupId = pProductGroupId; END //
-CREATE OR REPLACE PROCEDURE Commerce_ProductGroup_Delete(IN pPortalId INT, IN pModuleId INT, IN pProductGroupId INT, IN pDeleteProducts INT)
-BEGIN
-  IF pDeleteProducts = 1 THEN UPDATE Commerce_Products SET Deleted = 1 WHERE PortalId = pPortalId AND ProductGroupId = pProductGroupId;
-  ELSE UPDATE Commerce_Products SET ProductGroupId = -1 WHERE PortalId = pPortalId AND ProductGroupId = pProductGroupId; END IF;
-  DELETE FROM Commerce_ProductGroups WHERE PortalId = pPortalId AND ProductGroupId = pProductGroupId;
-END //
-CREATE OR REPLACE PROCEDURE Commerce_ProductGroup_ChangeSort(IN pModuleId INT, IN pProductGroupId INT, IN pSortDirection INT)
-BEGIN UPDATE Commerce_ProductGroups SET SortOrder = SortOrder + pSortDirection WHERE ProductGroupId = pProductGroupId; END //
 
 -- Cart
 CREATE OR REPLACE PROCEDURE Commerce_Cart_Save(IN pCartId INT, IN pShopperId CHAR(36), IN pPortalId INT, IN pUserId INT,
@@ -231,8 +214,6 @@ BEGIN
     VALUES (UUID(), pSessionId, pShopperId, pUserId, pProductId, pQty, pPrice, pSubTotal, pDiscount, pDiscountId, pNote, pProductSku, pProductName);
   END IF;
 END //
-CREATE OR REPLACE PROCEDURE Commerce_OrderTemp_Delete(IN pSessionId VARCHAR(100))
-BEGIN DELETE FROM Commerce_OrderTemp WHERE SessionId = pSessionId OR ShopperId = pSessionId; END //
 CREATE OR REPLACE PROCEDURE Commerce_OrderTemp_List(IN pSessionId CHAR(36))
 BEGIN
   SELECT t.OrderItemId, t.ProductId, t.ProductSku, t.ProductName, t.Qty, t.Price, t.SubTotal, t.Discount, t.DiscountId, t.SessionId,
@@ -288,7 +269,7 @@ CREATE OR REPLACE PROCEDURE Commerce_Orders_ListByCustomer(IN pModuleId INT, IN 
   IN pSort VARCHAR(10), IN pSortColumn VARCHAR(50), IN pCustomerId INT, IN pStatus INT)
 BEGIN
   SELECT COUNT(*) AS TotalRecords FROM Commerce_Orders WHERE PortalId = pPortalId AND IsDeleted = 0 AND (CustomerId = pCustomerId OR UserId = pCustomerId);
-  SELECT o.* FROM Commerce_Orders o
+  SELECT o.*, o.BillingAddress AS BillTo, o.ShippingAddress AS ShipTo FROM Commerce_Orders o
   WHERE o.PortalId = pPortalId AND o.IsDeleted = 0 AND (o.CustomerId = pCustomerId OR o.UserId = pCustomerId) AND (pStatus < 0 OR o.OrderStatus = pStatus)
   ORDER BY o.PurchaseDate DESC LIMIT pPageSize OFFSET 0;
 END //
@@ -296,8 +277,6 @@ CREATE OR REPLACE PROCEDURE Commerce_Orders_Get(IN pModuleId INT, IN pPortalId I
 BEGIN SELECT * FROM Commerce_Orders WHERE PortalId = pPortalId AND OrderId = pOrderId; END //
 CREATE OR REPLACE PROCEDURE Commerce_Orders_GetByOrderNumber(IN pModuleId INT, IN pPortalId INT, IN pOrderNumber VARCHAR(50), IN pUserId INT)
 BEGIN SELECT * FROM Commerce_Orders WHERE PortalId = pPortalId AND InvoiceNumber = pOrderNumber AND IsDeleted = 0 LIMIT 1; END //
-CREATE OR REPLACE PROCEDURE Commerce_Orders_Delete(IN pPortalId INT, IN pModuleId INT, IN pOrderId CHAR(36))
-BEGIN DELETE FROM Commerce_OrderDetails WHERE OrderId = pOrderId; DELETE FROM Commerce_Orders WHERE PortalId = pPortalId AND OrderId = pOrderId; END //
 CREATE OR REPLACE PROCEDURE Commerce_OrderDetails_List(IN pOrderId CHAR(36))
 BEGIN
   SELECT d.OrderDetailsId, d.OrderId, d.ProductId, d.Price, d.Qty, d.Disc, d.Disc AS Discount, d.Misc, d.SubTotal, d.DiscountId, d.Note, d.OrderData,
@@ -389,9 +368,6 @@ CREATE OR REPLACE PROCEDURE Commerce_Discounts_GetUserUsageCount(IN pUserId INT,
 BEGIN SELECT COUNT(*) FROM Commerce_Orders WHERE (CustomerId = pUserId OR UserId = pUserId) AND DiscountId = pDiscountId AND IsDeleted = 0; END //
 CREATE OR REPLACE PROCEDURE Commerce_Discount_Get(IN pDiscountId INT, IN pPortalId INT, IN pModuleId INT)
 BEGIN SELECT * FROM Commerce_Discounts WHERE DiscountId = pDiscountId AND PortalId = pPortalId; END //
-CREATE OR REPLACE PROCEDURE Commerce_Discount_List(IN pPortalId INT, IN pModuleId INT, IN pPageIndex INT, IN pPageSize INT, IN pSort VARCHAR(10),
-  IN pSortColumn VARCHAR(50), IN pSearch VARCHAR(200))
-BEGIN SELECT * FROM Commerce_Discounts WHERE PortalId = pPortalId ORDER BY DiscountId LIMIT pPageSize; END //
 CREATE OR REPLACE PROCEDURE Commerce_Discount_ListReqProducts(IN pDiscountId INT)
 BEGIN
   SELECT r.RestrictId, r.ProductId, p.ProductName, r.QualifyStartDate, r.QualifyEndDate FROM Commerce_DiscountReqProducts r
@@ -482,12 +458,6 @@ BEGIN
     SELECT LAST_INSERT_ID();
   END IF;
 END //
-CREATE OR REPLACE PROCEDURE Commerce_Properties_RebuildSort(IN pPortalId INT, IN pObjectType INT, IN pObjectOwnerKey VARCHAR(200))
-BEGIN
-  SET @n = 0;
-  UPDATE Commerce_Properties SET SortPriority = (@n := @n + 1)
-  WHERE PortalId = pPortalId AND ObjectType = pObjectType AND ObjectOwnerKey = pObjectOwnerKey ORDER BY SortPriority, PropertyDefId;
-END //
 CREATE OR REPLACE PROCEDURE Commerce_Properties_DeleteDefTopicProp(IN pPortalId INT, IN pPropertyDefId INT)
 BEGIN DELETE FROM Commerce_Properties WHERE PortalId = pPortalId AND PropertyDefId = pPropertyDefId; END //
 
@@ -506,8 +476,6 @@ BEGIN
 END //
 CREATE OR REPLACE PROCEDURE Commerce_TaxRates_List(IN pPortalId INT, IN pModuleId INT)
 BEGIN SELECT * FROM Commerce_TaxRates WHERE PortalId = pPortalId ORDER BY TaxIdentifier, TaxQualifier; END //
-CREATE OR REPLACE PROCEDURE Commerce_TaxRates_Get(IN pPortalId INT, IN pTaxItemId INT)
-BEGIN SELECT * FROM Commerce_TaxRates WHERE PortalId = pPortalId AND TaxItemId = pTaxItemId; END //
 CREATE OR REPLACE PROCEDURE Commerce_TaxRates_Delete(IN pPortalId INT, IN pTaxItemId INT)
 BEGIN DELETE FROM Commerce_TaxRates WHERE PortalId = pPortalId AND TaxItemId = pTaxItemId; END //
 CREATE OR REPLACE PROCEDURE Commerce_TaxRates_GetRate(IN pPortalId INT, IN pModuleId INT, IN pCity VARCHAR(200), IN pState VARCHAR(200),
@@ -545,11 +513,6 @@ BEGIN
   SELECT InvoiceNumber, DATEDIFF(NOW(), PurchaseDate) AS DaysPending, GrandTotal FROM Commerce_Orders
   WHERE PortalId = pPortalId AND IsDeleted = 0 AND IsPaid = 0 ORDER BY PurchaseDate LIMIT 10;
 END //
-CREATE OR REPLACE PROCEDURE Commerce_DashBoard_SalesByMonth(IN pPortalId INT)
-BEGIN
-  SELECT YEAR(PurchaseDate) AS SalesYear, MONTH(PurchaseDate) AS SalesMonth, SUM(GrandTotal) AS TotalAmount FROM Commerce_Orders
-  WHERE PortalId = pPortalId AND IsDeleted = 0 AND IsPaid = 1 GROUP BY YEAR(PurchaseDate), MONTH(PurchaseDate) ORDER BY 1 DESC, 2 DESC;
-END //
 CREATE OR REPLACE PROCEDURE Commerce_DashBoard_MonthBestProducts(IN pPortalId INT)
 BEGIN
   SELECT p.ProductName, SUM(d.Qty) AS UnitsSold, SUM(d.SubTotal) AS TotalAmount FROM Commerce_OrderDetails d
@@ -559,19 +522,6 @@ BEGIN
 END //
 
 -- Templates (Template holds the HTML body; the text body is the same template)
-CREATE OR REPLACE PROCEDURE Commerce_Templates_Save(IN pTemplateId INT, IN pPortalId INT, IN pModuleId INT, IN pTemplateType INT, IN pIsSystem TINYINT,
-  IN pTitle VARCHAR(200), IN pSubject VARCHAR(400), IN pTemplate TEXT)
-BEGIN
-  IF pTemplateId > 0 THEN
-    UPDATE Commerce_Templates SET TemplateType = pTemplateType, IsSystem = pIsSystem, Title = pTitle, Subject = pSubject, Template = pTemplate,
-      DateUpdated = NOW() WHERE TemplateId = pTemplateId AND PortalId = pPortalId;
-    SELECT pTemplateId;
-  ELSE
-    INSERT INTO Commerce_Templates (PortalId, ModuleId, TemplateType, IsSystem, Title, Subject, Template)
-    VALUES (pPortalId, pModuleId, pTemplateType, pIsSystem, pTitle, pSubject, pTemplate);
-    SELECT LAST_INSERT_ID();
-  END IF;
-END //
 CREATE OR REPLACE PROCEDURE Commerce_Templates_Get(IN pTemplateId INT, IN pPortalId INT, IN pModuleId INT)
 BEGIN
   SELECT TemplateId, PortalId, ModuleId, TemplateType, IsSystem, Subject, Title, Template, Template AS TemplateHTML, Template AS TemplateText,
@@ -582,8 +532,6 @@ BEGIN
   SELECT TemplateId, PortalId, ModuleId, TemplateType, IsSystem, Subject, Title, Template, Template AS TemplateHTML, Template AS TemplateText,
     DateCreated, DateUpdated FROM Commerce_Templates WHERE PortalId = pPortalId ORDER BY Title;
 END //
-CREATE OR REPLACE PROCEDURE Commerce_Templates_Delete(IN pTemplateId INT, IN pPortalId INT, IN pModuleId INT)
-BEGIN DELETE FROM Commerce_Templates WHERE TemplateId = pTemplateId AND PortalId = pPortalId AND IsSystem = 0; END //
 
 -- Files
 CREATE OR REPLACE PROCEDURE Commerce_Files_Save(IN pFileId CHAR(36), IN pFileName VARCHAR(400), IN pTitle VARCHAR(400), IN pDescription TEXT,
@@ -601,8 +549,6 @@ BEGIN
   END IF;
   SELECT FileId FROM Commerce_Files WHERE FileId = vId;
 END //
-CREATE OR REPLACE PROCEDURE Commerce_Files_Get(IN pFileId CHAR(36))
-BEGIN SELECT * FROM Commerce_Files WHERE FileId = pFileId; END //
 CREATE OR REPLACE PROCEDURE Commerce_Files_Download(IN pFileId CHAR(36), IN pUserId INT)
 BEGIN
   -- only a customer with a paid order for a product that carries the file
@@ -612,25 +558,10 @@ BEGIN
     WHERE pf.FileId = f.FileId AND (o.CustomerId = pUserId OR o.UserId = pUserId) AND pUserId > 0 AND o.IsPaid = 1 AND o.IsDeleted = 0
       AND (pf.PurchaseDate IS NULL OR o.PurchaseDate >= pf.PurchaseDate));
 END //
-CREATE OR REPLACE PROCEDURE Commerce_Files_GetProduct(IN pFileProductKey CHAR(36))
-BEGIN SELECT f.*, pf.ProductId, pf.FileProductKey FROM Commerce_ProductFiles pf JOIN Commerce_Files f ON f.FileId = pf.FileId WHERE pf.FileProductKey = pFileProductKey; END //
 CREATE OR REPLACE PROCEDURE Commerce_Files_ListByProduct(IN pProductId CHAR(36))
 BEGIN
   SELECT f.FileId, f.FileName, f.Title, f.Description, f.FileSize, f.ContentType, f.PortalId, pf.FileProductKey, pf.PurchaseDate
   FROM Commerce_ProductFiles pf JOIN Commerce_Files f ON f.FileId = pf.FileId WHERE pf.ProductId = pProductId AND f.IsDeleted = 0;
-END //
-CREATE OR REPLACE PROCEDURE Commerce_Files_UserFiles(IN pUserId INT)
-BEGIN
-  SELECT DISTINCT f.FileId, f.FileName, f.Title, f.Description, f.FileSize, f.ContentType FROM Commerce_Files f
-  JOIN Commerce_ProductFiles pf ON pf.FileId = f.FileId JOIN Commerce_OrderDetails d ON d.ProductId = pf.ProductId
-  JOIN Commerce_Orders o ON o.OrderId = d.OrderId WHERE (o.CustomerId = pUserId OR o.UserId = pUserId) AND o.IsPaid = 1 AND f.IsDeleted = 0;
-END //
-CREATE OR REPLACE PROCEDURE Commerce_Files_Order(IN pInvoiceNumber VARCHAR(50), IN pUserId INT)
-BEGIN
-  SELECT DISTINCT f.FileId, f.FileName, f.Title, f.Description, f.FileSize, f.ContentType FROM Commerce_Files f
-  JOIN Commerce_ProductFiles pf ON pf.FileId = f.FileId JOIN Commerce_OrderDetails d ON d.ProductId = pf.ProductId
-  JOIN Commerce_Orders o ON o.OrderId = d.OrderId WHERE o.InvoiceNumber = pInvoiceNumber AND (o.CustomerId = pUserId OR o.UserId = pUserId)
-    AND o.IsPaid = 1 AND f.IsDeleted = 0;
 END //
 CREATE OR REPLACE PROCEDURE Commerce_Files_OrderItem(IN pOrderDetailsId CHAR(36), IN pUserId INT)
 BEGIN

@@ -13,9 +13,7 @@ Public Class CategoryController
     ''' </summary>
     Public Function CategoryListActive(ByVal moduleId As Integer) As CategoryInfoCollection
         Dim categories As New CategoryInfoCollection
-        For Each category As CategoryInfo In CBO.FillCollection(DataProvider.Instance().ExecuteReader("Help_GetCategoriesActive", moduleId), GetType(CategoryInfo))
-            categories.Add(category)
-        Next
+        categories.AddRange(CBO.FillCollection(Of CategoryInfo)(DataProvider.Instance().ExecuteReader("Help_GetCategoriesActive", moduleId)))
         Return categories
     End Function
 

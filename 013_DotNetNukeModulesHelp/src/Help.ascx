@@ -21,6 +21,3 @@
     <asp:HyperLink ID="hypNext" runat="server" Text="Next" />
     <asp:HyperLink ID="DetailEditLink" runat="server" Text="Edit" />
 </asp:Panel>
-<asp:Label ID="Label1" runat="server" /><asp:Label ID="Label2" runat="server" />
-<asp:LinkButton ID="LinkButton1" runat="server" Visible="false" />
-<asp:ImageButton ID="cmdLeft" runat="server" Visible="false" /><asp:ImageButton ID="cmdRight" runat="server" Visible="false" />

@@ -40,11 +40,7 @@ Public Class HelpController
     End Function
 
     Public Function TutorialCategoryList(ByVal tutorialId As Integer) As Integer()
-        Dim ids As New List(Of Integer)
-        For Each id As Object In CBO.FillCollection(DataProvider.Instance().ExecuteReader("Help_GetTutorialCategories", tutorialId), GetType(Integer))
-            ids.Add(CInt(id))
-        Next
-        Return ids.ToArray()
+        Return CBO.FillCollection(Of Integer)(DataProvider.Instance().ExecuteReader("Help_GetTutorialCategories", tutorialId)).ToArray()
     End Function
 
     Public Sub TutorialAddToCategory(ByVal tutorialId As Integer, ByVal categoryId As Integer, ByVal viewOrder As Integer)

@@ -1,19 +1,17 @@
 ''' <summary>
-''' A category in the category tree, with the row it was made from.
+''' A category in the category tree.
 ''' </summary>
 Public Class RecursiveCategoryItem
     Inherits RecursiveItemNode
 
     Private m_description As String
     Private m_isVisible As Boolean
-    Private m_data As CategoryInfo
 
     Public Sub New(ByVal id As Integer, ByVal name As String, ByVal description As String, ByVal order As Integer, ByVal isVisible As Boolean, ByVal data As CategoryInfo)
         MyBase.New(id, name)
         Me.Order = order
         m_description = description
         m_isVisible = isVisible
-        m_data = data
     End Sub
 
     Public ReadOnly Property Description() As String
@@ -25,12 +23,6 @@ Public Class RecursiveCategoryItem
     Public ReadOnly Property IsVisible() As Boolean
         Get
             Return m_isVisible
-        End Get
-    End Property
-
-    Public ReadOnly Property Data() As CategoryInfo
-        Get
-            Return m_data
         End Get
     End Property
 

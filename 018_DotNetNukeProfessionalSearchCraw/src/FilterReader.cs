@@ -89,14 +89,7 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchSpider
     internal enum IFilterReturnCode : uint
     {
         S_OK = 0,
-        FILTER_S_LAST_TEXT = 0x00041709,
-        FILTER_S_LAST_VALUES = 0x0004170A,
-        FILTER_E_END_OF_CHUNKS = 0x80041700,
-        FILTER_E_NO_MORE_TEXT = 0x80041701,
-        FILTER_E_NO_MORE_VALUES = 0x80041702,
-        FILTER_E_ACCESS = 0x80041703,
-        FILTER_E_NO_TEXT = 0x80041705,
-        FILTER_E_NO_VALUES = 0x80041706
+        FILTER_S_LAST_TEXT = 0x00041709
     }
 
     [Flags]
@@ -107,10 +100,7 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchSpider
         CANON_HYPHENS = 4,
         CANON_SPACES = 8,
         APPLY_INDEX_ATTRIBUTES = 16,
-        APPLY_OTHER_ATTRIBUTES = 32,
-        INDEXING_ONLY = 64,
-        SEARCH_LINKS = 128,
-        FILTER_OWNED_VALUE_OK = 512
+        INDEXING_ONLY = 64
     }
 
     internal struct STAT_CHUNK

@@ -123,9 +123,9 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchSpider
 
                 string indexPath = ScheduleHistoryItem.GetSetting("IndexPath");
                 string sIndexEncodingMode = ScheduleHistoryItem.GetSetting("IndexEncodingMode");
-                string sIndexPdfExtension = ScheduleHistoryItem.GetSetting("IndexPdfExtension") ?? String.Empty;
-                string sIndexMSExtensions = ScheduleHistoryItem.GetSetting("IndexMSExtensions") ?? String.Empty;
-                string sIndexExcludedExtensions = ScheduleHistoryItem.GetSetting("IndexExcludedExtensions") ?? String.Empty;
+                string sIndexPdfExtension = ScheduleHistoryItem.GetSetting("IndexPdfExtension");
+                string sIndexMSExtensions = ScheduleHistoryItem.GetSetting("IndexMSExtensions");
+                string sIndexExcludedExtensions = ScheduleHistoryItem.GetSetting("IndexExcludedExtensions");
                 string sIndexBaseDirectories = ScheduleHistoryItem.GetSetting("IndexBaseDirectories");
                 string sIndexBaseDirectoriesRootUrl = ScheduleHistoryItem.GetSetting("IndexBaseDirectoriesRootUrl");
                 bool bIndexEnableDL = !String.IsNullOrEmpty(ScheduleHistoryItem.GetSetting("IndexEnableDL")) && bool.Parse(ScheduleHistoryItem.GetSetting("IndexEnableDL"));

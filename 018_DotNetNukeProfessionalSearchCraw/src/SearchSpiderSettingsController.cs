@@ -1,7 +1,6 @@
-using System;
 using System.Collections;
 using System.Configuration;
-using System.Data;
+using DotNetNuke.Common.Utilities;
 using DotNetNuke.Services.Scheduling;
 using Microsoft.ApplicationBlocks.Data;
 
@@ -20,13 +19,12 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchSpider
 
         public ArrayList SelectUrl()
         {
-            return FillUrls(SqlHelper.ExecuteReader(ConnectionString, "SearchCrawler_SelectUrl"));
+            return CBO.FillCollection(SqlHelper.ExecuteReader(ConnectionString, "SearchCrawler_SelectUrl"), typeof(SearchSpiderSettingsInfoUrl));
         }
 
         public SearchSpiderSettingsInfoUrl SelectUrlById(int urlId)
         {
-            ArrayList urls = FillUrls(SqlHelper.ExecuteReader(ConnectionString, "SearchCrawler_SelectUrlById", urlId));
-            return urls.Count > 0 ? (SearchSpiderSettingsInfoUrl)urls[0] : null;
+            return CBO.FillObject<SearchSpiderSettingsInfoUrl>(SqlHelper.ExecuteReader(ConnectionString, "SearchCrawler_SelectUrlById", urlId));
         }
 
         public void AddUrl(string url)
@@ -47,31 +45,6 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchSpider
         public void AddScheduleItemSettings(int scheduleId, string key, string value)
         {
             SchedulingProvider.Instance().AddScheduleItemSetting(scheduleId, key, value);
-        }
-
-        private static ArrayList FillUrls(IDataReader dr)
-        {
-            var urls = new ArrayList();
-            using (dr)
-            {
-                while (dr.Read())
-                {
-                    urls.Add(new SearchSpiderSettingsInfoUrl
-                    {
-                        UrlId = Convert.ToInt32(dr["UrlId"]),
-                        Url = Convert.ToString(dr["Url"]),
-                        UrlActive = Convert.ToBoolean(dr["UrlActive"]),
-                        UrlSitemap = Convert.ToString(dr["UrlSitemap"]),
-                        UrlDORVATORRole = Convert.ToString(dr["UrlDORVATORRole"]),
-                        UrlDORVATORUser = Convert.ToString(dr["UrlDORVATORUser"]),
-                        UrlWinAuthentication = Convert.ToBoolean(dr["UrlWinAuthentication"]),
-                        UrlWinDomain = Convert.ToString(dr["UrlWinDomain"]),
-                        UrlWinUser = Convert.ToString(dr["UrlWinUser"]),
-                        UrlWinPassword = Convert.ToString(dr["UrlWinPassword"])
-                    });
-                }
-            }
-            return urls;
         }
     }
 }

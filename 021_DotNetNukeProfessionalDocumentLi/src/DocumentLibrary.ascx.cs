@@ -82,7 +82,6 @@ namespace DotNetNuke.Professional.DocumentLibrary
                 SetupSecurity();
                 EnsureRootFolder();
                 SetupChildren();
-                Page.ClientScript.RegisterClientScriptBlock(GetType(), "dlPanes", "var g_oDetailPanes = new Array();", true);
                 Page.ClientScript.RegisterClientScriptInclude("dlHelp", ResolveUrl("js/help.js"));
                 Page.ClientScript.RegisterClientScriptInclude("dlUtils", ResolveUrl("js/utils.js"));
                 if (!Anthem.Manager.IsCallBack)
@@ -152,7 +151,6 @@ namespace DotNetNuke.Professional.DocumentLibrary
 
         private void SetupChildren()
         {
-            var roles = UserRoles;
             var flatView = BoolSetting("dl_ModeToggle", false) && Setting("dl_ModeId") == "1";
             var versioning = BoolSetting("dl_VersioningEnabled", false);
             var bigUploads = BoolSetting("dl_BigUploads", false);
@@ -163,12 +161,9 @@ namespace DotNetNuke.Professional.DocumentLibrary
             _grid.PortalId = PortalId;
             _grid.TabModuleId = TabModuleId;
             _grid.UserId = UserId;
-            _grid.UserFullName = UserInfo.Profile.FullName;
-            _grid.UserRoles = roles;
             _grid.UserAdministratorRoleName = PortalSettings.AdministratorRoleName;
             _grid.IsFlatView = flatView;
             _grid.ItemsPerPage = IntSetting("dl_ItemsPerPage", 10);
-            _grid.GridLayout = Setting("dl_GridLayout");
             _grid.DisplayNavigation = BoolSetting("dl_DisplayNavigation", true);
             _grid.DisplayLength = IntSetting("dl_DisplayLength", int.MaxValue);
             _grid.DisplayDocumentIcon = BoolSetting("dl_DisplayDocumentIcon", true);
@@ -176,7 +171,6 @@ namespace DotNetNuke.Professional.DocumentLibrary
             _grid.DisplayDocumentSize = BoolSetting("dl_DisplayDocumentSize", true);
             _grid.DisplayDocumentUploaded = BoolSetting("dl_DisplayDocumentUploaded", true);
             _grid.DisplayDocumentModified = BoolSetting("dl_DisplayDocumentModified", true);
-            _grid.BigUploads = bigUploads;
             _grid.DisplayMedia = BoolSetting("dl_DisplayMedia", false);
             _grid.BoxSize = Setting("dl_BoxSize");
             _grid.EnableWebDav = BoolSetting("dl_EnableWebDav", false);
@@ -207,8 +201,6 @@ namespace DotNetNuke.Professional.DocumentLibrary
             ctlEditDocumentVersion.TabModuleId = TabModuleId;
             ctlEditDocumentVersion.ModuleId = ModuleId;
             ctlEditDocumentVersion.UserId = UserId;
-            ctlEditDocumentVersion.UserFullName = UserInfo.Profile.FullName;
-            ctlEditDocumentVersion.UserRoles = roles;
             ctlEditDocumentVersion.UserAdministratorRoleName = PortalSettings.AdministratorRoleName;
             ctlEditDocumentVersion.IsFlatView = flatView;
             ctlEditDocumentVersion.FolderIDRelativeRoot = restrictFolder;

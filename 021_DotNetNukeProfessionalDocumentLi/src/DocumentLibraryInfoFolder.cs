@@ -1,5 +1,3 @@
-using System;
-
 namespace DotNetNuke.Professional.DocumentLibrary
 {
     /// <summary>
@@ -8,13 +6,10 @@ namespace DotNetNuke.Professional.DocumentLibrary
     public class DocumentLibraryInfoFolder
     {
         public int FolderId { get; set; }
-        public int FolderParentId { get; set; }
         public string FolderName { get; set; }
         public string FolderPath { get; set; }
         public int FolderLevel { get; set; }
-        public bool FolderInheritSecurity { get; set; }
         public bool FolderDirectViewOnly { get; set; }
-        public string FolderDirectKey { get; set; }
         public bool FolderTrackOn { get; set; }
         public int PortalId { get; set; }
     }

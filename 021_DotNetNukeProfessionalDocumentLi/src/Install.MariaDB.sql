@@ -1070,9 +1070,6 @@ CALL RegisterModuleControl('DocumentLibrary', 'statsdoc', 'DesktopModules/DrameT
 CALL RegisterModuleControl('DocumentLibrary', 'statsfol', 'DesktopModules/DrameTra/DocumentLibrary/DocumentLibraryStatsFol.ascx', 'Folder Statistics', 1);
 CALL RegisterModuleControl('DocumentLibrary', 'statscat', 'DesktopModules/DrameTra/DocumentLibrary/DocumentLibraryStatsCat.ascx', 'Category Statistics', 1);
 
--- The host's list of allowed file extensions, when the host has none yet.
-INSERT IGNORE INTO HostSettings (SettingName, SettingValue) VALUES ('FileExtensions', 'jpg,jpeg,jpe,gif,png,bmp,txt,pdf,doc,docx,xls,xlsx,ppt,pptx,rtf,csv,xml,htm,html,css,zip,mp3,mp4,flv,swf,wmv');
-
 -- The business controller the host calls for upgrades and search items; the module's friendly name and version, the ones the
 -- Search Crawler looks for (its definition keeps the name "DocumentLibrary" that the search items and the import look for),
 -- the version being the one whose upgrade step the controller holds.

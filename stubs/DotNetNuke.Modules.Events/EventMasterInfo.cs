@@ -1,12 +1,8 @@
-// Stand-in for the Events module's master link: module ModuleID shows the events of module SubEventID.
+// Stand-in for the Events module's master link: the events module SubEventID and its title.
 namespace DotNetNuke.Modules.Events
 {
     public partial class EventMasterInfo
     {
-        public int MasterID { get; set; }
-
-        public int ModuleID { get; set; }
-
         public int SubEventID { get; set; }
 
         public string SubEventTitle { get; set; }

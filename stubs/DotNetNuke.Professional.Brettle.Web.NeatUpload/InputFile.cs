@@ -1,5 +1,4 @@
 // Stand-in for the NeatUpload library: a file input whose posted file is read from the request and moved to disk.
-using System.IO;
 using System.Web;
 using System.Web.UI;
 using System.Web.UI.WebControls;
@@ -34,10 +33,6 @@ namespace DotNetNuke.Professional.Brettle.Web.NeatUpload
 
         public void MoveTo(string path, MoveToOptions options)
         {
-            if (File.Exists(path) && options == MoveToOptions.Overwrite)
-            {
-                File.Delete(path);
-            }
             PostedFile.SaveAs(path);
         }
 

@@ -7,9 +7,6 @@ CREATE TABLE Portals (
   HomeDirectory VARCHAR(100) NOT NULL DEFAULT '',
   Email VARCHAR(100) NULL,
   Description VARCHAR(500) NULL,
-  KeyWords VARCHAR(500) NULL,
-  FooterText VARCHAR(100) NULL,
-  LogoFile VARCHAR(50) NULL,
   AdministratorId INT NULL,
   AdministratorRoleId INT NULL,
   RegisteredRoleId INT NULL,
@@ -18,9 +15,7 @@ CREATE TABLE Portals (
   UserTabId INT NULL,
   UserRegistration INT NOT NULL DEFAULT 0,
   DefaultLanguage VARCHAR(10) NOT NULL DEFAULT 'en-US',
-  GUID CHAR(36) NOT NULL,
-  ExpiryDate DATETIME NULL,
-  CreatedDate DATETIME NOT NULL DEFAULT CURRENT_TIMESTAMP
+  GUID CHAR(36) NOT NULL
 );
 
 CREATE TABLE PortalAlias (
@@ -35,7 +30,6 @@ CREATE TABLE PortalSettings (
   PortalID INT NOT NULL,
   SettingName VARCHAR(50) NOT NULL,
   SettingValue TEXT NULL,
-  CultureCode VARCHAR(10) NULL,
   PRIMARY KEY (PortalID, SettingName)
 );
 
@@ -49,8 +43,7 @@ CREATE TABLE PortalGroups (
 
 CREATE TABLE HostSettings (
   SettingName VARCHAR(50) NOT NULL PRIMARY KEY,
-  SettingValue TEXT NULL,
-  SettingIsSecure TINYINT(1) NOT NULL DEFAULT 0
+  SettingValue TEXT NULL
 );
 
 CREATE TABLE Users (
@@ -73,7 +66,6 @@ CREATE TABLE UserPortals (
   UserId INT NOT NULL,
   PortalId INT NOT NULL,
   Authorised TINYINT(1) NOT NULL DEFAULT 1,
-  IsDeleted TINYINT(1) NOT NULL DEFAULT 0,
   CreatedDate DATETIME NOT NULL DEFAULT CURRENT_TIMESTAMP,
   PRIMARY KEY (UserId, PortalId)
 );
@@ -90,17 +82,6 @@ CREATE TABLE Roles (
   PortalID INT NOT NULL,
   RoleName VARCHAR(50) NOT NULL,
   Description VARCHAR(1000) NULL,
-  IsPublic TINYINT(1) NOT NULL DEFAULT 0,
-  AutoAssignment TINYINT(1) NOT NULL DEFAULT 0,
-  RoleGroupID INT NULL,
-  ServiceFee FLOAT NULL,
-  BillingFrequency CHAR(1) NULL,
-  BillingPeriod INT NULL,
-  TrialFee FLOAT NULL,
-  TrialFrequency CHAR(1) NULL,
-  TrialPeriod INT NULL,
-  RSVPCode VARCHAR(50) NULL,
-  IconFile VARCHAR(100) NULL,
   UNIQUE KEY IX_Roles (PortalID, RoleName)
 );
 
@@ -110,7 +91,6 @@ CREATE TABLE UserRoles (
   RoleID INT NOT NULL,
   EffectiveDate DATETIME NULL,
   ExpiryDate DATETIME NULL,
-  IsOwner TINYINT(1) NOT NULL DEFAULT 0,
   KEY IX_UserRoles (UserID, RoleID)
 );
 
@@ -121,16 +101,13 @@ CREATE TABLE Tabs (
   TabName VARCHAR(200) NOT NULL,
   Title VARCHAR(200) NULL,
   Description VARCHAR(500) NULL,
-  KeyWords VARCHAR(500) NULL,
   IsVisible TINYINT(1) NOT NULL DEFAULT 1,
   ParentId INT NULL,
   Level INT NOT NULL DEFAULT 0,
   TabPath VARCHAR(255) NOT NULL DEFAULT '',
-  IconFile VARCHAR(100) NULL,
   DisableLink TINYINT(1) NOT NULL DEFAULT 0,
   Url VARCHAR(255) NULL,
   SkinSrc VARCHAR(200) NULL,
-  ContainerSrc VARCHAR(200) NULL,
   PageHeadText TEXT NULL,
   IsDeleted TINYINT(1) NOT NULL DEFAULT 0,
   StartDate DATETIME NULL,
@@ -158,7 +135,6 @@ CREATE TABLE DesktopModules (
   Description VARCHAR(2000) NULL,
   Version VARCHAR(8) NULL,
   BusinessControllerClass VARCHAR(200) NULL,
-  IsAdmin TINYINT(1) NOT NULL DEFAULT 0,
   UNIQUE KEY IX_DesktopModules (ModuleName)
 );
 
@@ -178,9 +154,7 @@ CREATE TABLE ModuleControls (
   ControlTitle VARCHAR(50) NULL,
   ControlSrc VARCHAR(256) NOT NULL,
   ControlType INT NOT NULL DEFAULT 0,
-  ViewOrder INT NULL,
-  HelpURL VARCHAR(200) NULL,
-  SupportsPartialRendering TINYINT(1) NOT NULL DEFAULT 0
+  ViewOrder INT NULL
 );
 
 CREATE TABLE Modules (
@@ -189,8 +163,7 @@ CREATE TABLE Modules (
   ModuleDefID INT NOT NULL,
   AllTabs TINYINT(1) NOT NULL DEFAULT 0,
   IsDeleted TINYINT(1) NOT NULL DEFAULT 0,
-  InheritViewPermissions TINYINT(1) NOT NULL DEFAULT 1,
-  CreatedDate DATETIME NOT NULL DEFAULT CURRENT_TIMESTAMP
+  InheritViewPermissions TINYINT(1) NOT NULL DEFAULT 1
 );
 
 CREATE TABLE TabModules (
@@ -252,16 +225,9 @@ CREATE TABLE Schedule (
   TypeFullName VARCHAR(200) NOT NULL,
   TimeLapse INT NOT NULL DEFAULT 1,
   TimeLapseMeasurement VARCHAR(2) NOT NULL DEFAULT 'm',
-  RetryTimeLapse INT NOT NULL DEFAULT 1,
-  RetryTimeLapseMeasurement VARCHAR(2) NOT NULL DEFAULT 'm',
-  RetainHistoryNum INT NOT NULL DEFAULT 10,
-  AttachToEvent VARCHAR(50) NOT NULL DEFAULT '',
-  CatchUpEnabled TINYINT(1) NOT NULL DEFAULT 0,
   Enabled TINYINT(1) NOT NULL DEFAULT 0,
-  ObjectDependencies VARCHAR(300) NOT NULL DEFAULT '',
   Servers VARCHAR(2000) NULL,
-  FriendlyName VARCHAR(200) NULL,
-  NextStart DATETIME NULL
+  FriendlyName VARCHAR(200) NULL
 );
 
 CREATE TABLE ScheduleHistory (
@@ -271,7 +237,6 @@ CREATE TABLE ScheduleHistory (
   EndDate DATETIME NULL,
   Succeeded TINYINT(1) NULL,
   LogNotes LONGTEXT NULL,
-  NextStart DATETIME NULL,
   Server VARCHAR(150) NULL
 );
 
@@ -301,9 +266,6 @@ CREATE TABLE Folders (
   FolderID INT AUTO_INCREMENT PRIMARY KEY,
   PortalID INT NULL,
   FolderPath VARCHAR(300) NOT NULL,
-  StorageLocation INT NOT NULL DEFAULT 0,
-  IsProtected TINYINT(1) NOT NULL DEFAULT 0,
-  IsCached TINYINT(1) NOT NULL DEFAULT 0,
   LastUpdated DATETIME NULL,
   FolderMappingID INT NULL,
   ParentID INT NULL,
@@ -326,15 +288,11 @@ CREATE TABLE Files (
   FileName VARCHAR(246) NOT NULL,
   Extension VARCHAR(100) NOT NULL DEFAULT '',
   Size INT NOT NULL DEFAULT 0,
-  Width INT NULL,
-  Height INT NULL,
   ContentType VARCHAR(200) NOT NULL DEFAULT '',
   Folder VARCHAR(300) NULL,
   FolderID INT NOT NULL,
-  Content LONGBLOB NULL,
   UniqueId CHAR(36) NULL,
   VersionGuid CHAR(36) NULL,
-  SHA1Hash VARCHAR(40) NULL,
   LastModificationTime DATETIME NULL,
   CreatedOnDate DATETIME NULL
 );
@@ -347,10 +305,8 @@ CREATE TABLE Lists (
   ParentID INT NOT NULL DEFAULT 0,
   Level INT NOT NULL DEFAULT 0,
   SortOrder INT NOT NULL DEFAULT 0,
-  DefinitionID INT NOT NULL DEFAULT 0,
   Description VARCHAR(500) NULL,
-  PortalID INT NOT NULL DEFAULT -1,
-  SystemList TINYINT(1) NOT NULL DEFAULT 0
+  PortalID INT NOT NULL DEFAULT -1
 );
 
 CREATE TABLE WebServers (
@@ -360,9 +316,7 @@ CREATE TABLE WebServers (
   LastActivityDate DATETIME NOT NULL DEFAULT CURRENT_TIMESTAMP,
   URL VARCHAR(255) NULL,
   IISAppName VARCHAR(200) NOT NULL DEFAULT '',
-  Enabled TINYINT(1) NOT NULL DEFAULT 1,
-  ServerGroup VARCHAR(200) NULL,
-  UniqueId VARCHAR(200) NULL
+  Enabled TINYINT(1) NOT NULL DEFAULT 1
 );
 
 DELIMITER //

@@ -3,13 +3,13 @@
 SET SESSION sql_mode = CONCAT(@@sql_mode, ',NO_AUTO_VALUE_ON_ZERO');
 
 INSERT INTO HostSettings (SettingName, SettingValue) VALUES
-  ('GUID', UUID()), ('HostTitle', 'Enterprise applications'), ('HostEmail', 'host@localhost'), ('HostPortalId', '0'),
-  ('PerformanceSetting', '0'), ('SMTPServer', ''), ('UseFriendlyUrls', 'N');
+  ('GUID', UUID()), ('PerformanceSetting', '0'), ('SMTPServer', ''), ('UseFriendlyUrls', 'N'),
+  ('FileExtensions', 'jpg,jpeg,jpe,gif,png,bmp,txt,pdf,doc,docx,xls,xlsx,ppt,pptx,rtf,csv,xml,htm,html,css,zip,mp3,mp4,flv,swf,wmv');
 
-INSERT INTO Roles (RoleID, PortalID, RoleName, Description, IsPublic, AutoAssignment) VALUES
-  (0, 0, 'Administrators', 'Administrators of the portal', 0, 0),
-  (1, 0, 'Registered Users', 'Registered users of the portal', 0, 1),
-  (2, 0, 'Subscribers', 'Subscribers of the portal', 1, 1);
+INSERT INTO Roles (RoleID, PortalID, RoleName, Description) VALUES
+  (0, 0, 'Administrators', 'Administrators of the portal'),
+  (1, 0, 'Registered Users', 'Registered users of the portal'),
+  (2, 0, 'Subscribers', 'Subscribers of the portal');
 
 INSERT INTO Users (UserID, Username, FirstName, LastName, DisplayName, Email, IsSuperUser, Password, PasswordSalt) VALUES
   (1, 'host', 'SuperUser', 'Account', 'SuperUser Account', 'host@localhost', 1, SHA2(CONCAT('5d1a0c7e', 'host123!'), 256), '5d1a0c7e'),

@@ -24,10 +24,6 @@ namespace Microsoft.ApplicationBlocks.Data
 
         public static IDataReader ExecuteReader(string connectionString, CommandType commandType, string commandText)
         {
-            if (commandType == CommandType.StoredProcedure)
-            {
-                return ExecuteReader(connectionString, commandText, new object[0]);
-            }
             var connection = Open(connectionString);
             try
             {
@@ -44,20 +40,7 @@ namespace Microsoft.ApplicationBlocks.Data
         {
             using (var connection = Open(connectionString))
             {
-                var result = ProcedureCommand(connection, spName, parameterValues).ExecuteScalar();
-                return result == null ? DBNull.Value : result;
-            }
-        }
-
-        public static object ExecuteScalar(string connectionString, CommandType commandType, string commandText)
-        {
-            if (commandType == CommandType.StoredProcedure)
-            {
-                return ExecuteScalar(connectionString, commandText, new object[0]);
-            }
-            using (var connection = Open(connectionString))
-            {
-                return new MySqlCommand(commandText, connection).ExecuteScalar();
+                return ProcedureCommand(connection, spName, parameterValues).ExecuteScalar();
             }
         }
 
@@ -71,23 +54,9 @@ namespace Microsoft.ApplicationBlocks.Data
 
         public static int ExecuteNonQuery(string connectionString, CommandType commandType, string commandText)
         {
-            if (commandType == CommandType.StoredProcedure)
-            {
-                return ExecuteNonQuery(connectionString, commandText, new object[0]);
-            }
             using (var connection = Open(connectionString))
             {
                 return new MySqlCommand(commandText, connection).ExecuteNonQuery();
-            }
-        }
-
-        public static DataSet ExecuteDataset(string connectionString, string spName, params object[] parameterValues)
-        {
-            using (var connection = Open(connectionString))
-            {
-                var dataSet = new DataSet();
-                new MySqlDataAdapter(ProcedureCommand(connection, spName, parameterValues)).Fill(dataSet);
-                return dataSet;
             }
         }
 
@@ -108,7 +77,7 @@ namespace Microsoft.ApplicationBlocks.Data
                 names[i] = "@p" + i;
                 command.Parameters.AddWithValue(names[i], values[i] ?? DBNull.Value);
             }
-            command.CommandText = "CALL " + spName.Replace("[", "").Replace("]", "").Replace("dbo.", "") + "(" + string.Join(", ", names) + ")";
+            command.CommandText = "CALL " + spName + "(" + string.Join(", ", names) + ")";
             return command;
         }
     }

@@ -6,7 +6,6 @@ namespace Telerik.Web.UI
         Header,
         Item,
         AlternatingItem,
-        Footer,
         Pager
     }
 }

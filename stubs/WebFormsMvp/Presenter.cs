@@ -23,10 +23,5 @@ namespace WebFormsMvp
         {
             get { return HttpContext.Response; }
         }
-
-        public HttpServerUtilityBase Server
-        {
-            get { return HttpContext.Server; }
-        }
     }
 }

@@ -1,4 +1,5 @@
 Imports System.Text.RegularExpressions
+Imports TestSupport
 Imports TestSupport.SiteDatabase
 Imports Xunit
 
@@ -104,11 +105,11 @@ Public Class EventsListTests
         site.PostBack("cmdAdd", New Dictionary(Of String, String) From {{"lstAvailable", "4 - Description"}})
         Assert.Equal({"1 - Date", "2 - Time"}, Options("lstAvailable"))
         Assert.Equal({"3 - Event", "4 - Description"}, Options("lstAssigned"))
-        site.PostBack("cmdAddAll")
+        site.PostBack("cmdAddAll", Nothing)
         Assert.Equal({"1 - Date", "2 - Time", "3 - Event", "4 - Description"}, Options("lstAssigned"))
         site.PostBack("cmdRemove", New Dictionary(Of String, String) From {{"lstAssigned", "2 - Time"}})
         Assert.Equal({"2 - Time"}, Options("lstAvailable"))
-        site.PostBack("cmdRemoveAll")
+        site.PostBack("cmdRemoveAll", Nothing)
         Assert.Equal({"1 - Date", "2 - Time", "4 - Description"}, Options("lstAvailable"))
         Assert.Equal({"3 - Event"}, Options("lstAssigned"))
     End Sub

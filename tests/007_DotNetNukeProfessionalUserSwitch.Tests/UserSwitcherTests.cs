@@ -1,7 +1,7 @@
 using TestSupport;
 using Xunit;
 
-namespace LicenseActivation.Tests
+namespace UserSwitcher.Tests
 {
     /// <summary>The User Switcher on the running site: it sits behind the licence check.</summary>
     public class UserSwitcherTests

@@ -39,8 +39,7 @@ Public Class AbstractHydratableTests
     Private ReadOnly connection As MySqlConnection
 
     Public Sub New()
-        Dim port = If(Environment.GetEnvironmentVariable("DB_PORT"), "3307")
-        connection = New MySqlConnection("Server=127.0.0.1;Port=" & port & ";Database=dnn;User ID=dnn;Password=dnn")
+        connection = New MySqlConnection(TestSupport.SiteDatabase.ConnectionString)
         connection.Open()
         Execute("CREATE OR REPLACE TABLE dal_test_track (TrackId INT PRIMARY KEY, Title VARCHAR(50));" &
                 "INSERT INTO dal_test_track VALUES (1, 'One'), (2, 'Two'), (3, 'Three');")

@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Text.RegularExpressions;
+using TestSupport;
 using Xunit;
 
 namespace Commerce.Tests
@@ -51,7 +52,7 @@ namespace Commerce.Tests
 
         private static string[] Mails(string to)
         {
-            var folder = Path.Combine(Store.BuildFolder(), "mail");
+            var folder = Path.Combine(SiteClient.BuildFolder(), "mail");
             return Directory.Exists(folder) ? Directory.GetFiles(folder, "*.eml").Select(File.ReadAllText).Where(m => m.Contains(to)).ToArray() : new string[0];
         }
 
@@ -59,8 +60,8 @@ namespace Commerce.Tests
         public void Account_NewVisitorRegistersWithAddressesAndMovesToPayment()
         {
             var shopper = RegisteredShopper("buyer1" + Run);
-            Assert.Equal(1L, Convert.ToInt64(Store.Scalar("SELECT COUNT(*) FROM Users WHERE Username = @p0 AND Email = @p1", "buyer1" + Run, "buyer1" + Run + "@example.com")));
-            Assert.Contains("<street>buyer1" + Run + " Ship Rd</street>", (string)Store.Scalar("SELECT ShippingAddress FROM Commerce_Cart WHERE BillingAddress LIKE @p0", "%<street>buyer1" + Run + " Bill St</street>%"));
+            Assert.Equal(1L, Convert.ToInt64(SiteDatabase.Scalar("SELECT COUNT(*) FROM Users WHERE Username = @p0 AND Email = @p1", "buyer1" + Run, "buyer1" + Run + "@example.com")));
+            Assert.Contains("<street>buyer1" + Run + " Ship Rd</street>", (string)SiteDatabase.Scalar("SELECT ShippingAddress FROM Commerce_Cart WHERE BillingAddress LIKE @p0", "%<street>buyer1" + Run + " Bill St</street>%"));
             Assert.Contains("Field Guide", shopper.Html);
         }
 
@@ -73,8 +74,8 @@ namespace Commerce.Tests
             var form = Registration("member" + Run, "unused@example.com");
             member.Post(member.Url, form);
             Assert.Contains("apv=payment_select", member.Url);
-            Assert.Contains("<street>member" + Run + " Ship Rd</street>", (string)Store.Scalar("SELECT ShippingAddress FROM Commerce_Cart WHERE BillingAddress LIKE @p0", "%<street>member" + Run + " Bill St</street>%"));
-            Assert.Equal(0L, Convert.ToInt64(Store.Scalar("SELECT COUNT(*) FROM Users WHERE Username = @p0", "member" + Run)));
+            Assert.Contains("<street>member" + Run + " Ship Rd</street>", (string)SiteDatabase.Scalar("SELECT ShippingAddress FROM Commerce_Cart WHERE BillingAddress LIKE @p0", "%<street>member" + Run + " Bill St</street>%"));
+            Assert.Equal(0L, Convert.ToInt64(SiteDatabase.Scalar("SELECT COUNT(*) FROM Users WHERE Username = @p0", "member" + Run)));
         }
 
         [Fact]
@@ -88,7 +89,7 @@ namespace Commerce.Tests
                 visitor.Post(visitor.Url, Registration(attempt[0], attempt[1]));
                 Assert.DoesNotContain("apv=payment_select", visitor.Url);
             }
-            Assert.Equal(0L, Convert.ToInt64(Store.Scalar("SELECT COUNT(*) FROM Users WHERE Email IN ('someone@example.com', 'not-an-email')")));
+            Assert.Equal(0L, Convert.ToInt64(SiteDatabase.Scalar("SELECT COUNT(*) FROM Users WHERE Email IN ('someone@example.com', 'not-an-email')")));
         }
 
         [Fact]
@@ -109,28 +110,28 @@ namespace Commerce.Tests
             var shopper = RegisteredShopper("buyer3" + Run);
             var page = PlaceOrder(shopper, "CC", "appay_CardNumber", "4111111111111111", "appay_ExpMonth", "12", "appay_ExpYear", (DateTime.Now.Year + 1).ToString(), "appay_CCV", "123");
             Assert.Contains("Declined", page);
-            Assert.Equal(0L, Convert.ToInt64(Store.Scalar("SELECT COUNT(*) FROM Commerce_Orders o JOIN Users u ON u.UserID = o.CustomerId WHERE u.Username = @p0 AND o.IsPaid = 1", "buyer3" + Run)));
+            Assert.Equal(0L, Convert.ToInt64(SiteDatabase.Scalar("SELECT COUNT(*) FROM Commerce_Orders o JOIN Users u ON u.UserID = o.CustomerId WHERE u.Username = @p0 AND o.IsPaid = 1", "buyer3" + Run)));
             Assert.Contains("Field Guide", shopper.Page("apv=cart"));
         }
 
         [Fact]
         public void CreditCard_ApprovedPaymentSavesOrderMovesCartAndSendsReceipt()
         {
-            var approve = Path.Combine(Store.BuildFolder(), "site", "App_Data", "gateway.approve");
+            var approve = Path.Combine(SiteClient.BuildFolder(), "site", "App_Data", "gateway.approve");
             Directory.CreateDirectory(Path.GetDirectoryName(approve));
             File.WriteAllText(approve, "approve");
             try
             {
                 var shopper = RegisteredShopper("buyer4" + Run);
                 shopper.Service("action", "disc", "code", "SAVE10");
-                var usage = Convert.ToInt64(Store.Scalar("SELECT TotalUsageCount FROM Commerce_Discounts WHERE DiscountCode = 'SAVE10'"));
+                var usage = Convert.ToInt64(SiteDatabase.Scalar("SELECT TotalUsageCount FROM Commerce_Discounts WHERE DiscountCode = 'SAVE10'"));
                 PlaceOrder(shopper, "CC", "appay_CardNumber", "4111111111111111", "appay_ExpMonth", "12", "appay_ExpYear", (DateTime.Now.Year + 1).ToString(), "appay_CCV", "123");
                 Assert.Contains("apv=finished", shopper.Url);
                 var invoice = Regex.Match(shopper.Url, "apon=(\\d+)").Groups[1].Value;
-                Assert.Equal(1L, Convert.ToInt64(Store.Scalar("SELECT COUNT(*) FROM Commerce_Orders WHERE InvoiceNumber = @p0 AND IsPaid = 1 AND PaymentMethod = 'CC' AND GrandTotal = 18", invoice)));
-                Assert.Equal(1L, Convert.ToInt64(Store.Scalar("SELECT COUNT(*) FROM Commerce_OrderDetails d JOIN Commerce_Orders o ON o.OrderId = d.OrderId WHERE o.InvoiceNumber = @p0", invoice)));
+                Assert.Equal(1L, Convert.ToInt64(SiteDatabase.Scalar("SELECT COUNT(*) FROM Commerce_Orders WHERE InvoiceNumber = @p0 AND IsPaid = 1 AND PaymentMethod = 'CC' AND GrandTotal = 18", invoice)));
+                Assert.Equal(1L, Convert.ToInt64(SiteDatabase.Scalar("SELECT COUNT(*) FROM Commerce_OrderDetails d JOIN Commerce_Orders o ON o.OrderId = d.OrderId WHERE o.InvoiceNumber = @p0", invoice)));
                 Assert.DoesNotContain("Field Guide", shopper.Service("action", "cart"));
-                Assert.Equal(usage + 1, Convert.ToInt64(Store.Scalar("SELECT TotalUsageCount FROM Commerce_Discounts WHERE DiscountCode = 'SAVE10'")));
+                Assert.Equal(usage + 1, Convert.ToInt64(SiteDatabase.Scalar("SELECT TotalUsageCount FROM Commerce_Discounts WHERE DiscountCode = 'SAVE10'")));
                 var receipt = Mails("buyer4" + Run + "@example.com").Single(m => m.Contains("Your order " + invoice));
                 Assert.Contains("Field Guide", receipt);
                 Assert.Contains("at My Website", receipt);
@@ -151,7 +152,7 @@ namespace Commerce.Tests
             var invoice = Regex.Match(shopper.Url, "apon=(\\d+)").Groups[1].Value;
             Assert.Contains("<span class=\"apInvoice\">" + invoice + "</span>", shopper.Html);
             Assert.Contains("Awaiting payment", shopper.Html);
-            Assert.Equal(0L, Convert.ToInt64(Store.Scalar("SELECT IsPaid FROM Commerce_Orders WHERE InvoiceNumber = @p0", invoice)));
+            Assert.Equal(0L, Convert.ToInt64(SiteDatabase.Scalar("SELECT IsPaid FROM Commerce_Orders WHERE InvoiceNumber = @p0", invoice)));
         }
 
         [Fact]
@@ -160,37 +161,37 @@ namespace Commerce.Tests
             var shopper = RegisteredShopper("buyer6" + Run);
             PlaceOrder(shopper, "PO");
             Assert.Contains("apv=payment_select", shopper.Url);
-            Store.Execute("UPDATE Commerce_OrderTemp SET Price = 0, SubTotal = 0 WHERE OrderItemId = @p0", Regex.Match(shopper.Service("action", "cart"), "\"OrderItemId\":\"([^\"]+)\"").Groups[1].Value);
+            SiteDatabase.Execute("UPDATE Commerce_OrderTemp SET Price = 0, SubTotal = 0 WHERE OrderItemId = @p0", Regex.Match(shopper.Service("action", "cart"), "\"OrderItemId\":\"([^\"]+)\"").Groups[1].Value);
             PlaceOrder(shopper, "PO", "txtPurchaseOrder", "PO-77");
             var invoice = Regex.Match(shopper.Url, "apon=(\\d+)").Groups[1].Value;
-            Assert.Equal(1L, Convert.ToInt64(Store.Scalar("SELECT COUNT(*) FROM Commerce_Orders WHERE InvoiceNumber = @p0 AND IsPaid = 1 AND PaymentCustom2 = 'PO-77'", invoice)));
+            Assert.Equal(1L, Convert.ToInt64(SiteDatabase.Scalar("SELECT COUNT(*) FROM Commerce_Orders WHERE InvoiceNumber = @p0 AND IsPaid = 1 AND PaymentCustom2 = 'PO-77'", invoice)));
         }
 
         [Fact]
         public void PayPal_HandOffFormAndUnverifiedNotificationLeaveTheOrderUnpaid()
         {
             var admin = Store.Open("admin", "admin123!");
-            admin.Post(Store.SiteUrl + "DesktopModules/DrameTra/Commerce/Handlers/adminhelper.ashx", new Dictionary<string, string>
-                { { "action", "51" }, { "ModuleId", admin.ModuleId.ToString() }, { "PayPalURL", Store.SiteUrl + "PayPalStandIn/webscr.ashx" }, { "PayPalId", "shop@example.com" } });
+            admin.Post(SiteClient.SiteUrl + "DesktopModules/DrameTra/Commerce/Handlers/adminhelper.ashx", new Dictionary<string, string>
+                { { "action", "51" }, { "ModuleId", admin.ModuleId.ToString() }, { "PayPalURL", SiteClient.SiteUrl + "PayPalStandIn/webscr.ashx" }, { "PayPalId", "shop@example.com" } });
             var shopper = RegisteredShopper("buyer7" + Run);
             var handoff = PlaceOrder(shopper, "PP");
             Assert.Contains("apv=paypal", shopper.Url);
-            var invoice = (string)Store.Scalar("SELECT o.InvoiceNumber FROM Commerce_Orders o JOIN Users u ON u.UserID = o.CustomerId WHERE u.Username = @p0", "buyer7" + Run);
+            var invoice = (string)SiteDatabase.Scalar("SELECT o.InvoiceNumber FROM Commerce_Orders o JOIN Users u ON u.UserID = o.CustomerId WHERE u.Username = @p0", "buyer7" + Run);
             Assert.Contains("name=\"amount\" id=\"amount\" value=\"20.00\"", handoff);
             Assert.Contains("name=\"invoice\" id=\"invoice\" value=\"" + invoice + "\"", handoff);
             var notify = Regex.Match(handoff, "name=\"notify_url\" id=\"notify_url\" value=\"([^\"]+)\"").Groups[1].Value;
-            Assert.Equal(Store.SiteUrl + "DesktopModules/DrameTra/Commerce/PayPalIPN.aspx?mid%3d" + shopper.ModuleId + "%26pid%3d0", notify);
-            Assert.Contains("doc.action = '" + Store.SiteUrl + "PayPalStandIn/webscr.ashx'", handoff);
+            Assert.Equal(SiteClient.SiteUrl + "DesktopModules/DrameTra/Commerce/PayPalIPN.aspx?mid%3d" + shopper.ModuleId + "%26pid%3d0", notify);
+            Assert.Contains("doc.action = '" + SiteClient.SiteUrl + "PayPalStandIn/webscr.ashx'", handoff);
             shopper.Post(notify, new Dictionary<string, string>
                 { { "invoice", invoice }, { "custom", "1" }, { "mc_gross", "20.00" }, { "payment_status", "Completed" }, { "txn_id", "T1" } });
-            Assert.Equal(0L, Convert.ToInt64(Store.Scalar("SELECT IsPaid FROM Commerce_Orders WHERE InvoiceNumber = @p0", invoice)));
-            Assert.Contains("INVALID PAYPAL RESPONSE", File.ReadAllText(Path.Combine(Store.BuildFolder(), "site/DesktopModules/DrameTra/Commerce/exceptions.log")));
-            var verified = Path.Combine(Store.BuildFolder(), "site", "App_Data", "paypal.verified");
+            Assert.Equal(0L, Convert.ToInt64(SiteDatabase.Scalar("SELECT IsPaid FROM Commerce_Orders WHERE InvoiceNumber = @p0", invoice)));
+            Assert.Contains("INVALID PAYPAL RESPONSE", File.ReadAllText(Path.Combine(SiteClient.BuildFolder(), "site/DesktopModules/DrameTra/Commerce/exceptions.log")));
+            var verified = Path.Combine(SiteClient.BuildFolder(), "site", "App_Data", "paypal.verified");
             File.WriteAllText(verified, "verified");
             try
             {
                 shopper.Post(notify, new Dictionary<string, string> { { "invoice", invoice }, { "custom", "1" }, { "mc_gross", "20.00" }, { "payment_status", "Completed" }, { "txn_id", "T2" } });
-                Assert.Equal(1L, Convert.ToInt64(Store.Scalar("SELECT IsPaid FROM Commerce_Orders WHERE InvoiceNumber = @p0 AND PaymentRef = 'T2'", invoice)));
+                Assert.Equal(1L, Convert.ToInt64(SiteDatabase.Scalar("SELECT IsPaid FROM Commerce_Orders WHERE InvoiceNumber = @p0 AND PaymentRef = 'T2'", invoice)));
             }
             finally
             {
@@ -204,21 +205,21 @@ namespace Commerce.Tests
             var upload = new System.Net.Http.MultipartFormDataContent();
             upload.Add(new System.Net.Http.StringContent("Planner"), "title");
             upload.Add(new System.Net.Http.ByteArrayContent(System.Text.Encoding.ASCII.GetBytes("planner pages")), "tmpUpload", "planner.txt");
-            var fileId = admin.Send(Store.SiteUrl + "DesktopModules/DrameTra/Commerce/Handlers/up.ashx?ModuleId=" + admin.ModuleId + "&prod=22222222-2222-2222-2222-222222222222", upload);
+            var fileId = admin.Send(SiteClient.SiteUrl + "DesktopModules/DrameTra/Commerce/Handlers/up.ashx?ModuleId=" + admin.ModuleId + "&prod=22222222-2222-2222-2222-222222222222", upload);
             Assert.Matches("^[0-9a-f-]{36}$", fileId);
-            File.WriteAllText(Path.Combine(Store.BuildFolder(), "site", "App_Data", "gateway.approve"), "approve");
+            File.WriteAllText(Path.Combine(SiteClient.BuildFolder(), "site", "App_Data", "gateway.approve"), "approve");
             try
             {
                 var shopper = RegisteredShopper("buyer9" + Run, "SOFT1");
                 var finished = PlaceOrder(shopper, "CC", "appay_CardNumber", "4111111111111111", "appay_ExpMonth", "12", "appay_ExpYear", (DateTime.Now.Year + 1).ToString(), "appay_CCV", "123");
                 Assert.Contains("viewer.ashx?fk=" + fileId, finished);
-                Assert.Equal("planner pages", shopper.Get(Store.SiteUrl + "DesktopModules/DrameTra/Commerce/viewer.ashx?fk=" + fileId));
-                Assert.Equal(1L, Convert.ToInt64(Store.Scalar("SELECT COUNT(*) FROM Commerce_FileLog WHERE FileId = @p0", fileId)));
-                Assert.Equal("", Store.Open("user1", "user123!").Get(Store.SiteUrl + "DesktopModules/DrameTra/Commerce/viewer.ashx?fk=" + fileId));
+                Assert.Equal("planner pages", shopper.Get(SiteClient.SiteUrl + "DesktopModules/DrameTra/Commerce/viewer.ashx?fk=" + fileId));
+                Assert.Equal(1L, Convert.ToInt64(SiteDatabase.Scalar("SELECT COUNT(*) FROM Commerce_FileLog WHERE FileId = @p0", fileId)));
+                Assert.Equal("", Store.Open("user1", "user123!").Get(SiteClient.SiteUrl + "DesktopModules/DrameTra/Commerce/viewer.ashx?fk=" + fileId));
             }
             finally
             {
-                File.Delete(Path.Combine(Store.BuildFolder(), "site", "App_Data", "gateway.approve"));
+                File.Delete(Path.Combine(SiteClient.BuildFolder(), "site", "App_Data", "gateway.approve"));
             }
         }
 
@@ -228,7 +229,7 @@ namespace Commerce.Tests
             var shopper = RegisteredShopper("buyer10" + Run);
             PlaceOrder(shopper, "OTHER");
             var invoice = Regex.Match(shopper.Url, "apon=(\\d+)").Groups[1].Value;
-            var userId = Store.Scalar("SELECT UserID FROM Users WHERE Username = @p0", "buyer10" + Run).ToString();
+            var userId = SiteDatabase.Scalar("SELECT UserID FROM Users WHERE Username = @p0", "buyer10" + Run).ToString();
             Assert.Contains("<td class=\"apInvoice\">" + invoice + "</td>", shopper.Page("apv=myorders&userId=" + userId));
             Assert.DoesNotContain("apInvoice\">" + invoice, Store.Open().Page("apv=myorders&userId=" + userId));
         }

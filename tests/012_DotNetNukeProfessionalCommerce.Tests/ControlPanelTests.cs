@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Text.RegularExpressions;
+using TestSupport;
 using Xunit;
 
 namespace Commerce.Tests
@@ -21,7 +22,7 @@ namespace Commerce.Tests
         {
             var form = new Dictionary<string, string> { { "action", action.ToString() }, { "ModuleId", _admin.ModuleId.ToString() } };
             for (int i = 0; i + 1 < pairs.Length; i += 2) form[pairs[i]] = pairs[i + 1];
-            return _admin.Send(Store.SiteUrl + "DesktopModules/DrameTra/Commerce/Handlers/adminhelper.ashx", new System.Net.Http.FormUrlEncodedContent(form));
+            return _admin.Send(SiteClient.SiteUrl + "DesktopModules/DrameTra/Commerce/Handlers/adminhelper.ashx", new System.Net.Http.FormUrlEncodedContent(form));
         }
 
         /// <summary>Loads a control panel view through the page's callback, with posted values.</summary>
@@ -42,7 +43,7 @@ namespace Commerce.Tests
         public void Handlers_RefuseANonAdministrator()
         {
             var user = Store.Open("user1", "user123!");
-            var reply = user.Send(Store.SiteUrl + "DesktopModules/DrameTra/Commerce/Handlers/adminhelper.ashx", new System.Net.Http.FormUrlEncodedContent(new Dictionary<string, string> { { "action", "14" } }));
+            var reply = user.Send(SiteClient.SiteUrl + "DesktopModules/DrameTra/Commerce/Handlers/adminhelper.ashx", new System.Net.Http.FormUrlEncodedContent(new Dictionary<string, string> { { "action", "14" } }));
             Assert.Contains("Invalid Request", reply);
             Assert.DoesNotContain("BOOK1", reply);
             Assert.Contains("BOOK1", Admin(14));
@@ -54,15 +55,15 @@ namespace Commerce.Tests
             var sku = "NEW" + Run;
             var saved = View("admin_products_edit", "", "action", "save", "ProductId", Guid.Empty.ToString(), "ProductSKU", sku, "ProductName", "New Lamp", "Price", "12.50", "ProductGroupId", "1", "Active", "true", "Visible", "true");
             var id = Regex.Match(saved, "\"ProductId\":\"([^\"]+)\"").Groups[1].Value;
-            Assert.Equal("New Lamp", Store.Scalar("SELECT ProductName FROM Commerce_Products WHERE ProductId = @p0", id));
+            Assert.Equal("New Lamp", SiteDatabase.Scalar("SELECT ProductName FROM Commerce_Products WHERE ProductId = @p0", id));
             Assert.Contains(sku, Admin(14));
             View("admin_products_edit", "", "action", "save", "ProductId", Guid.Empty.ToString(), "ProductSKU", sku, "ProductName", "Second Lamp", "Price", "1");
-            Assert.Equal(1L, Convert.ToInt64(Store.Scalar("SELECT COUNT(*) FROM Commerce_Products WHERE ProductSKU = @p0", sku)));
+            Assert.Equal(1L, Convert.ToInt64(SiteDatabase.Scalar("SELECT COUNT(*) FROM Commerce_Products WHERE ProductSKU = @p0", sku)));
             View("admin_products_edit", id, "action", "save", "ProductId", id, "ProductSKU", sku, "ProductName", "Brass Lamp", "Price", "14.00");
-            Assert.Equal(14.00m, Convert.ToDecimal(Store.Scalar("SELECT Price FROM Commerce_Products WHERE ProductId = @p0", id)));
+            Assert.Equal(14.00m, Convert.ToDecimal(SiteDatabase.Scalar("SELECT Price FROM Commerce_Products WHERE ProductId = @p0", id)));
             Assert.Contains("Brass Lamp", View("admin_products_edit", id));
             Assert.Equal("true", Admin(16, "ProductId", id));
-            Assert.Equal(1L, Convert.ToInt64(Store.Scalar("SELECT Deleted FROM Commerce_Products WHERE ProductId = @p0", id)));
+            Assert.Equal(1L, Convert.ToInt64(SiteDatabase.Scalar("SELECT Deleted FROM Commerce_Products WHERE ProductId = @p0", id)));
         }
 
         [Fact]
@@ -76,7 +77,7 @@ namespace Commerce.Tests
             var colour = Regex.Match(list, "\"PropertyDefId\":(\\d+),\"PortalId\":0,\"ObjectType\":0,\"ObjectOwnerKey\":\"[^\"]*\",\"PropertyName\":\"Colour" + Run).Groups[1].Value;
             var size = Regex.Match(list, "\"PropertyDefId\":(\\d+),\"PortalId\":0,\"ObjectType\":0,\"ObjectOwnerKey\":\"[^\"]*\",\"PropertyName\":\"Size" + Run).Groups[1].Value;
             Admin(10, "props", size + "|1^" + colour + "|2^");
-            Assert.True(Convert.ToInt32(Store.Scalar("SELECT SortPriority FROM Commerce_Properties WHERE PropertyDefId = @p0", size)) < Convert.ToInt32(Store.Scalar("SELECT SortPriority FROM Commerce_Properties WHERE PropertyDefId = @p0", colour)));
+            Assert.True(Convert.ToInt32(SiteDatabase.Scalar("SELECT SortPriority FROM Commerce_Properties WHERE PropertyDefId = @p0", size)) < Convert.ToInt32(SiteDatabase.Scalar("SELECT SortPriority FROM Commerce_Properties WHERE PropertyDefId = @p0", colour)));
             Admin(8, "PropertyDefId", colour);
             Admin(8, "PropertyDefId", size);
             Assert.DoesNotContain("Colour" + Run, Admin(9, "ObjectType", "0", "ObjectOwnerKey", owner));
@@ -89,7 +90,7 @@ namespace Commerce.Tests
             var upload = new System.Net.Http.MultipartFormDataContent();
             upload.Add(new System.Net.Http.StringContent("Manual"), "title");
             upload.Add(new System.Net.Http.ByteArrayContent(new byte[] { 1, 2, 3 }), "tmpUpload", "manual.bin");
-            var fileId = _admin.Send(Store.SiteUrl + "DesktopModules/DrameTra/Commerce/Handlers/up.ashx?ModuleId=" + _admin.ModuleId + "&prod=33333333-3333-3333-3333-333333333333", upload);
+            var fileId = _admin.Send(SiteClient.SiteUrl + "DesktopModules/DrameTra/Commerce/Handlers/up.ashx?ModuleId=" + _admin.ModuleId + "&prod=33333333-3333-3333-3333-333333333333", upload);
             Assert.Contains(fileId, Admin(33, "prod", "33333333-3333-3333-3333-333333333333"));
             Admin(34, "fid", fileId);
             Assert.DoesNotContain(fileId, Admin(33, "prod", "33333333-3333-3333-3333-333333333333"));
@@ -101,14 +102,14 @@ namespace Commerce.Tests
             var code = "SPRING" + Run;
             var saved = View("admin_discounts_edit", "", "action", "save", "DiscountId", "-1", "DiscountCode", code, "Description", "Spring sale", "DiscountPercent", "15", "StartDate", "", "EndDate", "", "Active", "true");
             var id = Regex.Match(saved, "\"DiscountId\":(\\d+)").Groups[1].Value;
-            Assert.Equal("Spring sale", Store.Scalar("SELECT Description FROM Commerce_Discounts WHERE DiscountId = @p0", id));
+            Assert.Equal("Spring sale", SiteDatabase.Scalar("SELECT Description FROM Commerce_Discounts WHERE DiscountId = @p0", id));
             Assert.Contains("This discount code is already in use.", View("admin_discounts_edit", "", "action", "save", "DiscountId", "-1", "DiscountCode", code, "Description", "Copy", "DiscountPercent", "5", "StartDate", "", "EndDate", ""));
             View("admin_discounts_edit", id, "action", "restrictsave", "DiscountId", id, "restricttype", "1", "productid", "11111111-1111-1111-1111-111111111111");
             View("admin_discounts_edit", id, "action", "restrictsave", "DiscountId", id, "restricttype", "2", "productid", "22222222-2222-2222-2222-222222222222", "qualstart", "2020-01-01", "qualend", "2030-01-01");
             View("admin_discounts_edit", id, "action", "restrictsave", "DiscountId", id, "restricttype", "3", "roleid", "1");
-            Assert.Equal(3L, Convert.ToInt64(Store.Scalar("SELECT (SELECT COUNT(*) FROM Commerce_DiscountProducts WHERE DiscountId = @p0) + (SELECT COUNT(*) FROM Commerce_DiscountReqProducts WHERE DiscountId = @p0) + (SELECT COUNT(*) FROM Commerce_DiscountReqRoles WHERE DiscountId = @p0)", id)));
+            Assert.Equal(3L, Convert.ToInt64(SiteDatabase.Scalar("SELECT (SELECT COUNT(*) FROM Commerce_DiscountProducts WHERE DiscountId = @p0) + (SELECT COUNT(*) FROM Commerce_DiscountReqProducts WHERE DiscountId = @p0) + (SELECT COUNT(*) FROM Commerce_DiscountReqRoles WHERE DiscountId = @p0)", id)));
             View("admin_discounts_edit", id, "action", "restrictdelete", "DiscountId", id, "restrictid", "3|1");
-            Assert.Equal(0L, Convert.ToInt64(Store.Scalar("SELECT COUNT(*) FROM Commerce_DiscountReqRoles WHERE DiscountId = @p0", id)));
+            Assert.Equal(0L, Convert.ToInt64(SiteDatabase.Scalar("SELECT COUNT(*) FROM Commerce_DiscountReqRoles WHERE DiscountId = @p0", id)));
             Assert.Contains(code, Admin(50, "Search", "SPRING"));
         }
 
@@ -123,16 +124,16 @@ namespace Commerce.Tests
             Assert.Contains("Field Guide", added);
             var itemId = Regex.Match(added, "\"OrderDetailsId\":\"([^\"]+)\"").Groups[1].Value;
             Admin(43, "OrderId", orderId, "Misc", "0", "UserId", "3", "Source", "PHONE", "SalesRepId", "-1", "OrderStatus", statusId, "PurchaseDate", DateTime.Now.ToString());
-            Assert.Equal(Convert.ToInt32(statusId), Convert.ToInt32(Store.Scalar("SELECT OrderStatus FROM Commerce_Orders WHERE OrderId = @p0", orderId)));
-            var invoice = (string)Store.Scalar("SELECT InvoiceNumber FROM Commerce_Orders WHERE OrderId = @p0", orderId);
+            Assert.Equal(Convert.ToInt32(statusId), Convert.ToInt32(SiteDatabase.Scalar("SELECT OrderStatus FROM Commerce_Orders WHERE OrderId = @p0", orderId)));
+            var invoice = (string)SiteDatabase.Scalar("SELECT InvoiceNumber FROM Commerce_Orders WHERE OrderId = @p0", orderId);
             Assert.Contains(orderId, Admin(44, "Search", invoice));
             Assert.Contains("\"OrderId\":\"" + orderId, Admin(41, "oid", orderId));
             Assert.Contains(invoice, View("admin_orders_edit", orderId));
             Admin(35, "oid", orderId);
             Admin(40, "oid", orderId, "oitemid", itemId);
-            Assert.Equal(0L, Convert.ToInt64(Store.Scalar("SELECT COUNT(*) FROM Commerce_OrderDetails WHERE OrderId = @p0", orderId)));
+            Assert.Equal(0L, Convert.ToInt64(SiteDatabase.Scalar("SELECT COUNT(*) FROM Commerce_OrderDetails WHERE OrderId = @p0", orderId)));
             Admin(42, "OrderId", orderId);
-            Assert.Equal(1L, Convert.ToInt64(Store.Scalar("SELECT IsDeleted FROM Commerce_Orders WHERE OrderId = @p0", orderId)));
+            Assert.Equal(1L, Convert.ToInt64(SiteDatabase.Scalar("SELECT IsDeleted FROM Commerce_Orders WHERE OrderId = @p0", orderId)));
             Admin(32, "OrderStatusId", statusId);
             Assert.DoesNotContain("Packed " + Run, Admin(30));
         }
@@ -141,7 +142,7 @@ namespace Commerce.Tests
         public void Dashboard_ShowsRecentPurchasesCustomersSummaryPendingAndBestProducts()
         {
             Admin(21, "UserID", "-1", "Username", "regular" + Run, "DisplayName", "Regular", "FirstName", "Reg", "LastName", "Ular", "Email", "regular" + Run + "@example.com");
-            var orderId = NewOrder(Store.Scalar("SELECT UserID FROM Users WHERE Username = @p0", "regular" + Run).ToString());
+            var orderId = NewOrder(SiteDatabase.Scalar("SELECT UserID FROM Users WHERE Username = @p0", "regular" + Run).ToString());
             Admin(36, "OrderId", orderId, "ProductId", "22222222-2222-2222-2222-222222222222", "Price", "15", "Qty", "1", "Note", "", "OrderDetailsId", "");
             var dashboard = View("admin_dashboard", "");
             Assert.Contains("Planner Download", dashboard);
@@ -159,7 +160,7 @@ namespace Commerce.Tests
             Assert.Contains("Registered Users", view);
             Assert.Contains("apInvoice", view);
             Admin(21, "UserID", "-1", "Username", "clerk" + Run, "DisplayName", "Clerk", "FirstName", "Cle", "LastName", "Rk", "Email", "clerk" + Run + "@example.com");
-            Assert.Equal(1L, Convert.ToInt64(Store.Scalar("SELECT COUNT(*) FROM Users WHERE Username = @p0", "clerk" + Run)));
+            Assert.Equal(1L, Convert.ToInt64(SiteDatabase.Scalar("SELECT COUNT(*) FROM Users WHERE Username = @p0", "clerk" + Run)));
         }
 
         [Fact]
@@ -196,15 +197,15 @@ namespace Commerce.Tests
             Assert.Contains("<option value=\"default\" selected=\"selected\">default</option>", settings);
             Assert.Contains(">Receipt</option>", settings);
             Assert.Contains("Unsupported Currency", Admin(51, "Currency", "JPY", "PaymentOptions", "Visa;BANK TRANSFER;"));
-            Assert.Equal("BANK TRANSFER;", Store.Scalar("SELECT SettingValue FROM Commerce_Settings WHERE SettingName = 'PaymentOptions'"));
-            var checkout = Store.Scalar("SELECT SettingValue FROM Commerce_Settings WHERE SettingName = 'CheckoutTabId'").ToString();
+            Assert.Equal("BANK TRANSFER;", SiteDatabase.Scalar("SELECT SettingValue FROM Commerce_Settings WHERE SettingName = 'PaymentOptions'"));
+            var checkout = SiteDatabase.Scalar("SELECT SettingValue FROM Commerce_Settings WHERE SettingName = 'CheckoutTabId'").ToString();
             Assert.Contains("success", Admin(51, "Currency", "USD", "PaymentOptions", "Visa;BANK TRANSFER;OTHER;PO;PayPal;", "CheckoutTabId", "999"));
-            Assert.Equal("999", Store.Scalar("SELECT SettingValue FROM Commerce_Settings WHERE SettingName = 'CheckoutTabId'"));
+            Assert.Equal("999", SiteDatabase.Scalar("SELECT SettingValue FROM Commerce_Settings WHERE SettingName = 'CheckoutTabId'"));
             Admin(51, "CheckoutTabId", checkout);
             Assert.Contains("\"ProductSKU\"", Admin(38, "source", "Commerce_Products"));
             Assert.Contains("Invalid Source Name", Admin(38, "source", "Commerce_Products; DROP TABLE x"));
             Admin(39, "source", "Commerce_Products", "pid", "ProductSKU", "pn", "ProductName", "pp", "Price");
-            Assert.Equal("Commerce_Products", Store.Scalar("SELECT SettingValue FROM Commerce_Settings WHERE SettingName = 'PDSSource'"));
+            Assert.Equal("Commerce_Products", SiteDatabase.Scalar("SELECT SettingValue FROM Commerce_Settings WHERE SettingName = 'PDSSource'"));
         }
 
         [Fact]
@@ -212,7 +213,7 @@ namespace Commerce.Tests
         {
             var orderId = NewOrder();
             Assert.Contains("success", Admin(80, "OrderId", orderId));
-            Assert.Equal(1L, Convert.ToInt64(Store.Scalar("SELECT COUNT(*) FROM Commerce_OrderPostLog WHERE OrderId = @p0 AND ActionName = 'Email Sent' AND Status = 1", orderId)));
+            Assert.Equal(1L, Convert.ToInt64(SiteDatabase.Scalar("SELECT COUNT(*) FROM Commerce_OrderPostLog WHERE OrderId = @p0 AND ActionName = 'Email Sent' AND Status = 1", orderId)));
         }
     }
 }

@@ -3,7 +3,7 @@ using System.Collections.Generic;
 using System.Net;
 using System.Net.Http;
 using System.Text.RegularExpressions;
-using MySqlConnector;
+using TestSupport;
 using Xunit;
 
 namespace Commerce.Tests
@@ -11,8 +11,6 @@ namespace Commerce.Tests
     /// <summary>A visitor of the store on the running site (SITE_URL): keeps cookies, signs in, calls the store's pages and services.</summary>
     public class Store
     {
-        public static readonly string SiteUrl = (Environment.GetEnvironmentVariable("SITE_URL") ?? "http://127.0.0.1:8080/").TrimEnd('/') + "/";
-        public static readonly string ConnectionString = "Server=127.0.0.1;Port=" + (Environment.GetEnvironmentVariable("DB_PORT") ?? "3307") + ";Database=dnn;Uid=dnn;Pwd=dnn";
         private readonly HttpClient _http = new HttpClient(new HttpClientHandler { CookieContainer = new CookieContainer() }) { Timeout = TimeSpan.FromMinutes(3) };
 
         public string Url { get; private set; }
@@ -33,7 +31,7 @@ namespace Commerce.Tests
                 form[FieldName(store.Html, "cmdLogin")] = "Login";
                 store.Post(store.Url, form);
             }
-            store.PageUrl = "Default.aspx?tabid=" + Scalar("SELECT TabID FROM Tabs WHERE TabName = 'Commerce' AND PortalID = 0");
+            store.PageUrl = "Default.aspx?tabid=" + SiteDatabase.Scalar("SELECT TabID FROM Tabs WHERE TabName = 'Commerce' AND PortalID = 0");
             store.Get(store.PageUrl);
             var mid = Regex.Match(store.Html, "ModuleId=(\\d+)");
             Assert.True(mid.Success, "no store module on " + store.Url);
@@ -49,18 +47,18 @@ namespace Commerce.Tests
 
         public string Get(string url)
         {
-            return Send(new HttpRequestMessage(HttpMethod.Get, new Uri(new Uri(Url ?? SiteUrl), url)));
+            return Send(new HttpRequestMessage(HttpMethod.Get, new Uri(new Uri(Url ?? SiteClient.SiteUrl), url)));
         }
 
         public string Post(string url, IDictionary<string, string> form)
         {
-            return Send(new HttpRequestMessage(HttpMethod.Post, new Uri(new Uri(Url ?? SiteUrl), url)) { Content = new FormUrlEncodedContent(form) });
+            return Send(new HttpRequestMessage(HttpMethod.Post, new Uri(new Uri(Url ?? SiteClient.SiteUrl), url)) { Content = new FormUrlEncodedContent(form) });
         }
 
         public string Send(string url, HttpContent content)
         {
             var page = Url;
-            var reply = Send(new HttpRequestMessage(HttpMethod.Post, new Uri(new Uri(Url ?? SiteUrl), url)) { Content = content });
+            var reply = Send(new HttpRequestMessage(HttpMethod.Post, new Uri(new Uri(Url ?? SiteClient.SiteUrl), url)) { Content = content });
             Url = page;
             return reply;
         }
@@ -71,7 +69,7 @@ namespace Commerce.Tests
             var form = new Dictionary<string, string> { { "ModuleId", ModuleId.ToString() } };
             for (int i = 0; i + 1 < pairs.Length; i += 2) form[pairs[i]] = pairs[i + 1];
             var page = Url;
-            var reply = Post(SiteUrl + "DesktopModules/DrameTra/Commerce/Handlers/ServiceHandler.ashx", form);
+            var reply = Post(SiteClient.SiteUrl + "DesktopModules/DrameTra/Commerce/Handlers/ServiceHandler.ashx", form);
             Url = page;
             return reply;
         }
@@ -92,36 +90,6 @@ namespace Commerce.Tests
         {
             var match = Regex.Match(html, "name=\"([^\"]*\\$" + Regex.Escape(id) + ")\"");
             return match.Success ? match.Groups[1].Value : id;
-        }
-
-        public static object Scalar(string sql, params object[] values)
-        {
-            using (var connection = new MySqlConnection(ConnectionString))
-            {
-                connection.Open();
-                var command = new MySqlCommand(sql, connection);
-                for (int i = 0; i < values.Length; i++) command.Parameters.AddWithValue("@p" + i, values[i]);
-                return command.ExecuteScalar();
-            }
-        }
-
-        /// <summary>The site's build folder, build/$BuildTag (where site.sh is).</summary>
-        public static string BuildFolder()
-        {
-            var dir = new System.IO.DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory);
-            while (dir != null && !System.IO.File.Exists(System.IO.Path.Combine(dir.FullName, "site.sh"))) dir = dir.Parent;
-            return System.IO.Path.Combine(dir.FullName, "build", Environment.GetEnvironmentVariable("BuildTag") ?? "");
-        }
-
-        public static void Execute(string sql, params object[] values)
-        {
-            using (var connection = new MySqlConnection(ConnectionString))
-            {
-                connection.Open();
-                var command = new MySqlCommand(sql, connection);
-                for (int i = 0; i < values.Length; i++) command.Parameters.AddWithValue("@p" + i, values[i]);
-                command.ExecuteNonQuery();
-            }
         }
 
         private string Send(HttpRequestMessage request)

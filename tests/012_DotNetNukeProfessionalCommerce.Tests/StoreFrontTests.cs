@@ -1,5 +1,6 @@
 using System.Collections.Generic;
 using System.Text.RegularExpressions;
+using TestSupport;
 using Xunit;
 
 namespace Commerce.Tests
@@ -41,7 +42,7 @@ namespace Commerce.Tests
             Assert.Contains("The store is not set up yet", _store.BeforeFirstRun);
             Assert.DoesNotContain("The store is not set up yet", _store.AfterFirstRun);
             Assert.Contains("Welcome to your new store: check its settings.", _store.ControlPanel);
-            Assert.Equal("True", Store.Scalar("SELECT SettingValue FROM Commerce_Settings WHERE PortalId = 0 AND SettingName = 'IsInstalled'"));
+            Assert.Equal("True", SiteDatabase.Scalar("SELECT SettingValue FROM Commerce_Settings WHERE PortalId = 0 AND SettingName = 'IsInstalled'"));
         }
 
         [Fact]
@@ -109,7 +110,7 @@ namespace Commerce.Tests
         {
             var visitor = Store.Open();
             visitor.Service("action", "add", "sku", "BOOK1", "qty", "2");
-            Store.Execute("INSERT INTO Commerce_Discounts (PortalId, ModuleId, Description, DiscountPercent, UserMaxUsage, TotalMaxUsage, TotalUsageCount, Active, DiscountCode) VALUES (0, -1, 'Used up', 50, 100, 5, 5, 1, 'USEDUP')");
+            SiteDatabase.Execute("INSERT INTO Commerce_Discounts (PortalId, ModuleId, Description, DiscountPercent, UserMaxUsage, TotalMaxUsage, TotalUsageCount, Active, DiscountCode) VALUES (0, -1, 'Used up', 50, 100, 5, 5, 1, 'USEDUP')");
             Assert.Equal("{}", visitor.Service("action", "disc", "code", "NOT-A-CODE"));
             Assert.Equal("The discount code is not valid.", visitor.Service("action", "disc", "code", "USEDUP"));
             Assert.Contains("\"Discount\":\"$0.00\"", visitor.Service("action", "cart"));
@@ -130,10 +131,10 @@ namespace Commerce.Tests
             var page = visitor.Url;
             visitor.Post(page, new Dictionary<string, string> { { "approp", "true" }, { field, "XXL" } });
             Assert.Contains("apv=properties", visitor.Url);
-            Assert.Null(Store.Scalar("SELECT OrderData FROM Commerce_OrderTemp WHERE OrderItemId = @p0", field.Substring(field.Length - 36)) as string);
+            Assert.Null(SiteDatabase.Scalar("SELECT OrderData FROM Commerce_OrderTemp WHERE OrderItemId = @p0", field.Substring(field.Length - 36)) as string);
             visitor.Post(page, new Dictionary<string, string> { { "approp", "true" }, { field, "M" } });
             Assert.Contains("apv=cart", visitor.Url);
-            Assert.Contains("<value><![CDATA[M]]></value>", (string)Store.Scalar("SELECT OrderData FROM Commerce_OrderTemp WHERE OrderItemId = @p0", field.Substring(field.Length - 36)));
+            Assert.Contains("<value><![CDATA[M]]></value>", (string)SiteDatabase.Scalar("SELECT OrderData FROM Commerce_OrderTemp WHERE OrderItemId = @p0", field.Substring(field.Length - 36)));
         }
 
         [Fact]
@@ -149,9 +150,9 @@ namespace Commerce.Tests
             [Fact]
         public void AutomaticDiscount_AppliesOnlyWhereItsRoleRuleHolds()
         {
-            Store.Execute("INSERT INTO Commerce_Discounts (PortalId, ModuleId, Description, DiscountAmount, UserMaxUsage, TotalMaxUsage, Active, DiscountCode, DiscountCodeRequired) VALUES (0, -1, 'Members save', 3, 100, 1000, 1, 'MEMBERS', 0)");
-            Store.Execute("INSERT INTO Commerce_DiscountProducts (DiscountId, ProductId) SELECT DiscountId, '22222222-2222-2222-2222-222222222222' FROM Commerce_Discounts WHERE DiscountCode = 'MEMBERS'");
-            Store.Execute("INSERT INTO Commerce_DiscountReqRoles (DiscountId, RoleId) SELECT DiscountId, 1 FROM Commerce_Discounts WHERE DiscountCode = 'MEMBERS'");
+            SiteDatabase.Execute("INSERT INTO Commerce_Discounts (PortalId, ModuleId, Description, DiscountAmount, UserMaxUsage, TotalMaxUsage, Active, DiscountCode, DiscountCodeRequired) VALUES (0, -1, 'Members save', 3, 100, 1000, 1, 'MEMBERS', 0)");
+            SiteDatabase.Execute("INSERT INTO Commerce_DiscountProducts (DiscountId, ProductId) SELECT DiscountId, '22222222-2222-2222-2222-222222222222' FROM Commerce_Discounts WHERE DiscountCode = 'MEMBERS'");
+            SiteDatabase.Execute("INSERT INTO Commerce_DiscountReqRoles (DiscountId, RoleId) SELECT DiscountId, 1 FROM Commerce_Discounts WHERE DiscountCode = 'MEMBERS'");
             try
             {
                 var visitor = Store.Open();
@@ -163,7 +164,7 @@ namespace Commerce.Tests
             }
             finally
             {
-                Store.Execute("UPDATE Commerce_Discounts SET Active = 0 WHERE DiscountCode = 'MEMBERS'");
+                SiteDatabase.Execute("UPDATE Commerce_Discounts SET Active = 0 WHERE DiscountCode = 'MEMBERS'");
             }
         }
     }

@@ -1,5 +1,6 @@
 Imports System.Net
 Imports System.Text.RegularExpressions
+Imports TestSupport
 Imports TestSupport.SiteDatabase
 Imports Xunit
 
@@ -21,15 +22,20 @@ Public Class HelpSiteTests
         Return CStr(Scalar("SELECT IFNULL(GROUP_CONCAT(c.Name ORDER BY c.Name), '') FROM Help_TutorialCategories tc JOIN Help_Categories c ON c.CategoryID = tc.CategoryID JOIN Help_Tutorials t ON t.TutorialID = tc.TutorialID WHERE t.Title = @p0", title))
     End Function
 
+    ''' <summary>The address (decoded) that the pattern's first group finds in the page.</summary>
+    Private Shared Function Link(ByVal html As String, ByVal pattern As String) As String
+        Return WebUtility.HtmlDecode(Regex.Match(html, pattern).Groups(1).Value)
+    End Function
+
     Private Function HelpPage() As String
         site.Get(SiteClient.SiteUrl & "Default.aspx")
-        Return Regex.Match(site.Html, "href=""([^""]*)""[^>]*>\s*Help\s*<").Groups(1).Value
+        Return Link(site.Html, "href=""([^""]*)""[^>]*>\s*Help\s*<")
     End Function
 
     ''' <summary>Opens the Add Tutorial action of the Help module and saves the form with the ticked categories.</summary>
     Private Function AddTutorial(ByVal title As String, ParamArray categoryNames() As String) As String
         site.Get(HelpPage())
-        site.Get(Regex.Match(site.Html, "href=""([^""]*)""[^>]*>\s*Add Tutorial").Groups(1).Value)
+        site.Get(Link(site.Html, "href=""([^""]*)""[^>]*>\s*Add Tutorial"))
         Return Save(title, categoryNames)
     End Function
 
@@ -59,7 +65,7 @@ Public Class HelpSiteTests
         Assert.Contains("Running the site", list)
         Assert.Equal({name, name & " next"}, Titles(list))
         Assert.Contains("Short of " & name & "<", list)
-        Dim detail = site.Get(Regex.Match(list, "href=""([^""]*)""[^>]*>" & name & "<").Groups(1).Value)
+        Dim detail = site.Get(Link(list, "href=""([^""]*)""[^>]*>" & name & "<"))
         Assert.Contains("Long text of " & name, detail)
         Assert.Matches("id=""[^""]*hypNext""[^>]*href=""[^""]*TID=" & CInt(TutorialId(name & " next")) & "&amp;cid=" & CategoryId("Administration"), detail)
         Assert.Matches("id=""[^""]*hypBack""[^>]*href=""[^""]*cid=" & CategoryId("Administration"), detail)
@@ -71,7 +77,7 @@ Public Class HelpSiteTests
 
         Dim noCategory = AddTutorial(name)
         AddTutorial("", "Getting started")
-        Dim afterNoTitle = site.Url.Query
+        Dim afterNoTitle = New Uri(site.Url).Query
 
         Assert.Contains("Choose at least one category.", noCategory)
         Assert.Null(TutorialId(name))
@@ -88,12 +94,12 @@ Public Class HelpSiteTests
         Dim list = site.Get(HelpPage() & "&CID=" & CategoryId("Installation"))
 
         ' Both start at view order 99: a move has nothing to swap until the category is renumbered.
-        site.Get(Regex.Match(list, "id=""[^""]*viewOrderDown""[^>]*href=""([^""]*TutorialID=" & CInt(TutorialId(name & " A")) & "[^""]*)""").Groups(1).Value)
-        site.PostBack("cmdRefresh")
+        site.Get(Link(list, "id=""[^""]*viewOrderDown""[^>]*href=""([^""]*TutorialID=" & CInt(TutorialId(name & " A")) & "[^""]*)"""))
+        site.PostBack("cmdRefresh", Nothing)
         Dim renumbered = CStr(Scalar("SELECT GROUP_CONCAT(tc.ViewOrder ORDER BY tc.ViewOrder) FROM Help_TutorialCategories tc WHERE tc.CategoryID = @p0", CategoryId("Installation")))
         list = site.Get(HelpPage() & "&CID=" & CategoryId("Installation"))
-        Dim moved = site.Get(Regex.Match(list, "id=""[^""]*viewOrderDown""[^>]*href=""([^""]*TutorialID=" & CInt(TutorialId(name & " A")) & "[^""]*)""").Groups(1).Value)
-        Dim back = site.Get(Regex.Match(moved, "id=""[^""]*viewOrderUp""[^>]*href=""([^""]*TutorialID=" & CInt(TutorialId(name & " A")) & "[^""]*)""").Groups(1).Value)
+        Dim moved = site.Get(Link(list, "id=""[^""]*viewOrderDown""[^>]*href=""([^""]*TutorialID=" & CInt(TutorialId(name & " A")) & "[^""]*)"""))
+        Dim back = site.Get(Link(moved, "id=""[^""]*viewOrderUp""[^>]*href=""([^""]*TutorialID=" & CInt(TutorialId(name & " A")) & "[^""]*)"""))
 
         Assert.Matches("^0,1(,\d+)*$", renumbered)
         Assert.Equal({name & " B", name & " A"}, Titles(moved))
@@ -105,13 +111,13 @@ Public Class HelpSiteTests
         site.Login("admin", "admin123!")
         Dim list = AddTutorial(name, "Getting started")
 
-        site.Get(Regex.Match(list, "href=""([^""]*)""[^>]*>" & name & "<").Groups(1).Value)
-        site.Get(Regex.Match(site.Html, "id=""[^""]*DetailEditLink""[^>]*href=""([^""]*)""").Groups(1).Value)
+        site.Get(Link(list, "href=""([^""]*)""[^>]*>" & name & "<"))
+        site.Get(Link(site.Html, "id=""[^""]*DetailEditLink""[^>]*href=""([^""]*)"""))
         Assert.Matches("name=""[^""]*DORVATORTree1\$" & CategoryId("Getting started") & """ checked", site.Html)
         Save(name & " edited", {"Administration"})
         Dim edited = Categories(name & " edited")
-        site.Get(Regex.Match(site.Get(HelpPage() & "&CID=" & CategoryId("Administration")), "href=""([^""]*ctl=Edit[^""]*TID=" & CInt(TutorialId(name & " edited")) & "[^""]*)""").Groups(1).Value)
-        site.PostBack("cmdDelete")
+        site.Get(Link(site.Get(HelpPage() & "&CID=" & CategoryId("Administration")), "href=""([^""]*ctl=Edit[^""]*TID=" & CInt(TutorialId(name & " edited")) & "[^""]*)"""))
+        site.PostBack("cmdDelete", Nothing)
 
         Assert.Equal("Administration", edited)
         Assert.Null(TutorialId(name & " edited"))

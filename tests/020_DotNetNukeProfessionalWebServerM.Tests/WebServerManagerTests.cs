@@ -1,7 +1,7 @@
 using TestSupport;
 using Xunit;
 
-namespace LicenseActivation.Tests
+namespace WebServerManager.Tests
 {
     /// <summary>The Web Server Manager on the running site: it sits behind the licence check.</summary>
     public class WebServerManagerTests

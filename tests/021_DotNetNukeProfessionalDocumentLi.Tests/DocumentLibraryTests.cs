@@ -376,9 +376,7 @@ namespace DotNetNuke.Professional.DocumentLibrary.Tests
             // Off again: the settings form posted without the box.
             admin = Open("admin", "admin123!");
             admin.Get("Default.aspx?tabid=" + LibraryFolders.TabId + "&ctl=Module&ModuleId=" + ModuleId);
-            var form = new MultipartFormDataContent();
-            foreach (var field in admin.Form("cmdUpdate", null).Where(f => f.Key != admin.Name("chxSecureFiles"))) form.Add(new StringContent(field.Value), field.Key);
-            admin.PostMultipart(form);
+            admin.PostBack("cmdUpdate", new Dictionary<string, string> { { "chxSecureFiles", null } });
             Assert.True(File.Exists(alpha) && !File.Exists(alpha + ".dl.resx"));
             Assert.Equal("alpha.txt", SiteDatabase.Scalar("SELECT DocumentNameInternal FROM dl_Document WHERE DocumentId = @p0", LibraryFolders.DocumentId("alpha.txt")));
             Assert.Equal("alpha content", admin.Get(DownloadUrl("alpha.txt")));
@@ -393,11 +391,8 @@ namespace DotNetNuke.Professional.DocumentLibrary.Tests
             {
                 var picture = Path.Combine(Path.GetTempPath(), "iota.png");
                 bitmap.Save(picture, System.Drawing.Imaging.ImageFormat.Png);
-                var upload = new MultipartFormDataContent();
                 admin.Get(UploaderUrl(admin));
-                foreach (var field in admin.Form("cmdUpload", null)) upload.Add(new StringContent(field.Value), field.Key);
-                upload.Add(new ByteArrayContent(File.ReadAllBytes(picture)), admin.Name("fileUpload"), "iota.png");
-                admin.PostMultipart(upload);
+                admin.PostBackFile("cmdUpload", null, "fileUpload", "iota.png", File.ReadAllBytes(picture));
             }
             admin = Open("admin", "admin123!");
             admin.Callback(ClientId(admin, "g_sGridDocumentClientId"), "BindData", LibraryFolders.FolderId("T021Browse"), true);
@@ -429,10 +424,7 @@ namespace DotNetNuke.Professional.DocumentLibrary.Tests
                 using (var writer = new StreamWriter(archive.CreateEntry("lambda.txt").Open())) writer.Write("lambda");
             }
             admin.Get(UploaderUrl(admin));
-            var upload = new MultipartFormDataContent();
-            foreach (var field in admin.Form("cmdUpload", new Dictionary<string, string> { { "chxDocumentUnzip", "on" } })) upload.Add(new StringContent(field.Value), field.Key);
-            upload.Add(new ByteArrayContent(zip.ToArray()), admin.Name("fileUpload"), "pack.zip");
-            Assert.Contains("fileUploaderExecutedUnzip(", admin.PostMultipart(upload));
+            Assert.Contains("fileUploaderExecutedUnzip(", admin.PostBackFile("cmdUpload", new Dictionary<string, string> { { "chxDocumentUnzip", "on" } }, "fileUpload", "pack.zip", zip.ToArray()));
             Assert.Equal("kappa", File.ReadAllText(Path.Combine(LibraryFolders.Home, "T021", "T021Browse", "t021zipped", "kappa.txt")));
             Assert.Equal(LibraryFolders.FolderId("T021Browse"), Convert.ToInt32(SiteDatabase.Scalar("SELECT FolderParentId FROM dl_Folder WHERE FolderName = 't021zipped'")));
             Assert.Equal(1L, SiteDatabase.Scalar("SELECT COUNT(*) FROM dl_Document WHERE DocumentName = 'lambda.txt'"));
@@ -537,14 +529,8 @@ namespace DotNetNuke.Professional.DocumentLibrary.Tests
         private static string Upload(SiteClient client, string uploaderUrl, string fileName, string content, bool overwrite = false)
         {
             client.Get(uploaderUrl);
-            var form = client.Form("cmdUpload", overwrite ? new Dictionary<string, string> { { "chxDocumentOverwrite", "on" } } : null);
-            var multipart = new MultipartFormDataContent();
-            foreach (var field in form)
-            {
-                multipart.Add(new StringContent(field.Value), field.Key);
-            }
-            multipart.Add(new ByteArrayContent(System.Text.Encoding.UTF8.GetBytes(content)), client.Name("fileUpload"), fileName);
-            return client.PostMultipart(multipart);
+            var fields = overwrite ? new Dictionary<string, string> { { "chxDocumentOverwrite", "on" } } : null;
+            return client.PostBackFile("cmdUpload", fields, "fileUpload", fileName, System.Text.Encoding.UTF8.GetBytes(content));
         }
     }
 }

@@ -44,13 +44,6 @@ namespace TestSupport
             get { return string.Join("", ((Dictionary<string, object>)CallbackResult["controls"]).Values.Select(v => (string)v)); }
         }
 
-        /// <summary>Posts the current page's form as multipart data (a file upload).</summary>
-        public string PostMultipart(MultipartFormDataContent content)
-        {
-            var action = WebUtility.HtmlDecode(Regex.Match(Html, "<form[^>]*action=\"([^\"]*)\"").Groups[1].Value);
-            return Send(new HttpRequestMessage(HttpMethod.Post, new Uri(new Uri(Url), action)) { Content = content });
-        }
-
         private Dictionary<string, object> SendCallback(string target, IDictionary<string, string> fields)
         {
             var form = Form(target, fields);

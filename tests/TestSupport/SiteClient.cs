@@ -66,7 +66,7 @@ namespace TestSupport
 
         /// <summary>
         /// Posts the current page's form back with its hidden fields (__VIEWSTATE, __EVENTVALIDATION, ...), text boxes,
-        /// checked boxes and selections, overlaid by <paramref name="fields"/> (keys: a field's id or the end of its name).
+        /// checked boxes and selections, overlaid by <paramref name="fields"/> (keys: a field's id or the end of its name; a null value leaves the field out, as an unticked box).
         /// A button is posted by naming it in the fields; a link button or other __doPostBack control by <paramref name="target"/>.
         /// </summary>
         public string PostBack(string target, IDictionary<string, string> fields)
@@ -109,7 +109,7 @@ namespace TestSupport
             {
                 foreach (var field in fields)
                 {
-                    form[Name(field.Key)] = field.Value;
+                    if (field.Value == null) form.Remove(Name(field.Key)); else form[Name(field.Key)] = field.Value;
                 }
             }
             if (target != null)

@@ -308,7 +308,7 @@ namespace DotNetNuke.Professional.Commerce.Handlers {
 
                 n = int.Parse(Params["MaxRows"].ToString());
             }
-            string sortCol = "PurchaseDate";
+            string sortCol = "DiscountId";
             if (Params["SortColumn"] != null &&
                 !string.IsNullOrEmpty(Params["SortColumn"].ToString())) {
 

@@ -1,5 +1,4 @@
 using System;
-using System.Collections.Generic;
 using System.Linq;
 using System.Reflection;
 
@@ -11,8 +10,6 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchResults.Components
     /// </summary>
     public static class DynaInvoke
     {
-        private static readonly Dictionary<string, Assembly> Assemblies = new Dictionary<string, Assembly>();
-
         public static object InvokeMethod(string assemblyPath, string className, string methodName, params object[] args)
         {
             Type type = GetType(assemblyPath, className);
@@ -34,16 +31,8 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchResults.Components
 
         private static Type GetType(string assemblyPath, string className)
         {
-            Assembly assembly;
-            lock (Assemblies)
-            {
-                if (!Assemblies.TryGetValue(assemblyPath, out assembly))
-                {
-                    assembly = Assembly.LoadFrom(assemblyPath);
-                    Assemblies[assemblyPath] = assembly;
-                }
-            }
-            return assembly.GetTypes().First(t => t.Name == className);
+            // LoadFrom loads a path once and hands back the same assembly on later calls.
+            return Assembly.LoadFrom(assemblyPath).GetTypes().First(t => t.Name == className);
         }
     }
 }

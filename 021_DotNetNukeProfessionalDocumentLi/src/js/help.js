@@ -1,7 +1,6 @@
 // Client script of the document library's main view: detail panes, tree selection and callback results.
 var g_oDetailPanes = g_oDetailPanes || new Array();
 var g_sIFrameId = '';
-var g_sWidthElementId = '';
 
 function displayDetailPanes(iPane) {
     for (var i = 0; i < g_oDetailPanes.length; i++) {

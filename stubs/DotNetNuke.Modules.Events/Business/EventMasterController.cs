@@ -13,7 +13,7 @@ namespace DotNetNuke.Modules.Events.Business
             return CBO.FillCollection(DataProvider.Instance().ExecuteReader("Events_MasterAssignedModules", moduleId), typeof(EventMasterInfo));
         }
 
-        /// <summary>Module subEventId as seen from module moduleId (MasterID -1 when they are not linked).</summary>
+        /// <summary>Module subEventId as seen from module moduleId.</summary>
         public EventMasterInfo EventsMasterGet(int moduleId, int subEventId)
         {
             return (EventMasterInfo)CBO.FillObject(DataProvider.Instance().ExecuteReader("Events_MasterGet", moduleId, subEventId), typeof(EventMasterInfo));

@@ -2,8 +2,8 @@
 // the platform's own tables are read and written with parameterised SQL (@p0, @p1, ...).
 using System;
 using System.Collections.Generic;
-using System.Configuration;
 using System.Data;
+using DotNetNuke.Common.Utilities;
 using Microsoft.ApplicationBlocks.Data;
 using MySqlConnector;
 
@@ -20,11 +20,7 @@ namespace DotNetNuke.Data
 
         public virtual string ConnectionString
         {
-            get
-            {
-                var setting = ConfigurationManager.ConnectionStrings["SiteSqlServer"];
-                return setting == null ? ConfigurationManager.AppSettings["SiteSqlServer"] : setting.ConnectionString;
-            }
+            get { return Config.GetConnectionString(); }
         }
 
         public virtual string DatabaseOwner

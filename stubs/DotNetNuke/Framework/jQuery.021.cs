@@ -12,8 +12,7 @@ namespace DotNetNuke.Framework
 
         public static void RequestHoverIntentRegistration()
         {
-            Request("jquery_registered");
-            Request("jqueryhoverintent_registered");
+            RequestRegistration();
         }
     }
 }

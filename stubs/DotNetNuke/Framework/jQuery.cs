@@ -9,24 +9,18 @@ namespace DotNetNuke.Framework
 
         public static void RequestRegistration()
         {
-            Request("jquery_registered");
+            if (HttpContext.Current != null) HttpContext.Current.Items["jquery_registered"] = true;
         }
 
+        // jQuery UI and the plugins are not served apart: a request for them includes jQuery.
         public static void RequestUIRegistration()
         {
-            Request("jquery_registered");
-            Request("jqueryui_registered");
+            RequestRegistration();
         }
 
         public static void RequestDorvatorPluginsRegistration()
         {
-            Request("jquery_registered");
-            Request("jquerydorvatorplugins_registered");
-        }
-
-        private static void Request(string key)
-        {
-            if (HttpContext.Current != null) HttpContext.Current.Items[key] = true;
+            RequestRegistration();
         }
     }
 }

@@ -1,4 +1,4 @@
-// Stand-in for the platform's cache entry description: key, minutes to keep and priority.
+// Stand-in for the platform's cache entry description: key and minutes to keep (the priority is not used).
 using System.Web.Caching;
 
 namespace DotNetNuke.Common.Utilities
@@ -9,11 +9,9 @@ namespace DotNetNuke.Common.Utilities
         {
             CacheKey = key;
             CacheTimeOut = timeout;
-            CachePriority = priority;
         }
 
         public string CacheKey { get; set; }
         public int CacheTimeOut { get; set; }
-        public CacheItemPriority CachePriority { get; set; }
     }
 }

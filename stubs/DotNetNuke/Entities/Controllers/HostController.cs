@@ -65,7 +65,7 @@ namespace DotNetNuke.Entities.Controllers
 
         public void Update(string key, string value, bool clearCache)
         {
-            DataProvider.Instance().Execute("REPLACE INTO HostSettings (SettingName, SettingValue, SettingIsSecure) VALUES (@p0, @p1, 0)", key, value);
+            DataProvider.Instance().Execute("REPLACE INTO HostSettings (SettingName, SettingValue) VALUES (@p0, @p1)", key, value);
         }
     }
 }

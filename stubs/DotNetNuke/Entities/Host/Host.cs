@@ -21,21 +21,6 @@ namespace DotNetNuke.Entities.Host
             get { return HostController.Instance.GetBoolean("UseFriendlyUrls", false); }
         }
 
-        public static string HostTitle
-        {
-            get { return HostController.Instance.GetString("HostTitle"); }
-        }
-
-        public static string HostEmail
-        {
-            get { return HostController.Instance.GetString("HostEmail"); }
-        }
-
-        public static int HostPortalID
-        {
-            get { return HostController.Instance.GetInteger("HostPortalId", 0); }
-        }
-
         public static string SMTPServer
         {
             get { return HostController.Instance.GetString("SMTPServer"); }

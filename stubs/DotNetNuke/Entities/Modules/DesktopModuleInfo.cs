@@ -24,6 +24,5 @@ namespace DotNetNuke.Entities.Modules
         public string Description { get; set; }
         public string Version { get; set; }
         public string BusinessControllerClass { get; set; }
-        public bool IsAdmin { get; set; }
     }
 }

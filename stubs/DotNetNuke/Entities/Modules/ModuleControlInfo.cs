@@ -14,7 +14,5 @@ namespace DotNetNuke.Entities.Modules
         public string ControlSrc { get; set; }
         public SecurityAccessLevel ControlType { get; set; }
         public int ViewOrder { get; set; }
-        public string HelpURL { get; set; }
-        public bool SupportsPartialRendering { get; set; }
     }
 }

@@ -1,6 +1,4 @@
 // Stand-in for the platform's ModuleInfo (part 009's additions): its key and its definition.
-using DotNetNuke.Common.Utilities;
-using DotNetNuke.Data;
 using DotNetNuke.Entities.Modules.Definitions;
 
 namespace DotNetNuke.Entities.Modules
@@ -14,7 +12,7 @@ namespace DotNetNuke.Entities.Modules
 
         public ModuleDefinitionInfo ModuleDefinition
         {
-            get { return CBO.FillObject<ModuleDefinitionInfo>(DataProvider.Instance().Query("SELECT * FROM ModuleDefinitions WHERE ModuleDefID = @p0", ModuleDefID)); }
+            get { return ModuleDefinitionController.GetModuleDefinitionByID(ModuleDefID); }
         }
     }
 }

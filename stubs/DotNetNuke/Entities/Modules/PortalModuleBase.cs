@@ -110,8 +110,6 @@ namespace DotNetNuke.Entities.Modules
             set { localResourceFile = value; }
         }
 
-        public string HelpURL { get; set; }
-
         public bool IsEditable
         {
             get { return ModulePermissionController.CanEditModuleContent(ModuleConfiguration); }

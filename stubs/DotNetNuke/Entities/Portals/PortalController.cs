@@ -3,6 +3,7 @@ using System;
 using System.Collections;
 using System.Collections.Generic;
 using System.Web;
+using DotNetNuke.Common;
 using DotNetNuke.Common.Utilities;
 using DotNetNuke.Data;
 
@@ -13,8 +14,7 @@ namespace DotNetNuke.Entities.Portals
         private static readonly PortalController instance = new PortalController();
 
         internal const string PortalSelect =
-            "SELECT p.*, ar.RoleName AS AdministratorRoleName, rr.RoleName AS RegisteredRoleName FROM Portals p " +
-            "LEFT JOIN Roles ar ON ar.RoleID = p.AdministratorRoleId LEFT JOIN Roles rr ON rr.RoleID = p.RegisteredRoleId ";
+            "SELECT p.*, ar.RoleName AS AdministratorRoleName FROM Portals p LEFT JOIN Roles ar ON ar.RoleID = p.AdministratorRoleId ";
 
         public static PortalController Instance
         {
@@ -78,8 +78,8 @@ namespace DotNetNuke.Entities.Portals
         // The alias that matches the request's host and path, else the portal's first alias.
         internal static PortalAliasInfo GetPortalAliasByRequest(HttpRequest request)
         {
-            var alias = (request.Url.Authority + request.ApplicationPath).TrimEnd('/').ToLowerInvariant();
-            var found = CBO.FillObject<PortalAliasInfo>(DataProvider.Instance().Query("SELECT * FROM PortalAlias WHERE LOWER(HTTPAlias) = @p0", alias));
+            var alias = Globals.GetDomainName(request).ToLowerInvariant();
+            var found = PortalAliasController.GetPortalAliasInfo(alias);
             if (found == null)
             {
                 found = CBO.FillObject<PortalAliasInfo>(DataProvider.Instance().Query("SELECT * FROM PortalAlias ORDER BY IsPrimary DESC, PortalAliasID LIMIT 1"));

@@ -10,24 +10,14 @@ namespace DotNetNuke.Entities.Portals
         public string PortalName { get; set; }
         public string HomeDirectory { get; set; }
         public string Email { get; set; }
-        public string Description { get; set; }
-        public string KeyWords { get; set; }
-        public string FooterText { get; set; }
-        public string LogoFile { get; set; }
         public int AdministratorId { get; set; }
         public int AdministratorRoleId { get; set; }
         public string AdministratorRoleName { get; set; }
         public int RegisteredRoleId { get; set; }
-        public string RegisteredRoleName { get; set; }
         public int HomeTabId { get; set; }
         public int LoginTabId { get; set; }
-        public int UserTabId { get; set; }
         public int UserRegistration { get; set; }
         public string DefaultLanguage { get; set; }
-        public Guid GUID { get; set; }
-        public DateTime ExpiryDate { get; set; }
-        public DateTime CreatedDate { get; set; }
-        public string CultureCode { get; set; }
 
         public int PortalId
         {

@@ -1,5 +1,4 @@
 // Stand-in for the platform's PortalSettings: the portal, alias and active tab of the current request.
-using System;
 using System.Collections;
 using System.Linq;
 using System.Web;
@@ -42,22 +41,11 @@ namespace DotNetNuke.Entities.Portals
                 PortalName = portal.PortalName;
                 HomeDirectory = Globals.ApplicationPath + "/" + portal.HomeDirectory + "/";
                 Email = portal.Email;
-                AdministratorId = portal.AdministratorId;
                 AdministratorRoleId = portal.AdministratorRoleId;
                 AdministratorRoleName = portal.AdministratorRoleName;
-                RegisteredRoleId = portal.RegisteredRoleId;
-                RegisteredRoleName = portal.RegisteredRoleName;
                 HomeTabId = portal.HomeTabId;
-                LoginTabId = portal.LoginTabId;
-                UserTabId = portal.UserTabId;
                 UserRegistration = portal.UserRegistration;
                 DefaultLanguage = string.IsNullOrEmpty(portal.DefaultLanguage) ? "en-US" : portal.DefaultLanguage;
-                GUID = portal.GUID;
-                FooterText = portal.FooterText;
-                Description = portal.Description;
-                KeyWords = portal.KeyWords;
-                LogoFile = portal.LogoFile;
-                ExpiryDate = portal.ExpiryDate;
             }
             var tabs = TabController.GetTabs(portalId).Where(t => !t.IsDeleted).ToList();
             DesktopTabs = new ArrayList(tabs);
@@ -69,22 +57,11 @@ namespace DotNetNuke.Entities.Portals
         public string PortalName { get; set; }
         public string HomeDirectory { get; set; }
         public string Email { get; set; }
-        public string Description { get; set; }
-        public string KeyWords { get; set; }
-        public string FooterText { get; set; }
-        public string LogoFile { get; set; }
-        public int AdministratorId { get; set; }
         public int AdministratorRoleId { get; set; }
         public string AdministratorRoleName { get; set; }
-        public int RegisteredRoleId { get; set; }
-        public string RegisteredRoleName { get; set; }
         public int HomeTabId { get; set; }
-        public int LoginTabId { get; set; }
-        public int UserTabId { get; set; }
         public int UserRegistration { get; set; }
         public string DefaultLanguage { get; set; }
-        public Guid GUID { get; set; }
-        public DateTime ExpiryDate { get; set; }
         public PortalAliasInfo PortalAlias { get; set; }
         public TabInfo ActiveTab { get; set; }
         public ArrayList DesktopTabs { get; set; }

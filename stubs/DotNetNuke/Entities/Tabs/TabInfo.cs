@@ -16,12 +16,9 @@ namespace DotNetNuke.Entities.Tabs
             TabName = "";
             Title = "";
             Description = "";
-            KeyWords = "";
             TabPath = "";
-            IconFile = "";
             Url = "";
             SkinSrc = "";
-            ContainerSrc = "";
             PageHeadText = "";
             CultureCode = "";
             AuthorizedRoles = "";
@@ -36,16 +33,13 @@ namespace DotNetNuke.Entities.Tabs
         public string TabName { get; set; }
         public string Title { get; set; }
         public string Description { get; set; }
-        public string KeyWords { get; set; }
         public bool IsVisible { get; set; }
         public int ParentId { get; set; }
         public int Level { get; set; }
         public string TabPath { get; set; }
-        public string IconFile { get; set; }
         public bool DisableLink { get; set; }
         public string Url { get; set; }
         public string SkinSrc { get; set; }
-        public string ContainerSrc { get; set; }
         public string PageHeadText { get; set; }
         public bool IsDeleted { get; set; }
         public bool HasChildren { get; set; }

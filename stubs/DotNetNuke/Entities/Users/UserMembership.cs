@@ -15,7 +15,6 @@ namespace DotNetNuke.Entities.Users
         public bool Approved { get; set; }
         public bool IsOnLine { get; set; }
         public string Password { get; set; }
-        public string PasswordAnswer { get; set; }
         public DateTime CreatedDate { get; set; }
         public DateTime LastLoginDate { get; set; }
     }

@@ -12,14 +12,15 @@ namespace DotNetNuke.Security.Permissions
         public static bool CanViewModule(ModuleInfo module)
         {
             if (module == null) return false;
-            if (module.InheritViewPermissions) return PortalSecurity.IsInRoles(TabPermissionController.TabRoles(module.TabID, "VIEW"));
-            return PortalSecurity.IsInRoles(ModuleRoles(module.ModuleID, "VIEW"));
+            if (module.InheritViewPermissions) return PortalSecurity.IsInRoles(PermissionRoles("TabPermission", "TabID", module.TabID, "VIEW"));
+            return PortalSecurity.IsInRoles(PermissionRoles("ModulePermission", "ModuleID", module.ModuleID, "VIEW"));
         }
 
         public static bool CanEditModuleContent(ModuleInfo module)
         {
             if (module == null) return false;
-            return IsAdministrator() || PortalSecurity.IsInRoles(ModuleRoles(module.ModuleID, "EDIT")) || PortalSecurity.IsInRoles(TabPermissionController.TabRoles(module.TabID, "EDIT"));
+            return IsAdministrator() || PortalSecurity.IsInRoles(PermissionRoles("ModulePermission", "ModuleID", module.ModuleID, "EDIT"))
+                   || PortalSecurity.IsInRoles(PermissionRoles("TabPermission", "TabID", module.TabID, "EDIT"));
         }
 
         public static bool CanManageModule(ModuleInfo module)
@@ -53,13 +54,14 @@ namespace DotNetNuke.Security.Permissions
             return UserController.GetCurrentUserInfo().IsSuperUser || (settings != null && PortalSecurity.IsInRole(settings.AdministratorRoleName));
         }
 
-        // Names of the roles ("All Users" for -1, "Unauthenticated Users" for -3) that hold a permission on a module.
-        internal static string ModuleRoles(int moduleId, string permissionKey)
+        // Names of the roles ("All Users" for -1, "Unauthenticated Users" for -3) that hold a permission on a page, module or folder
+        // (permission table TabPermission, ModulePermission or FolderPermission, keyed by idColumn).
+        internal static string PermissionRoles(string permissionTable, string idColumn, int id, string permissionKey)
         {
             var roles = new List<string>();
             using (var dr = DataProvider.Instance().Query(
-                "SELECT CASE mp.RoleID WHEN -1 THEN 'All Users' WHEN -3 THEN 'Unauthenticated Users' ELSE r.RoleName END FROM ModulePermission mp LEFT JOIN Roles r ON r.RoleID = mp.RoleID " +
-                "WHERE mp.ModuleID = @p0 AND mp.PermissionKey = @p1 AND mp.AllowAccess = 1", moduleId, permissionKey))
+                "SELECT CASE p.RoleID WHEN -1 THEN 'All Users' WHEN -3 THEN 'Unauthenticated Users' ELSE r.RoleName END FROM " + permissionTable + " p LEFT JOIN Roles r ON r.RoleID = p.RoleID " +
+                "WHERE p." + idColumn + " = @p0 AND p.PermissionKey = @p1 AND p.AllowAccess = 1", id, permissionKey))
             {
                 while (dr.Read()) if (!dr.IsDBNull(0)) roles.Add(dr.GetString(0));
             }

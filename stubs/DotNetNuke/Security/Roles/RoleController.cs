@@ -11,8 +11,7 @@ namespace DotNetNuke.Security.Roles
     public partial class RoleController
     {
         internal const string UserRoleSelect =
-            "SELECT r.*, ur.UserRoleID, ur.UserID, ur.EffectiveDate, ur.ExpiryDate, ur.IsOwner, TRIM(CONCAT(IFNULL(u.FirstName, ''), ' ', IFNULL(u.LastName, ''))) AS FullName, u.Email " +
-            "FROM UserRoles ur JOIN Roles r ON r.RoleID = ur.RoleID JOIN Users u ON u.UserID = ur.UserID ";
+            "SELECT r.*, ur.UserID FROM UserRoles ur JOIN Roles r ON r.RoleID = ur.RoleID JOIN Users u ON u.UserID = ur.UserID ";
 
         public RoleInfo GetRole(int RoleID, int PortalID)
         {

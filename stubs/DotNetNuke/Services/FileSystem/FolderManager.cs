@@ -89,7 +89,7 @@ namespace DotNetNuke.Services.FileSystem
             return FolderProvider.Instance(mapping.FolderProviderType);
         }
 
-        private static string ParentPath(string folderPath)
+        internal static string ParentPath(string folderPath)
         {
             string path = folderPath.TrimEnd('/');
             return path.Substring(0, path.LastIndexOf('/') + 1);

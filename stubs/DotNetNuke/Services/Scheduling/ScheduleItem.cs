@@ -16,7 +16,6 @@ namespace DotNetNuke.Services.Scheduling
         public int TimeLapse { get; set; }
         public string TimeLapseMeasurement { get; set; }
         public bool Enabled { get; set; }
-        public DateTime NextStart { get; set; }
 
         /// <summary>
         /// A setting of the item, or null where it has none.

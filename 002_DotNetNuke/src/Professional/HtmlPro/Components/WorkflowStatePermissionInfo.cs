@@ -5,15 +5,7 @@ namespace DotNetNuke.Professional.HtmlPro.Components
     /// </summary>
     public class WorkflowStatePermissionInfo
     {
-        public int WorkflowStatePermissionID { get; set; }
-
-        public int StateID { get; set; }
-
-        public int PermissionID { get; set; }
-
         public string PermissionKey { get; set; }
-
-        public int RoleID { get; set; }
 
         public string RoleName { get; set; }
 

@@ -8,11 +8,11 @@
         <asp:View ID="trustedView" runat="server">
             <div class="dnnFormMessage dnnFormSuccess"><asp:Label ID="trustedTextLabel" runat="server" /></div>
             <div class="dnnFormItem">
-                <dnn:Label ID="issuerLabel" runat="server" resourcekey="Issuer" Text="Signed by" />
+                <dnn:Label ID="issuerLabel" runat="server" Text="Signed by" />
                 <asp:Label ID="issuerTextLabel" runat="server" />
             </div>
             <div class="dnnFormItem">
-                <dnn:Label ID="issuerLocationLabel" runat="server" resourcekey="IssuerLocation" Text="Signer location" />
+                <dnn:Label ID="issuerLocationLabel" runat="server" Text="Signer location" />
                 <asp:Label ID="issuerLocationTextLabel" runat="server" />
             </div>
         </asp:View>

@@ -170,8 +170,7 @@ namespace DotNetNuke.Modules.Admin.FileManagement
 
         private void DeleteFolder()
         {
-            string path = _folder.FolderPath.TrimEnd('/');
-            IFolderInfo parent = FolderManager.Instance.GetFolder(PortalId, path.Substring(0, path.LastIndexOf('/') + 1));
+            IFolderInfo parent = FolderManager.Instance.GetFolder(PortalId, FolderManager.ParentPath(_folder.FolderPath));
             FolderManager.Instance.DeleteFolder(_folder);
             Response.Redirect(parent == null ? Globals.NavigateURL(TabId) : FolderUrl(parent), true);
         }

@@ -8,8 +8,7 @@ namespace DotNetNuke.Services.Installer.Packages
     {
         public static PackageInfo GetPackageByName(string name)
         {
-            return CBO.FillObject<PackageInfo>(DataProvider.Instance().Query(
-                "SELECT DesktopModuleID AS PackageID, -1 AS PortalID, ModuleName AS Name, FriendlyName, 'Module' AS PackageType, Version, FolderName FROM DesktopModules WHERE ModuleName = @p0", name));
+            return CBO.FillObject<PackageInfo>(DataProvider.Instance().Query(PackageSelect + "WHERE ModuleName = @p1", -1, name));
         }
 
         public static void DeletePackage(int packageID)
