@@ -36,8 +36,10 @@ start_db() {
   log "making a fresh MariaDB data folder in $DATA"
   mariadb-install-db --no-defaults --datadir="$DATA" --user="$(id -un)" --auth-root-authentication-method=normal \
     --skip-test-db >"$RUN/mysql-install.log" 2>&1 || { cat "$RUN/mysql-install.log"; return 1; }
+  # Its own temporary folder (internal temporary tables), shared with no other process on the machine.
+  rm -rf "$RUN/mysqltmp"; mkdir -p "$RUN/mysqltmp"
   mariadbd --no-defaults --datadir="$DATA" --port="$DB_PORT" --bind-address=127.0.0.1 --socket="$RUN/mysql.sock" \
-    --pid-file="$RUN/mysql.pid" --log-error="$RUN/mysql.err" --user="$(id -un)" --max-allowed-packet=64M \
+    --pid-file="$RUN/mysql.pid" --log-error="$RUN/mysql.err" --user="$(id -un)" --max-allowed-packet=64M --tmpdir="$RUN/mysqltmp" \
     --character-set-server=utf8mb4 --collation-server=utf8mb4_general_ci </dev/null >/dev/null 2>&1 &
   local i
   for i in $(seq 1 60); do
@@ -66,8 +68,7 @@ start_s3() {
     || { cat "$RUN/npm.log"; return 1; }
   rm -rf "${BUILD}s3"; mkdir -p "${BUILD}s3"
   log "starting the S3 server (s3rver) on 127.0.0.1:$S3_PORT"
-  node "$ROOT/stubs/S3/node_modules/s3rver/bin/s3rver.js" -d "${BUILD}s3" -a 127.0.0.1 -p "$S3_PORT" \
-    --configure-bucket dnn-files --silent </dev/null >"$RUN/s3rver.log" 2>&1 &
+  node "$ROOT/stubs/S3/server.js" "${BUILD}s3" "$S3_PORT" </dev/null >"$RUN/s3rver.log" 2>&1 &
   echo $! >"$RUN/s3rver.pid"
   sql dnn -e "UPDATE FolderMappingsSettings SET SettingValue = 'http://127.0.0.1:$S3_PORT' WHERE SettingName = 'ServiceURL';"
 }

@@ -9,7 +9,7 @@
     </div>
     <div class="dnnMasterContent"><asp:PlaceHolder ID="placeMasterContent" runat="server" /></div>
     <ul id="divSaveActions" runat="server" class="dnnActions">
-        <li><asp:LinkButton ID="cmdClose" runat="server" CssClass="dnnPrimaryAction" resourcekey="cmdClose" Text="Save and Close" /></li>
+        <li><asp:LinkButton ID="cmdClose" runat="server" CssClass="dnnPrimaryAction" resourcekey="cmdClose" /></li>
     </ul>
 </div>
 <asp:PlaceHolder ID="editHtmlScript" runat="server"><script type="text/javascript">

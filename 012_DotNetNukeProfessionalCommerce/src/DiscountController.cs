@@ -50,7 +50,7 @@ namespace DotNetNuke.Professional.Commerce
             {
                 while (dr.Read())
                 {
-                    li.Add(FillDiscountRestrictInfo(dr, 2, "ProductName", "RestrictId"));
+                    li.Add(FillDiscountRestrictInfo(dr, 2, "ProductName", "ProductId"));
                 }
                 dr.Close();
             }

@@ -146,8 +146,9 @@ CREATE OR REPLACE PROCEDURE Commerce_Product_Get(IN pPortalId INT, IN pModuleId 
 BEGIN
   SELECT p.*, COALESCE(g.GroupName, '') AS GroupName FROM Commerce_Products p
   LEFT JOIN Commerce_ProductGroups g ON g.ProductGroupId = p.ProductGroupId
-  WHERE p.PortalId = pPortalId AND p.Deleted = 0
-    AND ((pProductSku = '' AND p.ProductId = pProductId) OR (pProductSku <> '' AND p.ProductSKU = pProductSku))
+  -- by id also a deleted product (orders and carts still hold it); by SKU only a product in the store
+  WHERE p.PortalId = pPortalId
+    AND ((pProductSku = '' AND p.ProductId = pProductId) OR (pProductSku <> '' AND p.ProductSKU = pProductSku AND p.Deleted = 0))
   LIMIT 1;
 END //
 CREATE OR REPLACE PROCEDURE Commerce_Product_Delete(IN pPortalId INT, IN pModuleId INT, IN pProductId CHAR(36), IN pPermDelete INT)
@@ -204,11 +205,11 @@ CREATE OR REPLACE PROCEDURE Commerce_OrderTemp_Add(IN pSessionId VARCHAR(100), I
   IN pPrice DECIMAL(19,4), IN pSubTotal DECIMAL(19,4), IN pDiscount DECIMAL(19,4), IN pDiscountId INT, IN pNote TEXT, IN pShopperId CHAR(36),
   IN pProductSku VARCHAR(200), IN pProductName VARCHAR(400))
 BEGIN
-  -- one line per shopper and product: adding again replaces the line's quantity, price and discount
-  IF EXISTS (SELECT 1 FROM Commerce_OrderTemp WHERE ShopperId = pShopperId AND ProductId = pProductId) THEN
+  -- one line per shopper, product and SKU (source products share an empty ProductId): adding again replaces the line's quantity, price and discount
+  IF EXISTS (SELECT 1 FROM Commerce_OrderTemp WHERE ShopperId = pShopperId AND ProductId = pProductId AND ProductSku = pProductSku) THEN
     UPDATE Commerce_OrderTemp SET UserId = pUserId, Qty = pQty, Price = pPrice, SubTotal = pSubTotal, Discount = pDiscount,
       DiscountId = pDiscountId, Note = pNote, ProductSku = pProductSku, ProductName = pProductName
-    WHERE ShopperId = pShopperId AND ProductId = pProductId;
+    WHERE ShopperId = pShopperId AND ProductId = pProductId AND ProductSku = pProductSku;
   ELSE
     INSERT INTO Commerce_OrderTemp (OrderItemId, SessionId, ShopperId, UserId, ProductId, Qty, Price, SubTotal, Discount, DiscountId, Note, ProductSku, ProductName)
     VALUES (UUID(), pSessionId, pShopperId, pUserId, pProductId, pQty, pPrice, pSubTotal, pDiscount, pDiscountId, pNote, pProductSku, pProductName);
@@ -262,7 +263,7 @@ CREATE OR REPLACE PROCEDURE Commerce_Orders_List(IN pModuleId INT, IN pPortalId 
   IN pSortColumn VARCHAR(50), IN pSearch VARCHAR(200), IN pStatus INT)
 BEGIN
   SELECT * FROM Commerce_Orders WHERE PortalId = pPortalId AND IsDeleted = 0 AND (pStatus < 0 OR OrderStatus = pStatus)
-    AND (pSearch IS NULL OR pSearch = '' OR InvoiceNumber LIKE CONCAT(pSearch, '%') OR CustomerName LIKE CONCAT('%', pSearch, '%'))
+    AND (pSearch IS NULL OR pSearch = '' OR pSearch = '*' OR InvoiceNumber LIKE CONCAT(pSearch, '%') OR CustomerName LIKE CONCAT('%', pSearch, '%'))
   ORDER BY PurchaseDate DESC LIMIT pPageSize OFFSET 0;
 END //
 CREATE OR REPLACE PROCEDURE Commerce_Orders_ListByCustomer(IN pModuleId INT, IN pPortalId INT, IN pPageIndex INT, IN pPageSize INT,

@@ -22,7 +22,7 @@ namespace DotNetNuke.Professional.Commerce
                 { "Currency", "USD" },
                 { "DateFormat", "MM/dd/yyyy" },
                 { "TimeFormat", "hh:mm tt" },
-                { "PaymentOptions", "BANK TRANSFER;OTHER;PO" },
+                { "PaymentOptions", "Bank Transfer;Other;PO" },
                 { "Sources", "Web,Phone,Email" },
                 { "FromEmail", portal == null ? string.Empty : portal.Email },
                 { "CollectTax", "False" },

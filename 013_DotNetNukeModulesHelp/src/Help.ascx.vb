@@ -163,6 +163,7 @@ Public MustInherit Class Help
             If Not Request.QueryString("CID") Is Nothing Then
                 CategoryID = CInt(Request.QueryString("CID"))
                 BindList("", CategoryID)
+                Me.cmdRefresh.CommandArgument = CategoryID.ToString()
             Else
                 CategoryID = Null.NullInteger
             End If

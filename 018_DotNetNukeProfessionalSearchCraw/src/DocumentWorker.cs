@@ -1395,6 +1395,7 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchSpider
             m_thread = new Thread(ts);
 
             m_thread.Start();
+            m_thread.Join();
         }
 
         public class TrustAllCertificatePolicy

@@ -3,6 +3,8 @@ using System.Collections;
 using System.Linq;
 using System.Security.Cryptography;
 using System.Text;
+using DotNetNuke.Common.Utilities;
+using DotNetNuke.Entities.Portals;
 using DotNetNuke.Entities.Users;
 using DotNetNuke.Security.Roles;
 
@@ -39,12 +41,16 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchSpider
         }
 
         /// <summary>
-        /// The crawler impersonates one user of the chosen role; no role, no user.
+        /// The crawler impersonates one user of the chosen role; no role, no user. With no portal
+        /// (a new URL), the role is looked up in the current portal, whose roles the page lists.
         /// </summary>
         public static string GetUserNameForSelectedRoles(int portalId, string roleName)
         {
             if (String.IsNullOrEmpty(roleName))
                 return String.Empty;
+
+            if (portalId == int.MinValue || Null.IsNull(portalId))
+                portalId = PortalController.GetCurrentPortalSettings().PortalId;
 
             ArrayList users = new RoleController().GetUsersByRoleName(portalId, roleName);
             UserInfo user = users.Cast<UserInfo>().FirstOrDefault(u => !u.IsSuperUser);

@@ -27,7 +27,9 @@ END //
 
 CREATE OR REPLACE PROCEDURE SearchCrawler_AddUrl(IN pUrl VARCHAR(500))
 BEGIN
-  INSERT INTO SearchCrawler_Url (Url) VALUES (pUrl);
+  -- A URL already stored, with or without its trailing slash, is not added again (the crawl's alias).
+  INSERT INTO SearchCrawler_Url (Url) SELECT pUrl FROM DUAL
+   WHERE NOT EXISTS (SELECT 1 FROM SearchCrawler_Url WHERE TRIM(TRAILING '/' FROM Url) = TRIM(TRAILING '/' FROM pUrl));
 END //
 
 CREATE OR REPLACE PROCEDURE SearchCrawler_UpdateUrl(IN pUrlId INT, IN pUrl VARCHAR(500), IN pUrlActive TINYINT(1),

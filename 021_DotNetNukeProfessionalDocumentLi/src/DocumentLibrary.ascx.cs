@@ -151,8 +151,8 @@ namespace DotNetNuke.Professional.DocumentLibrary
 
         private void SetupChildren()
         {
-            var flatView = BoolSetting("dl_ModeToggle", false) && Setting("dl_ModeId") == "1";
-            var versioning = BoolSetting("dl_VersioningEnabled", false);
+            var flatView = BoolSetting("dl_ModeToggle", true) && Setting("dl_ModeId") == "1";
+            var versioning = BoolSetting("dl_VersioningEnabled", true);
             var bigUploads = BoolSetting("dl_BigUploads", false);
             var restrictFolder = IntSetting("dl_RestrictFolderId", -1);
             var restrictCategory = IntSetting("dl_RestrictCategoryId", -1);
@@ -163,23 +163,25 @@ namespace DotNetNuke.Professional.DocumentLibrary
             _grid.UserId = UserId;
             _grid.UserAdministratorRoleName = PortalSettings.AdministratorRoleName;
             _grid.IsFlatView = flatView;
-            _grid.ItemsPerPage = IntSetting("dl_ItemsPerPage", 10);
             _grid.DisplayNavigation = BoolSetting("dl_DisplayNavigation", true);
             _grid.DisplayLength = IntSetting("dl_DisplayLength", int.MaxValue);
             _grid.DisplayDocumentIcon = BoolSetting("dl_DisplayDocumentIcon", true);
             _grid.DisplayDocumentDescription = BoolSetting("dl_DisplayDocumentDescription", true);
             _grid.DisplayDocumentSize = BoolSetting("dl_DisplayDocumentSize", true);
-            _grid.DisplayDocumentUploaded = BoolSetting("dl_DisplayDocumentUploaded", true);
-            _grid.DisplayDocumentModified = BoolSetting("dl_DisplayDocumentModified", true);
-            _grid.DisplayMedia = BoolSetting("dl_DisplayMedia", false);
-            _grid.BoxSize = Setting("dl_BoxSize");
+            _grid.DisplayDocumentUploaded = BoolSetting("dl_DisplayDocumentUploaded", false);
+            _grid.DisplayDocumentModified = BoolSetting("dl_DisplayDocumentModified", false);
+            _grid.DisplayMedia = BoolSetting("dl_DisplayMedia", true);
+            _grid.BoxSize = Setting("dl_BoxSize") ?? "320x240";
             _grid.EnableWebDav = BoolSetting("dl_EnableWebDav", false);
-            _grid.RootFolderModeUNCShare = Setting("dl_RootFolderMode") == "1";
+            _grid.RootFolderModeUNCShare = Setting("dl_RootFolderMode") == "UNC";
             _grid.VersioningEnabled = versioning;
             if (!IsPostBack)
             {
-                _grid.FolderOrCategoryID = restrictCategory != -1 ? restrictCategory : restrictFolder;
-                _grid.IsFolderTree = restrictCategory == -1;
+                _grid.ItemsPerPage = IntSetting("dl_ItemsPerPage", 10);
+                var categoryMode = (Request.QueryString["m"] ?? Setting("dl_ModeId")) == "c";
+                _grid.FolderOrCategoryID = categoryMode ? restrictCategory : restrictFolder;
+                _grid.IsFolderTree = !categoryMode;
+                OpenNamedFolderOrCategory();
                 var sort = Setting("dl_SortByDocument");
                 if (!string.IsNullOrEmpty(sort) && sort.Contains("|"))
                 {
@@ -194,7 +196,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
             ctlEditDocument.FolderIDRelativeRoot = restrictFolder;
             ctlEditDocument.VersioningEnabled = versioning;
             ctlEditDocument.IsFolderTree = restrictCategory == -1;
-            ctlEditDocument.AllowListModeToggle = BoolSetting("dl_ModeToggle", false);
+            ctlEditDocument.AllowListModeToggle = BoolSetting("dl_ModeToggle", true);
 
             ctlEditDocumentVersion.LocalResourceFile = LocalResourceFile;
             ctlEditDocumentVersion.PortalId = PortalId;
@@ -213,6 +215,35 @@ namespace DotNetNuke.Professional.DocumentLibrary
             ctlUploadDocument.PortalId = PortalId;
             ctlUploadDocument.IsFlatView = flatView;
             ctlUploadDocument.BigUploads = bigUploads;
+        }
+
+        /// <summary>
+        /// The folder (fid) or category (cid) that the URL names, as the other screens' Back links and a category's direct URL
+        /// give them; one shown by direct URL only opens with its key (fk, ck). The grid then shows it if the user may view it.
+        /// </summary>
+        private void OpenNamedFolderOrCategory()
+        {
+            var controller = new DocumentLibraryController();
+            int id;
+            if (int.TryParse(Request.QueryString["fid"], out id))
+            {
+                var folder = controller.SelectFolder(id, UserId);
+                if (folder == null || folder.PortalId != PortalId || !KeyFits(folder.FolderDirectViewOnly, folder.FolderDirectKey, "fk")) return;
+                _grid.FolderOrCategoryID = id;
+                _grid.IsFolderTree = true;
+            }
+            else if (int.TryParse(Request.QueryString["cid"], out id))
+            {
+                var category = controller.SelectCategory(id);
+                if (category == null || category.PortalId != PortalId || !KeyFits(category.CategoryDirectViewOnly, category.CategoryDirectKey, "ck")) return;
+                _grid.FolderOrCategoryID = id;
+                _grid.IsFolderTree = false;
+            }
+        }
+
+        private bool KeyFits(bool directViewOnly, string key, string parameter)
+        {
+            return !directViewOnly || (key ?? "") == (Request.QueryString[parameter] ?? "");
         }
 
         /// <summary>

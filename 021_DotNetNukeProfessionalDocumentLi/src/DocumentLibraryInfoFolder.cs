@@ -10,6 +10,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
         public string FolderPath { get; set; }
         public int FolderLevel { get; set; }
         public bool FolderDirectViewOnly { get; set; }
+        public string FolderDirectKey { get; set; }
         public bool FolderTrackOn { get; set; }
         public int PortalId { get; set; }
     }

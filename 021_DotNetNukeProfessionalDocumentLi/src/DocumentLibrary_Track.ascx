@@ -3,16 +3,13 @@
 <%@ Register TagPrefix="dnn" Namespace="DotNetNuke.UI.UserControls" Assembly="DotNetNuke" %>
 <%@ Register TagPrefix="dnnweb" Namespace="DotNetNuke.Web.UI.WebControls" Assembly="DotNetNuke" %>
 <div id="divDocumentLibrary" runat="server" class="dlList">
-  <div class="dlRow"><asp:DropDownList ID="cboFolder" runat="server" DataTextField="FolderName" DataValueField="FolderId" /></div>
-  <div class="dlRow"><asp:HyperLink ID="cmdBack" runat="server" /></div>
-  <div class="dlRow"><asp:LinkButton ID="cmdViewTrack" runat="server" OnClick="cmdViewTrack_Click" /></div>
-  <div class="dlRow"><asp:Label ID="lblDetTabName" runat="server" /></div>
-  <div class="dlRow"><asp:Label ID="lblDetTabNameValue" runat="server" /></div>
-  <div class="dlRow"><asp:Label ID="lblDocument" runat="server" /></div>
-  <div class="dlRow"><asp:Label ID="lblFilterOptions" runat="server" /></div>
-  <div class="dlRow"><asp:Label ID="lblFolder" runat="server" /></div>
+  <div class="dlRow"><asp:HyperLink ID="cmdBack" resourcekey="cmdBack" runat="server" /></div>
+  <div class="dlRow"><asp:Label ID="lblFilterOptions" resourcekey="lblFilterOptions" runat="server" /></div>
+  <div class="dlRow"><asp:Label ID="lblFolder" resourcekey="lblFolder" runat="server" /> <asp:DropDownList ID="cboFolder" runat="server" DataTextField="FolderName" DataValueField="FolderId" /></div>
+  <div class="dlRow"><asp:LinkButton ID="cmdViewTrack" resourcekey="cmdViewTrack" runat="server" OnClick="cmdViewTrack_Click" /></div>
   <div class="dlRow"><asp:Label ID="lblMessage" runat="server" /></div>
-
+  <div class="dlRow"><asp:Label ID="lblDocument" runat="server" /></div>
+  <div class="dlRow"><asp:Label ID="lblDetTabName" runat="server" /> <asp:Label ID="lblDetTabNameValue" runat="server" /></div>
   <table id="tbNav1" runat="server" class="dlNav" width="100%"><tr>
     <td><asp:Label ID="lblPageSize" runat="server" /> <asp:DropDownList ID="cboPageSize" runat="server" AutoPostBack="true" OnSelectedIndexChanged="cboPageSize_SelectedIndexChanged" /></td>
     <td align="right"><asp:ImageButton ID="imgFirstTop" runat="server" CommandArgument="F" OnCommand="imgNavigation_Command" /> <asp:ImageButton ID="imgPreviousTop" runat="server" CommandArgument="P" OnCommand="imgNavigation_Command" />

@@ -875,30 +875,30 @@ namespace DotNetNuke.Professional.DocumentLibrary
                             string sFolderName = string.Empty;
                             if (oZipEntry.IsDirectory)
                             {
-                                sFolderName = oZipEntry.Name.Replace("/", "\\").TrimEnd(new char[] { '\\' });
-                                if (arrFoldersZip.Contains(sFolderPath + "\\" + sFolderName.ToLower()) == false)
+                                sFolderName = oZipEntry.Name.Replace('/', Path.DirectorySeparatorChar).TrimEnd(Path.DirectorySeparatorChar);
+                                if (arrFoldersZip.Contains(sFolderPath + Path.DirectorySeparatorChar + sFolderName.ToLower()) == false)
                                 {
-                                    arrFoldersZip.Add(sFolderPath + "\\" + sFolderName.ToLower());
+                                    arrFoldersZip.Add(sFolderPath + Path.DirectorySeparatorChar + sFolderName.ToLower());
                                 }
 
                                 String folderNameTemp = sFolderName;
-                                while (folderNameTemp.IndexOf("\\") > 0)
+                                while (folderNameTemp.IndexOf(Path.DirectorySeparatorChar) > 0)
                                 {
-                                    folderNameTemp = folderNameTemp.Substring(0, folderNameTemp.Length - (folderNameTemp.Length - folderNameTemp.LastIndexOf("\\")));
-                                    if (arrFoldersZip.Contains(sFolderPath + "\\" + folderNameTemp.ToLower()) == false)
+                                    folderNameTemp = folderNameTemp.Substring(0, folderNameTemp.Length - (folderNameTemp.Length - folderNameTemp.LastIndexOf(Path.DirectorySeparatorChar)));
+                                    if (arrFoldersZip.Contains(sFolderPath + Path.DirectorySeparatorChar + folderNameTemp.ToLower()) == false)
                                     {
-                                        arrFoldersZip.Add(sFolderPath + "\\" + folderNameTemp.ToLower());
+                                        arrFoldersZip.Add(sFolderPath + Path.DirectorySeparatorChar + folderNameTemp.ToLower());
                                     }
                                 }
                             }
                             else
                             {
-                                sFolderName = Path.GetDirectoryName(oZipEntry.Name.Replace("/", "\\").TrimEnd(new char[] { '\\' }));
-                                if (arrFoldersZip.Contains(sFolderPath + "\\" + sFolderName.ToLower()) == false)
+                                sFolderName = Path.GetDirectoryName(oZipEntry.Name.Replace('/', Path.DirectorySeparatorChar).TrimEnd(Path.DirectorySeparatorChar));
+                                if (arrFoldersZip.Contains(sFolderPath + Path.DirectorySeparatorChar + sFolderName.ToLower()) == false)
                                 {
-                                    if (arrFoldersZip.Contains(sFolderPath + "\\" + sFolderName.ToLower()) == false)
+                                    if (arrFoldersZip.Contains(sFolderPath + Path.DirectorySeparatorChar + sFolderName.ToLower()) == false)
                                     {
-                                        arrFoldersZip.Add(sFolderPath + "\\" + sFolderName.ToLower());
+                                        arrFoldersZip.Add(sFolderPath + Path.DirectorySeparatorChar + sFolderName.ToLower());
                                     }
                                 }
                             }
@@ -932,7 +932,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
                         {
                             foreach (DocumentLibraryInfoFolder objDocumentLibraryInfoFolder in arrFolders)
                             {
-                                if (sFolderPathZip.Substring(0, sFolderPathZip.LastIndexOf("\\")).ToLower() == objDocumentLibraryInfoFolder.FolderPath.ToLower())
+                                if (sFolderPathZip.Substring(0, sFolderPathZip.LastIndexOf(Path.DirectorySeparatorChar)).ToLower() == objDocumentLibraryInfoFolder.FolderPath.ToLower())
                                 {
                                     bLastpathExists = true;
                                     iFolderId = objDocumentLibraryInfoFolder.FolderId;
@@ -983,9 +983,9 @@ namespace DotNetNuke.Professional.DocumentLibrary
                         string sFileName = System.IO.Path.GetFileName(oZipEntry.Name);
                         string sEntryFileNameInternal = Security.GetFileNameInternal(sFileName);
 
-                        string sDirectoryName = System.IO.Path.GetDirectoryName(oZipEntry.Name).TrimEnd(new char[] { '/' }).Replace("/", "\\");
+                        string sDirectoryName = System.IO.Path.GetDirectoryName(oZipEntry.Name).TrimEnd(new char[] { '/' }).Replace('/', Path.DirectorySeparatorChar);
                         
-                        string sEntryFolderPath = sFolderPath + @"\" + sDirectoryName.ToLower();
+                        string sEntryFolderPath = sFolderPath + Path.DirectorySeparatorChar + sDirectoryName.ToLower();
                         sFilePath = sEntryFolderPath + @"\" + sEntryFileNameInternal;
                         
                         if (sFileName != string.Empty)

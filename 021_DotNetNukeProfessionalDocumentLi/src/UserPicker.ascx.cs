@@ -673,7 +673,8 @@ namespace DotNetNuke.Professional.DocumentLibrary
 
             string linkRef = "ulf=" + sUserLetterFilter + "&cpi=" + sCurrentPageIndex;
 
-            string r = Request.RawUrl;
+            // At the site's root the picker is opened as "//DesktopModules/..." (GetFullUrl); a link that starts with "//" names another host.
+            string r = "/" + Request.RawUrl.TrimStart('/');
             string s = @"[\?|\&]ulf=.*?&cpi=.[^&]*";
             System.Text.RegularExpressions.Regex reQueryObjectID = new System.Text.RegularExpressions.Regex(s, System.Text.RegularExpressions.RegexOptions.IgnoreCase | System.Text.RegularExpressions.RegexOptions.Singleline);
 

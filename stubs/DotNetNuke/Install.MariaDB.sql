@@ -220,6 +220,15 @@ CREATE TABLE EventLog (
   LogProperties LONGTEXT NULL
 );
 
+-- A signed-in user's personal values (Services.Personalization): "Personalization:<naming container>:<key>", value as text with its type.
+CREATE TABLE Personalization (
+  UserID INT NOT NULL,
+  ProfileKey VARCHAR(250) NOT NULL,
+  ValueType VARCHAR(200) NOT NULL,
+  ProfileValue TEXT NULL,
+  PRIMARY KEY (UserID, ProfileKey)
+);
+
 CREATE TABLE Schedule (
   ScheduleID INT AUTO_INCREMENT PRIMARY KEY,
   TypeFullName VARCHAR(200) NOT NULL,
@@ -362,3 +371,6 @@ CREATE TABLE SearchItem (
   ImageFileID INT NULL,
   UNIQUE KEY IX_SearchItem (ModuleID, SearchKey)
 );
+
+-- The platform's Log Viewer (an admin page that lists the event log); the seed gives it its page.
+CALL RegisterModuleControl('Log Viewer', '', 'DesktopModules/Admin/LogViewer/ViewLog.ascx', 'Log Viewer', 2);

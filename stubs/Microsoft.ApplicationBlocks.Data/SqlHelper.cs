@@ -10,29 +10,17 @@ namespace Microsoft.ApplicationBlocks.Data
     {
         public static IDataReader ExecuteReader(string connectionString, string spName, params object[] parameterValues)
         {
-            var connection = Open(connectionString);
-            try
+            using (var connection = Open(connectionString))
             {
-                return ProcedureCommand(connection, spName, parameterValues).ExecuteReader(CommandBehavior.CloseConnection);
-            }
-            catch
-            {
-                connection.Dispose();
-                throw;
+                return Buffered(ProcedureCommand(connection, spName, parameterValues));
             }
         }
 
         public static IDataReader ExecuteReader(string connectionString, CommandType commandType, string commandText)
         {
-            var connection = Open(connectionString);
-            try
+            using (var connection = Open(connectionString))
             {
-                return new MySqlCommand(commandText, connection).ExecuteReader(CommandBehavior.CloseConnection);
-            }
-            catch
-            {
-                connection.Dispose();
-                throw;
+                return Buffered(new MySqlCommand(commandText, connection));
             }
         }
 
@@ -58,6 +46,19 @@ namespace Microsoft.ApplicationBlocks.Data
             {
                 return new MySqlCommand(commandText, connection).ExecuteNonQuery();
             }
+        }
+
+        // The rows of every result set, read at once: the connection goes back to the pool before the reader is
+        // handed on, so readers that the caller binds and never closes hold no connection.
+        private static IDataReader Buffered(MySqlCommand command)
+        {
+            var data = new DataSet();
+            new MySqlDataAdapter(command).Fill(data);
+            if (data.Tables.Count == 0)
+            {
+                data.Tables.Add();
+            }
+            return data.CreateDataReader();
         }
 
         private static MySqlConnection Open(string connectionString)

@@ -48,6 +48,8 @@ namespace MyModules.Tests
             Assert.Contains("<a href=\"/Default.aspx?tabid=" + myModulesTab + "#" + myModulesModule + "\">My Modules</a>", html);
             Assert.Contains("<td>My Modules Module</td>", html);
             Assert.Contains("/Default.aspx?tabid=" + myModulesTab + "&amp;ctl=Module&amp;ModuleId=" + myModulesModule + "\">[Settings]</a>", html);
+            // The module link lands on the module: its page holds the anchor of that name.
+            Assert.Contains("<a name=\"" + myModulesModule + "\"></a>", admin.Get("Default.aspx?tabid=" + myModulesTab));
             // A DORVATOR_HTML module gets its edit link.
             var html1 = SiteDatabase.Rows("SELECT tm.TabID, m.ModuleID FROM TabModules tm JOIN Modules m ON m.ModuleID = tm.ModuleID JOIN ModuleDefinitions md ON md.ModuleDefID = m.ModuleDefID " +
                                           "JOIN DesktopModules dm ON dm.DesktopModuleID = md.DesktopModuleID WHERE dm.ModuleName = 'DORVATOR_HTML' LIMIT 1");

@@ -112,9 +112,12 @@ namespace LicenseActivation.Tests
             Assert.Contains("INV-DEV", host.Html);
             Assert.Contains("Development", host.Html);
 
-            host.PostBackRestarting(null, Fields("cmdDeactivate", "Deactivate"));
-            // Deactivating touches web.config: let the application restart before the next request.
+            var reply = host.PostBackRestarting(null, Fields("cmdDeactivate", "Deactivate")) ?? "";
+            // Deactivating touches web.config: let the application restart before the next request. The success
+            // message is kept in the user's personalization across the restart and shown once on the redirected page.
             System.Threading.Thread.Sleep(5000);
+            if (!reply.Contains("The licence has been deactivated.")) reply = host.GetAfterRestart(page + "&ShowMsg=true");
+            Assert.Contains("The licence has been deactivated.", reply);
             host.GetAfterRestart(page);
             Assert.DoesNotContain("INV-DEV", host.Html);
         }
@@ -143,8 +146,13 @@ namespace LicenseActivation.Tests
             string before = File.ReadAllText(config);
             var host = OpenLicencePage();
             host.PostBack("cmdActivateTrial", Fields());
-            host.PostBack("cmdActivateExtension", Fields("txtLicenseKey", "DPE,not-this-host,2099-01-01"));
-            Assert.Contains("The trial extension key is not valid for this installation.", host.Html);
+            // A plain key, and Base64 junk that decrypts to nothing: both are refused with the message alone.
+            foreach (string key in new[] { "DPE,not-this-host,2099-01-01", "QUJD" })
+            {
+                host.PostBack("cmdActivateExtension", Fields("txtLicenseKey", key));
+                Assert.Contains("The trial extension key is not valid for this installation.", host.Html);
+                Assert.DoesNotContain("Error:", host.Html);
+            }
             Assert.Equal(before, File.ReadAllText(config));
         }
 

@@ -192,6 +192,7 @@ namespace Commerce.Tests
             {
                 shopper.Post(notify, new Dictionary<string, string> { { "invoice", invoice }, { "custom", "1" }, { "mc_gross", "20.00" }, { "payment_status", "Completed" }, { "txn_id", "T2" } });
                 Assert.Equal(1L, Convert.ToInt64(SiteDatabase.Scalar("SELECT IsPaid FROM Commerce_Orders WHERE InvoiceNumber = @p0 AND PaymentRef = 'T2'", invoice)));
+                Assert.Equal(1L, Convert.ToInt64(SiteDatabase.Scalar("SELECT COUNT(*) FROM Commerce_OrderPostLog l JOIN Commerce_Orders o ON o.OrderId = l.OrderId WHERE o.InvoiceNumber = @p0 AND l.ActionName = 'Email Sent' AND l.Status = 1", invoice)));
             }
             finally
             {

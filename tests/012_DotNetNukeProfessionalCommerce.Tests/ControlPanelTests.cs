@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Linq;
 using System.Text.RegularExpressions;
 using TestSupport;
 using Xunit;
@@ -67,6 +68,24 @@ namespace Commerce.Tests
         }
 
         [Fact]
+        public void Products_TheFormAsShownSavesEditedPricesItsGroupAndAnUntickedBox()
+        {
+            var sku = "FORM" + Run;
+            var id = Regex.Match(View("admin_products_edit", "", "action", "save", "ProductId", Guid.Empty.ToString(), "ProductSKU", sku, "ProductName", "Form Lamp", "Price", "1234.50", "ShipFee", "2.5", "ProductGroupId", "2", "Active", "true"), "\"ProductId\":\"([^\"]+)\"").Groups[1].Value;
+            var form = View("admin_products_edit", id);
+            var price = Regex.Match(form, "name=\"Price\" value=\"([^\"]*)\"").Groups[1].Value;
+            var fee = Regex.Match(form, "name=\"ShipFee\" value=\"([^\"]*)\"").Groups[1].Value;
+            var group = Regex.Match(form, "name=\"ProductGroupId\">.*?<option value=\"(-?\\d+)\" selected=\"selected\">").Groups[1].Value;
+            var saved = View("admin_products_edit", id, "action", "save", "ProductId", id, "ProductSKU", sku, "ProductName", "Form Lamp", "Price", price.Replace("234.50", "300.00"), "ShipFee", fee.Replace("2.5", "3.7"), "ProductGroupId", group, "Active", "false");
+            Assert.DoesNotContain("Thread was being aborted", saved);
+            var row = SiteDatabase.Rows("SELECT Price, ShipFee, ProductGroupId, Active FROM Commerce_Products WHERE ProductId = @p0", id)[0];
+            Assert.Equal(1300.00m, Convert.ToDecimal(row["Price"]));
+            Assert.Equal(3.70m, Convert.ToDecimal(row["ShipFee"]));
+            Assert.Equal(2, Convert.ToInt32(row["ProductGroupId"]));
+            Assert.False(Convert.ToBoolean(row["Active"]));
+        }
+
+        [Fact]
         public void Products_GroupsPropertiesAndLists()
         {
             Assert.Contains("Garden " + Run, Admin(71, "ProductGroupId", "-1", "GroupName", "Garden " + Run));
@@ -111,6 +130,14 @@ namespace Commerce.Tests
             View("admin_discounts_edit", id, "action", "restrictdelete", "DiscountId", id, "restrictid", "3|1");
             Assert.Equal(0L, Convert.ToInt64(SiteDatabase.Scalar("SELECT COUNT(*) FROM Commerce_DiscountReqRoles WHERE DiscountId = @p0", id)));
             Assert.Contains(code, Admin(50, "Search", "SPRING"));
+            View("admin_discounts_edit", id, "action", "save", "DiscountId", id, "DiscountCode", code, "Description", "Spring sale", "DiscountAmount", "10", "DiscountPercent", "0", "StartDate", "03/01/2026", "EndDate", "04/30/2026");
+            var form = View("admin_discounts_edit", id);
+            var shown = new List<string>();
+            foreach (var name in new[] { "DiscountAmount", "StartDate", "EndDate" }) shown.AddRange(new[] { name, Regex.Match(form, "name=\"" + name + "\" value=\"([^\"]*)\"").Groups[1].Value });
+            var resaved = View("admin_discounts_edit", id, new[] { "action", "save", "DiscountId", id, "DiscountCode", code, "Description", "Spring sale", "DiscountPercent", "0" }.Concat(shown).ToArray());
+            Assert.StartsWith("{\"DiscountId\":" + id, resaved);
+            Assert.EndsWith("}", resaved);
+            Assert.Equal("2026-03-01 2026-04-30 10.00", (string)SiteDatabase.Scalar("SELECT CONCAT(DATE(StartDate), ' ', DATE(EndDate), ' ', ROUND(DiscountAmount, 2)) FROM Commerce_Discounts WHERE DiscountId = @p0", id));
         }
 
         [Fact]
@@ -132,6 +159,10 @@ namespace Commerce.Tests
             Admin(35, "oid", orderId);
             Admin(40, "oid", orderId, "oitemid", itemId);
             Assert.Equal(0L, Convert.ToInt64(SiteDatabase.Scalar("SELECT COUNT(*) FROM Commerce_OrderDetails WHERE OrderId = @p0", orderId)));
+            Assert.Contains(orderId, Admin(37, "query", ""));
+            var gone = Regex.Match(View("admin_products_edit", "", "action", "save", "ProductId", Guid.Empty.ToString(), "ProductSKU", "GONE" + Run, "ProductName", "Gone Lamp", "Price", "3"), "\"ProductId\":\"([^\"]+)\"").Groups[1].Value;
+            Admin(36, "OrderId", orderId, "ProductId", gone, "Price", "3", "Qty", "1", "Note", "", "OrderDetailsId", "");
+            Admin(16, "ProductId", gone);
             Admin(42, "OrderId", orderId);
             Assert.Equal(1L, Convert.ToInt64(SiteDatabase.Scalar("SELECT IsDeleted FROM Commerce_Orders WHERE OrderId = @p0", orderId)));
             Admin(32, "OrderStatusId", statusId);
@@ -195,7 +226,8 @@ namespace Commerce.Tests
         {
             var settings = View("admin_settings", "");
             Assert.Contains("<option value=\"default\" selected=\"selected\">default</option>", settings);
-            Assert.Contains(">Receipt</option>", settings);
+            Assert.Contains("<option value=\"1\" selected=\"selected\">Receipt</option>", settings);
+            Assert.Matches("value=\"Bank Transfer\"\\s+checked", settings);
             Assert.Contains("Unsupported Currency", Admin(51, "Currency", "JPY", "PaymentOptions", "Visa;BANK TRANSFER;"));
             Assert.Equal("BANK TRANSFER;", SiteDatabase.Scalar("SELECT SettingValue FROM Commerce_Settings WHERE SettingName = 'PaymentOptions'"));
             var checkout = SiteDatabase.Scalar("SELECT SettingValue FROM Commerce_Settings WHERE SettingName = 'CheckoutTabId'").ToString();

@@ -57,6 +57,34 @@ namespace Commerce.Tests
         }
 
         [Fact]
+        public void ProductPages_GroupAndDetailPagesOfferBuyNow()
+        {
+            var visitor = Store.Open();
+            var group = visitor.Page("apgroup=Software");
+            Assert.Contains("addItem('SOFT1')", group);
+            var detail = visitor.Page("approd=SHIRT1");
+            Assert.Contains("data-sku=\"SHIRT1\"", detail);
+            Assert.Contains("addItem('SHIRT1')", detail);
+            Assert.DoesNotContain("[PRODUCTINFO:", group + detail);
+        }
+
+        [Fact]
+        public void ProductSource_ItemsOfTheSourceAreCartLinesOfTheirOwn()
+        {
+            SiteDatabase.Execute("CREATE TABLE IF NOT EXISTS TestCatalog (Sku VARCHAR(50), Title VARCHAR(100), Cost DECIMAL(10,2))");
+            SiteDatabase.Execute("DELETE FROM TestCatalog; INSERT INTO TestCatalog VALUES ('EXT1', 'Ext One', 5), ('EXT2', 'Ext Two', 7)");
+            var admin = Store.Open("admin", "admin123!");
+            admin.Send(SiteClient.SiteUrl + "DesktopModules/DrameTra/Commerce/Handlers/adminhelper.ashx", new System.Net.Http.FormUrlEncodedContent(new Dictionary<string, string>
+                { { "action", "39" }, { "ModuleId", admin.ModuleId.ToString() }, { "source", "TestCatalog" }, { "pid", "Sku" }, { "pn", "Title" }, { "pp", "Cost" } }));
+            var visitor = Store.Open();
+            visitor.Page("action=additem&prodadd=EXT1");
+            visitor.Service("action", "add", "sku", "EXT2", "qty", "2");
+            var cart = visitor.Service("action", "cart");
+            Assert.Contains("\"ProductSku\":\"EXT1\"", cart);
+            Assert.Contains("\"SubTotal\":\"$19.00\"", cart);
+        }
+
+        [Fact]
         public void AddToCartByUrl_AddsTheQuantityAndShowsTheCart()
         {
             var visitor = Store.Open();
@@ -64,6 +92,16 @@ namespace Commerce.Tests
             Assert.Contains("apv=cart", visitor.Url);
             Assert.Matches("Field Guide.*?<span>2</span>", Regex.Replace(cart, "\\s+", " "));
             Assert.Contains("$40.00", cart);
+        }
+
+        [Fact]
+        public void Cart_ShownManyTimesLeavesTheSiteAnswering()
+        {
+            // Each view binds the cart's rows from a reader that the page never closes.
+            var visitor = Store.Open();
+            visitor.Page("action=additem&prodadd=BOOK1");
+            for (int i = 0; i < 150; i++) visitor.Page("apv=cart");
+            Assert.Matches("Field Guide.*?<span>1</span>", Regex.Replace(visitor.Page("apv=cart"), "\\s+", " "));
         }
 
         [Fact]
@@ -113,6 +151,9 @@ namespace Commerce.Tests
             SiteDatabase.Execute("INSERT INTO Commerce_Discounts (PortalId, ModuleId, Description, DiscountPercent, UserMaxUsage, TotalMaxUsage, TotalUsageCount, Active, DiscountCode) VALUES (0, -1, 'Used up', 50, 100, 5, 5, 1, 'USEDUP')");
             Assert.Equal("{}", visitor.Service("action", "disc", "code", "NOT-A-CODE"));
             Assert.Equal("The discount code is not valid.", visitor.Service("action", "disc", "code", "USEDUP"));
+            SiteDatabase.Execute("INSERT INTO Commerce_Discounts (PortalId, ModuleId, Description, DiscountPercent, UserMaxUsage, TotalMaxUsage, Active, DiscountCode) VALUES (0, -1, 'Buyers only', 10, 100, 100, 1, 'BUYERS')");
+            SiteDatabase.Execute("INSERT INTO Commerce_DiscountReqProducts (DiscountId, ProductId, QualifyStartDate, QualifyEndDate) SELECT DiscountId, '22222222-2222-2222-2222-222222222222', '2020-01-01', '2030-01-01' FROM Commerce_Discounts WHERE DiscountCode = 'BUYERS'");
+            Assert.Equal("The discount code is not valid.", visitor.Service("action", "disc", "code", "BUYERS"));
             Assert.Contains("\"Discount\":\"$0.00\"", visitor.Service("action", "cart"));
             var applied = visitor.Service("action", "disc", "code", "SAVE10");
             Assert.Contains("\"success\":\"true\"", applied);

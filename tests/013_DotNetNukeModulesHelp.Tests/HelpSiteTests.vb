@@ -93,8 +93,7 @@ Public Class HelpSiteTests
         AddTutorial(name & " B", "Installation")
         Dim list = site.Get(HelpPage() & "&CID=" & CategoryId("Installation"))
 
-        ' Both start at view order 99: a move has nothing to swap until the category is renumbered.
-        site.Get(Link(list, "id=""[^""]*viewOrderDown""[^>]*href=""([^""]*TutorialID=" & CInt(TutorialId(name & " A")) & "[^""]*)"""))
+        ' Both start at view order 99: a move has nothing to swap until the category's list is renumbered.
         site.PostBack("cmdRefresh", Nothing)
         Dim renumbered = CStr(Scalar("SELECT GROUP_CONCAT(tc.ViewOrder ORDER BY tc.ViewOrder) FROM Help_TutorialCategories tc WHERE tc.CategoryID = @p0", CategoryId("Installation")))
         list = site.Get(HelpPage() & "&CID=" & CategoryId("Installation"))

@@ -64,6 +64,16 @@ namespace SearchCrawler.Tests
         }
 
         [Fact]
+        public void WorkerEndsItsCrawlBeforeTheNextWorkerStarts()
+        {
+            // A worker gives up after one wait on an empty queue (Spider.ObtainWork), so the workers take turns.
+            var spider = new Spider();
+            new DocumentWorker(spider).start();
+
+            Assert.True(spider.Quit);
+        }
+
+        [Fact]
         public void SitemapThatCannotBeReadIsInvalid()
         {
             Assert.False(new SitemapHelper("http://127.0.0.1:1/sitemap.xml").IsValid);

@@ -54,12 +54,12 @@ namespace SearchCrawler.Tests
         }
 
         [Fact]
-        public void UrlIsAddedAndDeletedOnTheSettingsPage()
+        public void UrlIsAddedWithItsRoleAndDeletedOnTheSettingsPage()
         {
             _site.Settings();
             _site.Host.PostBack("cmdUrlAdd", null);
-            _site.Host.PostBack("cmdUpdateUrlConfig", new Dictionary<string, string> { { "txtUrl", "http://127.0.0.1:1/other" } });
-            Assert.Equal(1L, SiteDatabase.Scalar("SELECT COUNT(*) FROM SearchCrawler_Url WHERE Url = 'http://127.0.0.1:1/other'"));
+            _site.Host.PostBack("cmdUpdateUrlConfig", new Dictionary<string, string> { { "txtUrl", "http://127.0.0.1:1/other" }, { "rblDORVATORRoles", "Subscribers" } });
+            Assert.Equal("user1", SiteDatabase.Scalar("SELECT UrlDORVATORUser FROM SearchCrawler_Url WHERE Url = 'http://127.0.0.1:1/other'"));
 
             var delete = Regex.Matches(_site.Host.Html, "name=\"([^\"]*dgUrls[^\"]*cmdDelete)\"").Cast<Match>().Last().Groups[1].Value;
             _site.Host.PostBack(null, new Dictionary<string, string> { { delete + ".x", "1" }, { delete + ".y", "1" } });
@@ -111,6 +111,22 @@ namespace SearchCrawler.Tests
             foreach (string index in new[] { new Uri(_site.Site).Authority.Replace(':', '_'), "DocumentLibrary" })
             {
                 Assert.True(Directory.GetFiles(Path.Combine(CrawledSite.SiteFolder, "App_Data", "SearchCrawler", index + ".out")).Length > 1, index);
+            }
+        }
+
+        [Fact]
+        public void PortalAliasStoredWithATrailingSlashIsNotAddedAgain()
+        {
+            // What each crawl does for a portal's alias (AutoAddAlias) once the alias is stored as entered, with its slash.
+            try
+            {
+                SiteDatabase.Execute("CALL SearchCrawler_AddUrl(@p0)", "http://127.0.0.1:1/alias/");
+                SiteDatabase.Execute("CALL SearchCrawler_AddUrl(@p0)", "http://127.0.0.1:1/alias");
+                Assert.Equal(1L, SiteDatabase.Scalar("SELECT COUNT(*) FROM SearchCrawler_Url WHERE Url LIKE 'http://127.0.0.1:1/alias%'"));
+            }
+            finally
+            {
+                SiteDatabase.Execute("DELETE FROM SearchCrawler_Url WHERE Url LIKE 'http://127.0.0.1:1/alias%'");
             }
         }
 

@@ -4,6 +4,7 @@ using System.IO;
 using System.Linq;
 using System.Net;
 using System.Net.Http;
+using System.Text;
 using System.Text.RegularExpressions;
 using TestSupport;
 using Xunit;
@@ -25,6 +26,9 @@ namespace DotNetNuke.Professional.DocumentLibrary.Tests
             Directory.CreateDirectory(Path.Combine(Home, "T021", "T021Queue"));
             File.WriteAllText(Path.Combine(Home, "T021", "T021Browse", "alpha.txt"), "alpha content");
             File.WriteAllText(Path.Combine(Home, "T021", "T021Browse", "beta.txt"), "beta");
+            // More documents than a page of ten, beside T021 (whose sync a test waits for).
+            Directory.CreateDirectory(Path.Combine(Home, "T021Paged"));
+            for (var i = 0; i < 12; i++) File.WriteAllText(Path.Combine(Home, "T021Paged", "page" + i + ".txt"), "page");
             // The library syncs the disk in when it finds no root folder of the portal.
             SiteDatabase.Execute("CALL dl_DeleteFolderAll(0)");
             var admin = new SiteClient().AsBrowser();
@@ -91,6 +95,51 @@ namespace DotNetNuke.Professional.DocumentLibrary.Tests
 
             admin.Callback(grid, "BindData", LibraryFolders.FolderId("T021Empty"), true);
             Assert.Contains(">T021Inner</a>", admin.CallbackHtml);
+        }
+
+        [Fact]
+        public void Grid_PageSizeChosen_StaysOnTheNextCallback()
+        {
+            SiteDatabase.Execute("DELETE FROM TabModuleSettings WHERE SettingName = 'dl_ItemsPerPage'");
+            var admin = Open("admin", "admin123!");
+            admin.Callback(ClientId(admin, "g_sGridDocumentClientId"), "BindData", LibraryFolders.FolderId("T021Paged"), true);
+            Assert.Equal(10, Regex.Matches(admin.CallbackHtml, "class=\"dlDocumentName\"").Count);
+            admin.CallbackEvent("cboPageSize", new Dictionary<string, string> { { "cboPageSize", "25" } });
+            admin.CallbackEvent("dgDocument$ctl01$ctl00");
+            Assert.Equal(12, Regex.Matches(admin.CallbackHtml, "class=\"dlDocumentName\"").Count);
+        }
+
+        [Fact]
+        public void MainView_OpensFolderOrCategoryThatTheUrlNames_WithinRightsAndKey()
+        {
+            // Back from the statistics screen, which passes the folder on.
+            var admin = Screen("statsdoc&fid=" + LibraryFolders.FolderId("T021Browse"));
+            admin.Get(WebUtility.HtmlDecode(Regex.Match(admin.Html, "<a[^>]*id=\"[^\"]*cmdBack\"[^>]*href=\"([^\"]*)\"").Groups[1].Value));
+            Assert.Contains("alpha.txt", admin.Html);
+            Assert.DoesNotContain("alpha.txt", Open(null, null).Get("Default.aspx?tabid=" + LibraryFolders.TabId + "&fid=" + LibraryFolders.FolderId("T021Browse")));
+
+            // A category shown by direct URL only opens with its key.
+            SiteDatabase.Execute("DELETE FROM dl_Category WHERE CategoryName = 'T021Direct'");
+            SiteDatabase.Execute("INSERT INTO dl_Category (CategoryName, CategoryDirectViewOnly, CategoryDirectKey, PortalId) VALUES ('T021Direct', 1, 'K021', 0)");
+            var category = Convert.ToInt32(SiteDatabase.Scalar("SELECT CategoryId FROM dl_Category WHERE CategoryName = 'T021Direct'"));
+            SiteDatabase.Execute("INSERT INTO dl_DocumentCategoryAssoc (DocumentId, CategoryId) VALUES (@p0, @p1)", LibraryFolders.DocumentId("beta.txt"), category);
+            Assert.Contains("beta.txt", admin.Get("Default.aspx?tabid=" + LibraryFolders.TabId + "&cid=" + category + "&ck=K021"));
+            Assert.DoesNotContain("beta.txt", admin.Get("Default.aspx?tabid=" + LibraryFolders.TabId + "&cid=" + category + "&ck=other"));
+        }
+
+        [Fact]
+        public void MainView_WithNothingSaved_TakesTheSettingsPageDefaults()
+        {
+            SiteDatabase.Execute("DELETE FROM ModuleSettings WHERE SettingName IN ('dl_VersioningEnabled', 'dl_DisplayDocumentUploaded')");
+            SiteDatabase.Execute("DELETE FROM TabModuleSettings WHERE SettingName IN ('dl_VersioningEnabled', 'dl_DisplayDocumentUploaded')");
+            var admin = Open("admin", "admin123!");
+            var src = UploaderUrl(admin);
+            Upload(admin, src, "omega.txt", "omega one");
+            Upload(admin, src, "omega.txt", "omega two", true);
+            admin = Open("admin", "admin123!");
+            admin.Callback(ClientId(admin, "g_sGridDocumentClientId"), "BindData", LibraryFolders.FolderId("T021Browse"), true);
+            Assert.Contains("cmdVersions", admin.CallbackHtml);
+            Assert.DoesNotContain(">Uploaded<", admin.CallbackHtml);
         }
 
         [Fact]
@@ -261,7 +310,8 @@ namespace DotNetNuke.Professional.DocumentLibrary.Tests
             Assert.Equal(folder, Convert.ToInt32(SiteDatabase.Scalar("SELECT FolderId FROM dl_Document WHERE DocumentName = @p0", name)));
             Assert.Equal("for review", File.ReadAllText(Path.Combine(LibraryFolders.Home, "T021", "T021Queue", name)));
             for (var i = 0; i < 50 && Directory.GetFiles(Path.Combine(SiteClient.BuildFolder(), "mail")).Length == mails; i++) System.Threading.Thread.Sleep(100);
-            Assert.Contains(Directory.GetFiles(Path.Combine(SiteClient.BuildFolder(), "mail")).Select(File.ReadAllText), m => m.Contains("To: user1@localhost"));
+            Assert.Contains(Directory.GetFiles(Path.Combine(SiteClient.BuildFolder(), "mail")).Select(File.ReadAllText), m => m.Contains("To: user1@localhost") && m.Contains("Content-Transfer-Encoding: base64") &&
+                Regex.IsMatch(Encoding.UTF8.GetString(Convert.FromBase64String(m.Substring(m.IndexOf("\r\n\r\n", StringComparison.Ordinal)).Trim())), "was accepted: .*" + Regex.Escape(name) + "$"));
         }
 
         private static string ModuleId
@@ -287,6 +337,7 @@ namespace DotNetNuke.Professional.DocumentLibrary.Tests
             var admin = Open("admin", "admin123!");
             admin.Get(DownloadUrl("beta.txt"));
             admin = Screen("statsdoc");
+            Assert.Contains(">View statistics</a>", admin.Html);
             admin.PostBack(Target(admin, "cmdViewStatistics"), null);
             Assert.Contains("beta.txt", admin.Html);
             Assert.Contains("T021Browse", admin.Html);
@@ -317,6 +368,7 @@ namespace DotNetNuke.Professional.DocumentLibrary.Tests
         {
             var admin = Open("admin", "admin123!");
             admin.Get("Default.aspx?tabid=" + LibraryFolders.TabId + "&ctl=Module&ModuleId=" + ModuleId);
+            Assert.Contains(">Documents per page</label>", admin.Html);
             admin.PostBack("cmdUpdate", new Dictionary<string, string> { { "cboItemsPerPage", "25" }, { "txtStatsLogDays", "45" } });
             Assert.Equal("25", SiteDatabase.Scalar("SELECT SettingValue FROM TabModuleSettings WHERE SettingName = 'dl_ItemsPerPage'"));
             Assert.Equal("45", SiteDatabase.Scalar("SELECT SettingValue FROM ModuleSettings WHERE ModuleID = @p0 AND SettingName = 'dl_StatsLogDays'", ModuleId));
@@ -427,6 +479,8 @@ namespace DotNetNuke.Professional.DocumentLibrary.Tests
             Assert.Contains("fileUploaderExecutedUnzip(", admin.PostBackFile("cmdUpload", new Dictionary<string, string> { { "chxDocumentUnzip", "on" } }, "fileUpload", "pack.zip", zip.ToArray()));
             Assert.Equal("kappa", File.ReadAllText(Path.Combine(LibraryFolders.Home, "T021", "T021Browse", "t021zipped", "kappa.txt")));
             Assert.Equal(LibraryFolders.FolderId("T021Browse"), Convert.ToInt32(SiteDatabase.Scalar("SELECT FolderParentId FROM dl_Folder WHERE FolderName = 't021zipped'")));
+            // Stored as the sync reads the folder from the disk, so a sync finds it again.
+            Assert.Equal(new DirectoryInfo(Path.Combine(LibraryFolders.Home, "T021", "T021Browse", "t021zipped")).FullName, SiteDatabase.Scalar("SELECT FolderPath FROM dl_Folder WHERE FolderName = 't021zipped'"));
             Assert.Equal(1L, SiteDatabase.Scalar("SELECT COUNT(*) FROM dl_Document WHERE DocumentName = 'lambda.txt'"));
             Assert.Equal(0L, SiteDatabase.Scalar("SELECT COUNT(*) FROM dl_Document WHERE DocumentName = 'pack.zip'"));
         }
@@ -455,14 +509,17 @@ namespace DotNetNuke.Professional.DocumentLibrary.Tests
         [Fact]
         public void UserPicker_FiltersByLetter_AndPicksIntoOpener()
         {
-            var admin = Open("admin", "admin123!");
-            admin.Get("DesktopModules/DrameTra/DocumentLibrary/Components/UserPicker/UserPickerPage.aspx?tabid=" + LibraryFolders.TabId +
-                      "&pid=0&lrf=/DesktopModules/DrameTra/DocumentLibrary/App_LocalResources/DocumentLibraryStatsDoc.ascx&l=en-US&mcs=/DesktopModules/DrameTra/DocumentLibrary/&rccid=txtUser&ulf=U&cpi=0");
+            // Opened from the statistics screen's link, then the letter U as the browser follows it.
+            var admin = Screen("statsdoc");
+            admin.Get(Regex.Match(WebUtility.HtmlDecode(admin.Html), "popUp3\\('([^']*)'").Groups[1].Value);
+            var letter = WebUtility.HtmlDecode(Regex.Match(admin.Html, "<a href=\"([^\"]*ulf=U&(?:amp;)?cpi=0)\"").Groups[1].Value);
+            Assert.StartsWith("/DesktopModules/", letter);
+            admin.Get(letter);
             Assert.Contains("user1@localhost", admin.Html);
             Assert.DoesNotContain("admin@localhost", admin.Html);
             var select = admin.Name("cmdSelect");
             admin.PostBack(null, new Dictionary<string, string> { { select + ".x", "1" }, { select + ".y", "1" } });
-            Assert.Contains("window.opener.document.getElementById('txtUser').value='user1'", admin.Html);
+            Assert.Contains("_txtUser').value='user1'", admin.Html);
         }
 
         [Fact]

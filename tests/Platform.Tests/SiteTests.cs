@@ -1,10 +1,11 @@
 using System.Collections.Generic;
+using System.Text.RegularExpressions;
 using TestSupport;
 using Xunit;
 
 namespace Platform.Tests
 {
-    /// <summary>The jobs of the site itself: the home page with its drop-down menu, login and logout.</summary>
+    /// <summary>The jobs of the site itself: the home page with its drop-down menu, login and logout, the page head, the scheduler's history.</summary>
     public class SiteTests
     {
         [Fact]
@@ -69,6 +70,41 @@ namespace Platform.Tests
             client.Logout();
             Assert.DoesNotContain("ctl=Logout", client.Html);
             Assert.DoesNotContain("Admin", client.MenuPages());
+        }
+
+        [Fact]
+        public void LogViewer_ListsTheEventLogWithTheApplicationStart()
+        {
+            // The Health Monitor links to this page by its name and reads the last application start from the log.
+            var admin = SiteClient.SignedIn("admin", "admin123!");
+            admin.Get(admin.PageUrl("Log Viewer") + "&LogTypeKey=APPLICATION_START");
+            Assert.Contains("<td>APPLICATION_START</td>", admin.Html);
+        }
+
+        [Fact]
+        public void HostPage_HeadLinksTheStylesheetsThatModulesAdd()
+        {
+            // The store adds its theme's module.css to the host page's "CSS" placeholder.
+            var visitor = new SiteClient();
+            visitor.Get(visitor.PageUrl("Commerce"));
+            var head = Regex.Match(visitor.Html, "(?s)<head>.*?</head>").Value;
+            Assert.Matches("<link [^>]*href=\"/DesktopModules/DrameTra/Commerce/themes/[^\"]*module\\.css\"", head);
+        }
+
+        [Fact]
+        public void Scheduler_HistoryShowsTheRunNotesAsMarkup()
+        {
+            SiteDatabase.Execute("INSERT INTO ScheduleHistory (ScheduleID, StartDate, EndDate, Succeeded, LogNotes) SELECT MIN(ScheduleID), NOW(), NOW(), 1, 'First note <br/>Second &amp; last' FROM Schedule");
+            try
+            {
+                var host = SiteClient.SignedIn("host", "host123!");
+                host.Get(host.PageUrl("Scheduler"));
+                Assert.Contains("First note <br/>Second &amp; last", host.Html);
+            }
+            finally
+            {
+                SiteDatabase.Execute("DELETE FROM ScheduleHistory WHERE LogNotes = 'First note <br/>Second &amp; last'");
+            }
         }
     }
 }

@@ -28,9 +28,15 @@ namespace DotNetNuke.Professional.Commerce.Controls
             }
             Page.Response.Clear();
             Page.Response.ContentType = "text/html";
-            HtmlTextWriter output = new HtmlTextWriter(Page.Response.Output);
-            CallbackHandler(this, new CallBackEventArgs(parameters, output));
-            output.Flush();
+            // The handler renders into a buffer that is sent only when the response was not ended inside it
+            // (a view that writes its own reply and ends the response): what the handler's catch wrote of the
+            // abort stays out of the reply.
+            System.IO.StringWriter output = new System.IO.StringWriter();
+            CallbackHandler(this, new CallBackEventArgs(parameters, new HtmlTextWriter(output)));
+            if ((System.Threading.Thread.CurrentThread.ThreadState & System.Threading.ThreadState.AbortRequested) == 0)
+            {
+                Page.Response.Write(output.ToString());
+            }
             Page.Response.End();
         }
 

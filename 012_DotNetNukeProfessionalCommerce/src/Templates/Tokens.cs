@@ -489,6 +489,7 @@ namespace DotNetNuke.Professional.Commerce.Templates {
                             }
                           
                             tmpStr = tmpStr.Replace("[PRODUCTINFO:PRICE]", priceText);
+                            tmpStr = tmpStr.Replace("[PRODUCTINFO:BUYNOW]", "<a href=\"#\" onclick=\"addItem('" + dr["ProductSKU"].ToString().Replace(" ", "") + "'); return false;\" class=\"dorvatorCart-buynow\"><i></i>[RESX:BuyNow]</a>");
 
                             row = row + 1;
 
@@ -504,6 +505,7 @@ namespace DotNetNuke.Professional.Commerce.Templates {
                     tmpStr = pTemplate;
                     tmpStr = tmpStr.Replace("[PRODVAR:qtySKU]", "qty" + HttpUtility.UrlDecode(dr["ProductSKU"].ToString(), Encoding.Default).Replace(" ", ""));
                     tmpStr = tmpStr.Replace("[PRODUCTINFO:PRODUCTNAME]", HttpUtility.UrlDecode(dr["ProductName"].ToString(), Encoding.Default));
+                    tmpStr = tmpStr.Replace("[PRODUCTINFO:PRODUCTSKU]", HttpUtility.UrlDecode(dr["ProductSKU"].ToString(), Encoding.Default).Replace(" ", ""));
                     tmpStr = tmpStr.Replace("[PRODUCTINFO:DESCRIPTION]", HttpUtility.UrlDecode(dr["ProductDescription"].ToString(), Encoding.Default));
                     
                     decimal Price = Convert.ToDecimal(dr["Price"], CultureInfo.InvariantCulture);
@@ -526,6 +528,7 @@ namespace DotNetNuke.Professional.Commerce.Templates {
                     }
                    
                     tmpStr = tmpStr.Replace("[PRODUCTINFO:PRICE]", priceText);
+                    tmpStr = tmpStr.Replace("[PRODUCTINFO:BUYNOW]", "<a href=\"#\" onclick=\"addItem('" + dr["ProductSKU"].ToString().Replace(" ", "") + "'); return false;\" class=\"dorvatorCart-buynow\"><i></i>[RESX:BuyNow]</a>");
 
                     row = row + 1;
 

@@ -15,7 +15,7 @@ function apService(data, done) { return apPost(apcfg.root + 'Handlers/ServiceHan
 function apUrl(view) { var u = window.location.href.replace(/([?&])(apv|p|prodadd|action|apqty)=[^&]*/g, '$1').replace(/[?&]+$/, ''); return u + (u.indexOf('?') < 0 ? '?' : '&') + view; }
 function addItem(sku, qty) {
     return apService({ action: 'add', sku: sku, qty: qty || 1 }, function (r) {
-        if (r && r.result === true) { window.location.href = r.hasProperties ? apUrl('apv=properties') : apUrl('apv=cart'); }
+        if (r && r.result === true) { window.location.href = r.hasProperties ? apUrl('action=additem&prodadd=' + encodeURIComponent(sku) + '&apqty=' + (qty || 1)) : apUrl('apv=cart'); }
     });
 }
 function cartRow(el) { while (el && !el.getAttribute('data-item')) { el = el.parentNode; } return el; }
@@ -40,12 +40,13 @@ function cartDelete(el) {
 }
 function cartDiscount() {
     return apService({ action: 'disc', code: document.getElementById('apdisc').value }, function (r) {
-        if (r && r.success) { window.location.reload(); } else { document.getElementById('apdiscmsg').innerHTML = (r && r.message) || r; }
+        var msg = document.getElementById('apdiscmsg');
+        if (r && r.success) { window.location.reload(); } else { msg.innerHTML = typeof r === 'string' ? r : msg.getAttribute('data-invalid'); }
     });
 }
 function paySelect(method) {
     var cards = ['VISA', 'MASTERCARD', 'AMERICAN EXPRESS', 'DISCOVER'];
-    if (cards.indexOf(method) >= 0) { method = 'CC'; }
+    if (cards.indexOf(method) >= 0) { method = 'CC'; } else if (method === 'PAYPAL') { method = 'PP'; }
     document.getElementById('appay').value = method;
     var i, panels = document.querySelectorAll('[data-paypanel]');
     for (i = 0; i < panels.length; i++) { panels[i].style.display = panels[i].getAttribute('data-paypanel') === method ? '' : 'none'; }

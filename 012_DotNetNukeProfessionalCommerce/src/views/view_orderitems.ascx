@@ -12,6 +12,6 @@
 </ItemTemplate></asp:Repeater>
 </table>
 <div class="apTotals" id="apTotals"></div>
-<div class="apDiscountCode"><input type="text" id="apdisc" /> <a href="#" onclick="return cartDiscount();">Apply</a> <span id="apdiscmsg"></span></div>
+<div class="apDiscountCode"><input type="text" id="apdisc" /> <a href="#" onclick="return cartDiscount();">Apply</a> <span id="apdiscmsg" data-invalid="[RESX:InvalidCode]"></span></div>
 <p><a href="<%= ProductsUrl %>">Continue shopping</a> <a class="apCheckout" href="<%= CheckOutUrl %>">Checkout</a></p>
 <script type="text/javascript">cartRefresh();</script>

@@ -27,3 +27,4 @@
 <label>Notes <textarea name="txtNotes" rows="3" cols="40"></textarea></label>
 <input type="submit" value="Place order" class="apButton" />
 </div>
+<script type="text/javascript">var apPayList = document.getElementById('appay_Method'); if (apPayList.options.length > 0) { paySelect(apPayList.value); }</script>

@@ -1,5 +1,6 @@
 // The host page (Default.aspx): portal and user of the request, the plain skin with its menu, the modules of
-// ?tabid= each in a container, ?ctl=KEY&mid=N, the settings page (ctl=Module), login/logout, access checks.
+// ?tabid= each in a container, ?ctl=KEY&mid=N, the settings page (ctl=Module), login/logout, access checks; the modules
+// of a page are joined by module communication.
 using System;
 using System.IO;
 using System.Linq;
@@ -9,6 +10,7 @@ using System.Web.UI.HtmlControls;
 using System.Web.UI.WebControls;
 using DotNetNuke.Common;
 using DotNetNuke.Entities.Modules;
+using DotNetNuke.Entities.Modules.Communications;
 using DotNetNuke.Entities.Portals;
 using DotNetNuke.Entities.Users;
 using DotNetNuke.Security;
@@ -24,6 +26,7 @@ namespace DotNetNuke.Framework
     {
         public const string SkinSrc = "~/Portals/_default/Skins/Plain/Home.ascx";
 
+        private readonly ModuleCommunicate communicator = new ModuleCommunicate();
         private Control contentPane;
         private ModuleSettingsBase settingsControl;
 
@@ -214,6 +217,7 @@ namespace DotNetNuke.Framework
                 var moduleControl = control as PortalModuleBase;
                 if (moduleControl != null) moduleControl.ModuleConfiguration = module;
                 container.SetModuleControl(control);
+                communicator.LoadCommunicator(control);
             }
             catch (Exception exc)
             {

@@ -92,6 +92,10 @@ namespace DotNetNuke.Security
             {
                 return "";
             }
+            catch (ArgumentException)
+            {
+                return "";
+            }
         }
 
         public void SignOut()

@@ -4,6 +4,7 @@
 <head runat="server">
     <title>Site</title>
     <link rel="stylesheet" type="text/css" href="/Portals/_default/Skins/Plain/skin.css" />
+    <asp:PlaceHolder ID="CSS" runat="server" />
 </head>
 <body>
     <form id="Form" runat="server" enctype="multipart/form-data">

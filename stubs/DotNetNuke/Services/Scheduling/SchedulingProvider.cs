@@ -102,9 +102,20 @@ namespace DotNetNuke.Services.Scheduling
             new Thread(() => Run(item)) { IsBackground = true }.Start();
         }
 
+        // A run that fails (e.g. the database does not answer) is logged, and the timer tries again at its next tick.
         private void RunDueItems()
         {
-            foreach (ScheduleItem item in GetSchedule())
+            ArrayList schedule;
+            try
+            {
+                schedule = GetSchedule();
+            }
+            catch (Exception exc)
+            {
+                Exceptions.Exceptions.LogException(exc);
+                return;
+            }
+            foreach (ScheduleItem item in schedule)
             {
                 DateTime next;
                 if (!item.Enabled)
@@ -157,7 +168,14 @@ namespace DotNetNuke.Services.Scheduling
             finally
             {
                 history.EndDate = DateTime.Now;
-                DataProvider.Instance().Execute("UPDATE ScheduleHistory SET EndDate = @p0, Succeeded = @p1, LogNotes = @p2 WHERE ScheduleHistoryID = @p3", history.EndDate, history.Succeeded, history.LogNotes, history.ScheduleHistoryID);
+                try
+                {
+                    DataProvider.Instance().Execute("UPDATE ScheduleHistory SET EndDate = @p0, Succeeded = @p1, LogNotes = @p2 WHERE ScheduleHistoryID = @p3", history.EndDate, history.Succeeded, history.LogNotes, history.ScheduleHistoryID);
+                }
+                catch (Exception exc)
+                {
+                    Exceptions.Exceptions.LogException(exc);
+                }
                 lock (_running)
                 {
                     _nextStart[item.ScheduleID] = After(history.EndDate, item);

@@ -1,4 +1,5 @@
-// Stand-in for the platform's Container: the frame of one module on a page (title, action links, messages, content).
+// Stand-in for the platform's Container: the frame of one module on a page (title, action links, messages, content),
+// after an anchor named by the module's id.
 using System.Web;
 using System.Web.UI;
 using System.Web.UI.WebControls;
@@ -76,6 +77,12 @@ namespace DotNetNuke.UI.Containers
                 links.AppendFormat("<a class=\"action settings\" href=\"{0}\">Settings</a>", HttpUtility.HtmlAttributeEncode(Globals.NavigateURL(ModuleConfiguration.TabID, "Module", "ModuleId=" + ModuleConfiguration.ModuleID)));
             }
             actions.Text = links.ToString();
+        }
+
+        protected override void Render(HtmlTextWriter writer)
+        {
+            if (ModuleConfiguration != null && ModuleConfiguration.ModuleID >= 0) writer.Write("<a name=\"" + ModuleConfiguration.ModuleID + "\"></a>");
+            base.Render(writer);
         }
     }
 }

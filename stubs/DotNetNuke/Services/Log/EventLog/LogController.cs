@@ -25,15 +25,16 @@ namespace DotNetNuke.Services.Log.EventLog
             return types;
         }
 
-        /// <summary>A page of the portal's entries of one log type, most recent first.</summary>
+        /// <summary>A page of the portal's entries and the host's (portal -1, e.g. APPLICATION_START) of one log type ("*": all),
+        /// most recent first.</summary>
         public List<LogInfo> GetLogs(int portalID, string logType, int pageSize, int pageIndex, ref int totalRecords)
         {
             totalRecords = Convert.ToInt32(DataProvider.Instance().QueryScalar(
-                "SELECT COUNT(*) FROM EventLog WHERE LogPortalID = @p0 AND LogTypeKey = @p1", portalID, logType));
+                "SELECT COUNT(*) FROM EventLog WHERE LogPortalID IN (@p0, -1) AND (@p1 = '*' OR LogTypeKey = @p1)", portalID, logType));
             var logs = new List<LogInfo>();
             using (IDataReader dr = DataProvider.Instance().Query(
                 "SELECT LogTypeKey, LogUserID, LogUserName, LogPortalID, LogPortalName, LogCreateDate, LogProperties FROM EventLog " +
-                "WHERE LogPortalID = @p0 AND LogTypeKey = @p1 ORDER BY LogCreateDate DESC, LogEventID DESC LIMIT @p2 OFFSET @p3",
+                "WHERE LogPortalID IN (@p0, -1) AND (@p1 = '*' OR LogTypeKey = @p1) ORDER BY LogCreateDate DESC, LogEventID DESC LIMIT @p2 OFFSET @p3",
                 portalID, logType, pageSize, pageIndex * pageSize))
             {
                 while (dr.Read())

@@ -1,0 +1,1 @@
+// Placeholder for mootools.js (media box of the grid, shown when "Show pictures and media" is on).
