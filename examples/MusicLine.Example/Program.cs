@@ -28,7 +28,7 @@ namespace MusicLine.Example
             return FillList<CutBase>(HydrateCut, Query("SELECT AlbumId, CutNumber, Title, LengthInSeconds FROM MusicLine_Cut WHERE AlbumId = @id ORDER BY CutNumber", albumId));
         }
 
-        // The data block's ExecuteReader takes no parameters, so the command is made on its connection.
+        // A command on the data block's connection, with the id as a parameter.
         private IDataReader Query(string sql, int id)
         {
             var connection = DataStore.CreateConnection();
