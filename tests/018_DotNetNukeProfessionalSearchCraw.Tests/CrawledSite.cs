@@ -1,7 +1,9 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
+using System.Linq;
 using System.Text;
+using System.Text.RegularExpressions;
 using System.Threading;
 using TestSupport;
 using Xunit;
@@ -97,6 +99,7 @@ namespace SearchCrawler.Tests
             if (System.IO.Directory.Exists(docs)) System.IO.Directory.Delete(docs, true);
             System.IO.Directory.CreateDirectory(docs);
             File.WriteAllText(Path.Combine(docs, "notes.txt"), "Field notes about the quokkaplain animal.");
+            File.WriteAllText(Path.Combine(docs, "source.txt"), SourceText(1 << 20));
             File.WriteAllText(Path.Combine(docs, "page.html"), "<html><head><title>Wombat page</title></head><body><script>var hidden='scriptword';</script><p>wombathtml burrows</p></body></html>");
             File.WriteAllBytes(Path.Combine(docs, "report.pdf"), Pdf("Numbat report", "numbatpdf termites"));
             File.WriteAllBytes(Path.Combine(docs, "memo.doc"), new byte[] { 0xD0, 0xCF, 0x11, 0xE0, 0xA1, 0xB1, 0x1A, 0xE1 });
@@ -122,6 +125,29 @@ namespace SearchCrawler.Tests
             SiteDatabase.Execute("INSERT INTO dl_Folder (FolderParentId, FolderName, FolderPath, FolderLevel, FolderInheritSecurity, PortalId) VALUES (@p0, 'Crawled', @p1, 2, 0, 0)", root, library);
             object folder = SiteDatabase.Scalar("SELECT MAX(FolderId) FROM dl_Folder");
             SiteDatabase.Execute("INSERT INTO dl_Document (FolderId, DocumentName, DocumentNameInternal, DocumentDescription) VALUES (@p0, 'koala.txt', 'koala_1.txt', 'about koalas'), (@p0, 'kangaroo.png', 'kangaroo_2.png', 'kangaroodesc picture')", folder);
+        }
+
+        /// <summary>The parts' own C# files joined until <paramref name="size"/> characters, then the word platypussource.</summary>
+        private static string SourceText(int size)
+        {
+            var text = new StringBuilder();
+            var files = System.IO.Directory.GetDirectories(SiteClient.RepositoryRoot(), "0*_*").SelectMany(part => System.IO.Directory.GetFiles(part, "*.cs", SearchOption.AllDirectories));
+            foreach (string file in files.OrderBy(f => f, StringComparer.Ordinal).TakeWhile(f => text.Length < size)) text.AppendLine(File.ReadAllText(file));
+            return text.Append(" platypussource").ToString();
+        }
+
+        /// <summary>Saves the Search Results module's settings on its settings page, searching the given indexes.</summary>
+        public void SaveSearchSettings(Dictionary<string, string> fields, params string[] scope)
+        {
+            string module = Host.Get(Host.PageUrl("Search Results"));
+            Host.Get(System.Net.WebUtility.HtmlDecode(Regex.Match(module, "href=\"([^\"]*)\"[^>]*>Settings<").Groups[1].Value));
+            Host.PostBack("cmdUpdate", fields, "lsbSearchScope", scope);
+        }
+
+        /// <summary>Takes the Search Results module's settings out again.</summary>
+        public static void ClearSearchSettings()
+        {
+            SiteDatabase.Execute("DELETE s FROM TabModuleSettings s JOIN TabModules t ON t.TabModuleID = s.TabModuleID JOIN Tabs p ON p.TabID = t.TabID WHERE p.TabName = 'Search Results'");
         }
 
         /// <summary>A one-page PDF with a title and a line of text.</summary>

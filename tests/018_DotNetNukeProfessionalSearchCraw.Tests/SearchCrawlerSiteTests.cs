@@ -203,14 +203,11 @@ namespace SearchCrawler.Tests
         [Fact]
         public void SearchSettingsAreStoredAndFollowed()
         {
-            string moduleSettings = _site.Host.Get(_site.Host.PageUrl("Search Results"));
-            string settingsUrl = System.Net.WebUtility.HtmlDecode(Regex.Match(moduleSettings, "href=\"([^\"]*)\"[^>]*>Settings<").Groups[1].Value);
             string directoryUrl = new Uri(_site.Site).Authority + "/Portals/0/" + CrawledSite.Directory;
             try
             {
-                _site.Host.Get(settingsUrl);
-                _site.Host.PostBack("cmdUpdate", new Dictionary<string, string> { { "chxSearchByRole", "on" }, { "txtResultsPerPage", "2" }, { "txtTitleLength", "8" }, { "ddlTitleLinkTarget", "_blank" } },
-                    "lsbSearchScope", directoryUrl, _site.Site, "DocumentLibrary");
+                _site.SaveSearchSettings(new Dictionary<string, string> { { "chxSearchByRole", "on" }, { "txtResultsPerPage", "2" }, { "txtTitleLength", "8" }, { "ddlTitleLinkTarget", "_blank" } },
+                    directoryUrl, _site.Site, "DocumentLibrary");
                 var stored = SiteDatabase.Rows("SELECT s.SettingName, s.SettingValue FROM TabModuleSettings s JOIN TabModules t ON t.TabModuleID = s.TabModuleID JOIN Tabs p ON p.TabID = t.TabID WHERE p.TabName = 'Search Results'")
                     .ToDictionary(r => (string)r["SettingName"], r => (string)r["SettingValue"]);
                 Assert.Equal(_site.Site + "," + directoryUrl + ",DocumentLibrary,", stored["searchscope"]);
@@ -230,7 +227,24 @@ namespace SearchCrawler.Tests
             }
             finally
             {
-                SiteDatabase.Execute("DELETE s FROM TabModuleSettings s JOIN TabModules t ON t.TabModuleID = s.TabModuleID JOIN Tabs p ON p.TabID = t.TabID WHERE p.TabName = 'Search Results'");
+                CrawledSite.ClearSearchSettings();
+            }
+        }
+
+        [Fact]
+        public void DirectoryWithAMegabyteOfTextKeepsItsIndex()
+        {
+            Assert.DoesNotContain("Error generating directory index", (string)_site.AnonymousCrawl["LogNotes"]);
+            try
+            {
+                _site.SaveSearchSettings(null, new Uri(_site.Site).Authority + "/Portals/0/" + CrawledSite.Directory);
+
+                Assert.Equal(new[] { _site.Site + "/Portals/0/" + CrawledSite.Directory + "/source.txt" }, Paths(CrawledSite.Search(_site.Host, "platypussource")));
+                Assert.Equal(new[] { _site.Site + "/Portals/0/" + CrawledSite.Directory + "/notes.txt" }, Paths(CrawledSite.Search(_site.Host, "quokkaplain")));
+            }
+            finally
+            {
+                CrawledSite.ClearSearchSettings();
             }
         }
     }

@@ -58,7 +58,12 @@ function apProductSave() {
 }
 function apDiscountSave() {
     var data = apFields('apDiscountEdit'); data.action = 'save';
-    return apCallback('admin_discounts_edit', apView.opts, data, function (t) { document.getElementById('apDiscountMsg').innerHTML = t; });
+    return apCallback('admin_discounts_edit', apView.opts, data, function (t) {
+        var r, k, h = '', msg = document.getElementById('apDiscountMsg');
+        try { r = JSON.parse(t); } catch (e) { msg.innerHTML = t; return; }
+        for (k in r) { if (r.errors && k !== 'errors') { h += (h ? '<br />' : '') + r[k]; } }
+        msg.innerHTML = r.errors ? h : 'Saved';
+    });
 }
 function apRestrict(type) {
     var data = apFields('apDiscountEdit'); data.action = 'restrictsave'; data.restricttype = type;
