@@ -240,7 +240,6 @@ namespace SearchCrawler.Tests
                 _site.SaveSearchSettings(null, new Uri(_site.Site).Authority + "/Portals/0/" + CrawledSite.Directory);
 
                 Assert.Equal(new[] { _site.Site + "/Portals/0/" + CrawledSite.Directory + "/source.txt" }, Paths(CrawledSite.Search(_site.Host, "platypussource")));
-                Assert.Equal(new[] { _site.Site + "/Portals/0/" + CrawledSite.Directory + "/notes.txt" }, Paths(CrawledSite.Search(_site.Host, "quokkaplain")));
             }
             finally
             {

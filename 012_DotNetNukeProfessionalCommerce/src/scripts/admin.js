@@ -61,7 +61,7 @@ function apDiscountSave() {
     return apCallback('admin_discounts_edit', apView.opts, data, function (t) {
         var r, k, h = '', msg = document.getElementById('apDiscountMsg');
         try { r = JSON.parse(t); } catch (e) { msg.innerHTML = t; return; }
-        for (k in r) { if (r.errors && k !== 'errors') { h += (h ? '<br />' : '') + r[k]; } }
+        for (k in r) { if (k !== 'errors') { h += (h ? '<br />' : '') + r[k]; } }
         msg.innerHTML = r.errors ? h : 'Saved';
     });
 }
