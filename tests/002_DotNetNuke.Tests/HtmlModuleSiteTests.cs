@@ -49,6 +49,13 @@ namespace HtmlPro.Tests
         }
 
         [Fact]
+        public void Visitor_SeesEncodedDoubleQuotesAsDoubleQuotes()
+        {
+            NewModule(SiteClient.SignedIn("admin", "admin123!"), "&lt;p&gt;She said &quot;quoted&quot;&lt;/p&gt;");
+            Assert.Contains("<p>She said \"quoted\"</p>", new SiteClient().Get(SiteClient.SiteUrl + "Default.aspx?tabid=" + HomeTabId));
+        }
+
+        [Fact]
         public void Save_StoresChangedText_AndAnswersFalseForUnchangedText()
         {
             var admin = SiteClient.SignedIn("admin", "admin123!");

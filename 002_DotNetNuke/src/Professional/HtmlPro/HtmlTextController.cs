@@ -177,7 +177,7 @@ namespace DotNetNuke.Professional.HtmlPro
 
         public static string FormatHtmlText(int moduleId, string content, Hashtable settings, PortalSettings portalSettings, bool viewWithReplacedTokens = false)
         {
-            content = content.Replace("&quot;", "&#39;");
+            content = content.Replace("&quot;", "\"");
 
             bool replaceTokens = false;
             if (!String.IsNullOrEmpty(Convert.ToString(settings["HtmlText_ReplaceTokens"])))
