@@ -76,6 +76,10 @@ namespace DotNetNuke.Professional.IntegrityChecker.FileIntegrity
                 {
                     AttemptToLoadVersion = false;
                 }
+                catch (System.Security.SecurityException)
+                {
+                    AttemptToLoadVersion = false;
+                }
             }
             RelativePath = signedFileEntry.RelativePath;
             Status = signedFileEntry.State;
