@@ -53,7 +53,7 @@ namespace DotNetNuke.Professional.Commerce
                 {
                     intDiscountId = di.DiscountId;
                     if (di.DiscountPercent > new decimal(0))
-                        decDiscount = decPrice * (di.DiscountPercent / 100);
+                        decDiscount = (Qty * decPrice) * (di.DiscountPercent / 100);
                     if (di.DiscountAmount > new decimal(0))
                         decDiscount = di.DiscountAmount;
                 }
