@@ -75,9 +75,9 @@ namespace DotNetNuke.Professional.Commerce
             di.objectName = r[objectName].ToString();
 
             // for required products, we need to track the start/end dates
-            if (r.GetSchemaTable().Columns.Contains("QualifyStartDate"))
+            if (r.GetSchemaTable().Select("ColumnName = 'QualifyStartDate'").Length > 0)
                 di.startDate = DateTime.Parse(r["QualifyStartDate"].ToString());
-            if (r.GetSchemaTable().Columns.Contains("QualifyEndDate"))
+            if (r.GetSchemaTable().Select("ColumnName = 'QualifyEndDate'").Length > 0)
                 di.endDate = DateTime.Parse(r["QualifyEndDate"].ToString());
 
             return di;
@@ -242,7 +242,7 @@ namespace DotNetNuke.Professional.Commerce
                                     }
                                     dr2.Close();
 
-                                    if (isSuccess)
+                                    if (isSuccess || DiscountId == -3)
                                     {
                                         break;
                                     }
@@ -297,7 +297,7 @@ namespace DotNetNuke.Professional.Commerce
                         }
                         dr2.Close();
 
-                        if (isSuccess)
+                        if (isSuccess || DiscountId == -3)
                         {
                             break;
                         }
@@ -308,6 +308,10 @@ namespace DotNetNuke.Professional.Commerce
                     if (isSuccess)
                     {
                         return 0;
+                    }
+                    else if (DiscountId == -3)
+                    {
+                        return -3;
                     }
                     else
                     {
