@@ -162,6 +162,35 @@ namespace Commerce.Tests
         }
 
         [Fact]
+        public void DiscountCode_PercentCodeGivenWithSeveralUnitsTakesOffEveryUnit()
+        {
+            var visitor = Store.Open();
+            visitor.Service("action", "add", "sku", "BOOK1", "qty", "2", "disc", "SAVE10");
+            Assert.Contains("\"SubTotal\":\"$36.00\"", visitor.Service("action", "cart"));
+        }
+
+        [Fact]
+        public void DiscountCode_RoleOnlyCodeLowersTheMembersCart()
+        {
+            SiteDatabase.Execute("INSERT INTO Commerce_Discounts (PortalId, ModuleId, Description, DiscountAmount, UserMaxUsage, TotalMaxUsage, Active, DiscountCode) VALUES (0, -1, 'Members code', 5, 100, 1000, 1, 'MEMBER5')");
+            SiteDatabase.Execute("INSERT INTO Commerce_DiscountReqRoles (DiscountId, RoleId) SELECT DiscountId, 1 FROM Commerce_Discounts WHERE DiscountCode = 'MEMBER5'");
+            var member = Store.Open("user1", "user123!");
+            member.Service("action", "add", "sku", "BOOK1");
+            Assert.Contains("\"Discount\":\"$5.00\"", member.Service("action", "disc", "code", "MEMBER5"));
+        }
+
+        [Fact]
+        public void DiscountCode_UsedUpToTheUsersLimitIsRefused()
+        {
+            SiteDatabase.Execute("INSERT INTO Commerce_Discounts (PortalId, ModuleId, Description, DiscountPercent, UserMaxUsage, TotalMaxUsage, Active, DiscountCode) VALUES (0, -1, 'Once each', 10, 1, 1000, 1, 'ONCE')");
+            var member = Store.Open("user1", "user123!");
+            member.Service("action", "add", "sku", "BOOK1");
+            Assert.Contains("\"success\":\"true\"", member.Service("action", "disc", "code", "ONCE"));
+            SiteDatabase.Execute("INSERT INTO Commerce_Orders (OrderId, ModuleId, PortalId, UserId, PurchaseDate, CustomerId, DiscountId) SELECT UUID(), -1, 0, u.UserID, NOW(), u.UserID, d.DiscountId FROM Users u, Commerce_Discounts d WHERE u.Username = 'user1' AND d.DiscountCode = 'ONCE'");
+            Assert.Equal("The discount code is not valid.", member.Service("action", "disc", "code", "ONCE"));
+        }
+
+        [Fact]
         public void Properties_ProductWithPropertiesLeadsToTheFormWhichValidatesAndStores()
         {
             var visitor = Store.Open();

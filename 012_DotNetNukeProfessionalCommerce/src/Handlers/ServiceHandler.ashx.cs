@@ -115,7 +115,7 @@ namespace DotNetNuke.Professional.Commerce.Handlers
                         DiscountController discountController = new DiscountController();
                         foreach (DiscountInfo d in discountController.DiscountsForProduct(this.PortalId, product.ProductId))
                         {
-                            if (!d.DiscountCodeRequired && d.Active)
+                            if (string.IsNullOrEmpty(discountCode) && !d.DiscountCodeRequired && d.Active)
                             {
                                 discountCode = d.DiscountCode;
 
@@ -282,7 +282,7 @@ namespace DotNetNuke.Professional.Commerce.Handlers
 
                 // check against user usage
                 int userUsage = DataProvider.Instance().Discount_UserUsageCount(this.UserId, d.DiscountId);
-                if (userUsage > d.UserMaxUsage)
+                if (userUsage >= d.UserMaxUsage)
                 {
                     return badResult;
                 }
@@ -317,6 +317,7 @@ namespace DotNetNuke.Professional.Commerce.Handlers
                     decimal DiscountedPrice = 0;
                     int qty = 0;
                     decimal price = 0;
+                    discountApplied = true;
 
                     foreach (DiscountRestrictionTypeInfo drt in discountRestrictionTypeList)
                     {
@@ -393,12 +394,23 @@ namespace DotNetNuke.Professional.Commerce.Handlers
                         }
                         else if (d.DiscountPercent > 0)
                         {
-                            actualDiscount = price * (d.DiscountPercent / 100);
+                            actualDiscount = (price * qty) * (d.DiscountPercent / 100);
                         }
 
                         DiscountedPrice = (price * qty) - actualDiscount;
 
                         DataProvider.Instance().CartItemUpdateDiscount(itemId, DiscountedPrice, actualDiscount, d.DiscountId);
+                    }
+                    else
+                    {
+                        if (d.DiscountAmount > 0)
+                        {
+                            actualDiscount = d.DiscountAmount;
+                        }
+                        else if (d.DiscountPercent > 0)
+                        {
+                            actualDiscount = subTotal * (d.DiscountPercent / 100);
+                        }
                     }
                 }
 
@@ -495,7 +507,7 @@ namespace DotNetNuke.Professional.Commerce.Handlers
                 {
                     while (dr.Read())
                     {
-                        if (((IDataRecord)dr)["ProductSku"].ToString() == product.ProductSKU)
+                        if (product != null && ((IDataRecord)dr)["ProductSku"].ToString() == product.ProductSKU)
                         {
                             discountId = Convert.ToInt32(((IDataRecord)dr)["DiscountId"]);
                             break;
@@ -505,7 +517,7 @@ namespace DotNetNuke.Professional.Commerce.Handlers
                     dr.Close();
                 }
 
-                if ((discountId > 0) & (product.ProductId != Guid.Empty))
+                if ((discountId > 0) && (product.ProductId != Guid.Empty))
                 {
                     discount = OrderUtils.GetDiscount(discountId, this.UserId, product.ProductId, product.Price, qty, this.PortalId, this.ModuleId);
                 }
