@@ -87,7 +87,7 @@ namespace DotNetNuke.Professional.Commerce
                             string payPalFormattedAmount = string.Format(culture.NumberFormat, "{0:#####0.00}", Convert.ToDouble(o.GrandTotal, culture.NumberFormat));
                             if (payPalFormattedAmount == Request["mc_gross"])
                             {
-                                if (o.PaymentRef != Request["txn_id"])
+                                if (o.PaymentRef != Request["txn_id"] || !o.IsPaid)
                                 {
                                     o.PaymentRef = Request["txn_id"];
                                     o.PaymentCustom1 = Request["payment_status"];

@@ -190,6 +190,9 @@ namespace Commerce.Tests
             File.WriteAllText(verified, "verified");
             try
             {
+                shopper.Post(notify, new Dictionary<string, string> { { "invoice", invoice }, { "custom", "1" }, { "mc_gross", "20.00" }, { "payment_status", "Pending" }, { "txn_id", "T2" } });
+                Assert.Equal(0L, Convert.ToInt64(SiteDatabase.Scalar("SELECT IsPaid FROM Commerce_Orders WHERE InvoiceNumber = @p0", invoice)));
+                shopper.Post(notify, new Dictionary<string, string> { { "invoice", invoice }, { "custom", "1" }, { "mc_gross", "20.00" }, { "payment_status", "Completed" }, { "txn_id", "T2" } });
                 shopper.Post(notify, new Dictionary<string, string> { { "invoice", invoice }, { "custom", "1" }, { "mc_gross", "20.00" }, { "payment_status", "Completed" }, { "txn_id", "T2" } });
                 Assert.Equal(1L, Convert.ToInt64(SiteDatabase.Scalar("SELECT IsPaid FROM Commerce_Orders WHERE InvoiceNumber = @p0 AND PaymentRef = 'T2'", invoice)));
                 Assert.Equal(1L, Convert.ToInt64(SiteDatabase.Scalar("SELECT COUNT(*) FROM Commerce_OrderPostLog l JOIN Commerce_Orders o ON o.OrderId = l.OrderId WHERE o.InvoiceNumber = @p0 AND l.ActionName = 'Email Sent' AND l.Status = 1", invoice)));
