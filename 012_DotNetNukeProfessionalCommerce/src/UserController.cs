@@ -99,7 +99,7 @@ namespace DotNetNuke.Professional.Commerce
         /// <returns></returns>
         public UserInfo CreateUser(int PortalId, int ModuleId, Dictionary<string, string> user)
         {
-            // The short overload always logs the new user in.
+            // The short overload logs the new user in if the account is approved.
             return CreateUser(PortalId, ModuleId, user, true);
         }
         /// <summary>
@@ -444,28 +444,20 @@ namespace DotNetNuke.Professional.Commerce
                 DotNetNuke.Entities.Users.UserController.UpdateUser(u.PortalID, u);
 
                 UserLoginStatus loginStatus = UserLoginStatus.LOGIN_FAILURE;
+                // An unapproved user is validated without a verification code, so the
+                // account stays unapproved until the admin or email step completes.
                 string authenticationType = string.Empty;
 
-                if (u.Membership.Approved == false)
-                {
-                    int id = u.PortalID;
-                    // For an unapproved user, the portal and user ids are passed to ValidateUser
-                    // as "portalId-userId".
-                    authenticationType = id + "-" + u.UserID;
-                }
-
-
-                u = DotNetNuke.Entities.Users.UserController.ValidateUser(u.PortalID, u.Username, Password, authenticationType, portalSettings.PortalName, System.Web.HttpContext.Current.Request.UserHostAddress, ref loginStatus);
+                u = DotNetNuke.Entities.Users.UserController.ValidateUser(u.PortalID, u.Username, Password, authenticationType, portalSettings.PortalName, System.Web.HttpContext.Current.Request.UserHostAddress, ref loginStatus) ?? u;
 
                 // The plain password is put back on the object so that the registration emails can
                 // include it.
                 u.Membership.Password = Password;
                 this.SendCreateUserNotifications(portalSettings, u);
 
-                if (autoLogin)
+                if (autoLogin && u.Membership.Approved)
                 {
-                    // Login is attempted whether or not validation succeeded; a user that is not
-                    // approved may still be refused by the platform.
+                    // Login is attempted only for an approved user.
                     DotNetNuke.Entities.Users.UserController.UserLogin(u.PortalID, u, portalSettings.PortalName, System.Web.HttpContext.Current.Request.UserHostAddress, false);
                 }
             }
