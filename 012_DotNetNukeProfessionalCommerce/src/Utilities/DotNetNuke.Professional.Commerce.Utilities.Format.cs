@@ -84,10 +84,9 @@ namespace DotNetNuke.Professional.Commerce.Utilities
             switch (CurrencyType.ToUpper())
             {
                 case "USD":
-                    // The USD input is first converted with the current thread culture and
-                    // rewritten with two decimal places, for example "12.345" becomes "12.35"
-                    // before parsing.
-                    amount = Convert.ToDecimal(amount).ToString("F2");
+                    // The USD input is first converted with en-US and rewritten with two
+                    // decimal places, for example "12.345" becomes "12.35" before parsing.
+                    amount = Convert.ToDecimal(amount, objCulture).ToString("F2", objCulture);
                     break;
                 case "AUD":
                 case "CAD":
