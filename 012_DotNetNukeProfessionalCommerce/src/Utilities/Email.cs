@@ -277,18 +277,12 @@ namespace DotNetNuke.Professional.Commerce.Utilities
                     }
                 }
 
-                try
-                {
-                    smtpClient.Send(Message);
-                }
-                catch (Exception ex)
-                {
-                    Exceptions.LogException(ex);
-                }
+                smtpClient.Send(Message);
             }
             catch (Exception ex)
             {
                 Exceptions.LogException(ex);
+                throw;
             }
         }
 
