@@ -173,6 +173,11 @@ namespace DotNetNuke.Professional.Commerce.Utilities
                             info = null;
                         }
                     }
+
+                    if (info != null)
+                    {
+                        break;
+                    }
                 }
             }
 
@@ -193,7 +198,7 @@ namespace DotNetNuke.Professional.Commerce.Utilities
                 try { userCount = DotNetNuke.Professional.Commerce.Data.DataProvider.Instance().Discount_UserUsageCount(UserId, dInfo.DiscountId); }
                 catch { }
 
-                if (userCount <= dInfo.UserMaxUsage)
+                if (userCount < dInfo.UserMaxUsage)
                 {
                     if (dInfo.DiscountPercent > 0)
                     {
@@ -281,7 +286,7 @@ namespace DotNetNuke.Professional.Commerce.Utilities
             try { userCount = DotNetNuke.Professional.Commerce.Data.DataProvider.Instance().Discount_UserUsageCount(UserId, dInfo.DiscountId); }
             catch { }
 
-            if (userCount <= dInfo.UserMaxUsage) 
+            if (userCount < dInfo.UserMaxUsage) 
             {
                 if (dInfo.DiscountPercent > 0)
                 {
@@ -350,7 +355,7 @@ namespace DotNetNuke.Professional.Commerce.Utilities
             try { userCount = DotNetNuke.Professional.Commerce.Data.DataProvider.Instance().Discount_UserUsageCount(UserId, dInfo.DiscountId); }
             catch { }
 
-            if (userCount <= dInfo.UserMaxUsage)
+            if (userCount < dInfo.UserMaxUsage)
             {
                 if (dInfo.DiscountPercent > 0)
                 {
