@@ -432,6 +432,11 @@ namespace DotNetNuke.Professional.Commerce
                                                 DiscCode = string.Empty;  
                                             }
                                         }
+
+                                        if (!String.IsNullOrEmpty(DiscCode))
+                                        {
+                                            break;
+                                        }
 									}
 								}
 							}
