@@ -45,10 +45,18 @@ namespace DotNetNuke.Professional.Commerce
         private void BindOrders(int UserId)
         {
             IDataReader dr = Data.DataProvider.Instance().Orders_ListByCustomer(ModuleId, PortalId, 0, 200, "DESC", "PurchaseDate", UserId, -1);
-            dr.Read();
-            dr.NextResult(); // is result #2
-            rptOrders.DataSource = dr;
-            rptOrders.DataBind();
+            try
+            {
+                dr.Read();
+                dr.NextResult(); // is result #2
+                rptOrders.DataSource = dr;
+                rptOrders.DataBind();
+            }
+            finally
+            {
+                dr.Close();
+                dr.Dispose();
+            }
         }
 
         private void BindUserRoles(string Username)

@@ -49,11 +49,13 @@ namespace DotNetNuke.Professional.Commerce
             if (this.UserId < 0) return;            
             try
             {
-                IDataReader dr = DotNetNuke.Professional.Commerce.Data.DataProvider.Instance().Orders_ListByCustomer(-1, this.PortalId, 0, 20, "DESC", "PurchaseDate", this.UserId,-1);
-                dr.Read();
-                dr.NextResult();
-                this.rptMyOrders.DataSource = dr;
-                this.rptMyOrders.DataBind();
+                using (IDataReader dr = DotNetNuke.Professional.Commerce.Data.DataProvider.Instance().Orders_ListByCustomer(-1, this.PortalId, 0, 20, "DESC", "PurchaseDate", this.UserId,-1))
+                {
+                    dr.Read();
+                    dr.NextResult();
+                    this.rptMyOrders.DataSource = dr;
+                    this.rptMyOrders.DataBind();
+                }
             }
             catch
             {
