@@ -79,8 +79,8 @@ namespace DotNetNuke.Professional.Commerce
 			while (dr.Read()) {
 				sb.Append("<tr>");
 				sb.Append("<td class=\"dashRow\">" + FormatDateTime(Convert.ToDateTime(dr["CreatedOnDate"]), true) + "</td>");
-				sb.Append("<td class=\"dashRow\">" + HttpUtility.UrlDecode(dr["FullName"].ToString(), Encoding.Default) + "</td>");
-				sb.Append("<td class=\"dashRow\"><a href=\"mailto:" + dr["Email"].ToString() + "\">" + dr["Email"].ToString() + "</a></td>");
+				sb.Append("<td class=\"dashRow\">" + HttpUtility.HtmlEncode(HttpUtility.UrlDecode(dr["FullName"].ToString(), Encoding.Default)) + "</td>");
+				sb.Append("<td class=\"dashRow\"><a href=\"mailto:" + HttpUtility.HtmlAttributeEncode(dr["Email"].ToString()) + "\">" + HttpUtility.HtmlEncode(dr["Email"].ToString()) + "</a></td>");
 				sb.Append("<td class=\"dashRow\" align=\"right\"><a href=\"javascript:void(0);\" onclick=\"LoadView('admin_customers_view','" + dr["UserId"].ToString() + "');\">details</a></td>");
 				sb.Append("</tr>");
 				Count++;
