@@ -163,6 +163,9 @@ namespace DotNetNuke.Professional.Commerce
             string restrictKey = restrictId.Split(Convert.ToChar("|"))[1];
 
             int discountId = Int32.Parse(Request.Form["DiscountId"]);
+            DiscountInfo owner = new DiscountController().Discount_Get(discountId, PortalId, ModuleId);
+            if (owner == null || owner.PortalId != PortalId)
+                return;
 
             int iTemp;
             int iRestrictId;
@@ -202,6 +205,9 @@ namespace DotNetNuke.Professional.Commerce
         {
             int restrictType = Int32.Parse(Request.Form["restricttype"]);
             int discountId = Int32.Parse(Request.Form["DiscountId"]);
+            DiscountInfo owner = new DiscountController().Discount_Get(discountId, PortalId, ModuleId);
+            if (owner == null || owner.PortalId != PortalId)
+                return;
 
             Guid productId;
             Int32 roleId;
