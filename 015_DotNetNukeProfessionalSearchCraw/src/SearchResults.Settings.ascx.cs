@@ -120,7 +120,12 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchResults
                         foreach (var folder in folders)
                         {
                             //d:\Shared\Website\Portals\2 -> Portals\2
-                            var folderItem = folder.Substring(folder.ToLower().IndexOf("portals"), folder.Length - folder.ToLower().IndexOf("portals"));
+                            var portalsIndex = folder.ToLower().IndexOf("portals");
+                            if (portalsIndex < 0)
+                            {
+                                continue;
+                            }
+                            var folderItem = folder.Substring(portalsIndex, folder.Length - portalsIndex);
                             var folderUrl = strRootUrl + "/" + folderItem.Replace("\\", "/");
                             var objItem = new ListItem(folderUrl);
                             lsbSearchScope.Items.Add(objItem);

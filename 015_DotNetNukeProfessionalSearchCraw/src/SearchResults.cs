@@ -274,7 +274,7 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchResults
             string sIndexBaseDirectoriesRootUrl = objScheduleItem.GetSetting("IndexBaseDirectoriesRootUrl");
             if (!String.IsNullOrEmpty(sIndexBaseDirectories))
             {
-                string[] arrIndexBaseDirs = EscapedString.Seperate(sIndexBaseDirectories).ToArray();
+                string[] arrIndexBaseDirs = EscapedString.Seperate(sIndexBaseDirectories).Where(d => d.ToLower().IndexOf("portals") >= 0).ToArray();
                 sIndexBaseUris = new string[arrIndexBaseDirs.Count()];
 
                 foreach (string indexBaseDir in arrIndexBaseDirs)
