@@ -415,37 +415,45 @@ namespace DotNetNuke.Professional.FolderProviders.AmazonS3FolderProvider
                             Prefix = folder.FolderPath
                         };
 
-                    var response = amazonS3Client.ListObjects(request);
-
-                    //for each object - copy to new destination and delete original
-                    foreach (var s3Object in response.S3Objects)
+                    ListObjectsResponse response;
+                    do
                     {
-                        //adjust output file path. If it is equal to objects we currently rename,
-                        //this is folder path, otherwise construct new file path
-                        string destinationKey = s3Object.Key == folder.FolderPath
-                            ? newFolderPath
-                            : newFolderPath + s3Object.Key.Substring(folder.FolderPath.Length);
+                        response = amazonS3Client.ListObjects(request);
 
-                        //copy file
-                        var copyRequest = new CopyObjectRequest
-                            {
-                                SourceBucket = bucket,
-                                SourceKey = s3Object.Key,
-                                DestinationBucket = bucket,
-                                DestinationKey = destinationKey
-                            };
-                        // Each object is copied before its original is deleted, so a failed copy
-                        // leaves that original in place.
-                        amazonS3Client.CopyObject(copyRequest);
+                        //for each object - copy to new destination and delete original
+                        foreach (var s3Object in response.S3Objects)
+                        {
+                            //adjust output file path. If it is equal to objects we currently rename,
+                            //this is folder path, otherwise construct new file path
+                            string destinationKey = s3Object.Key == folder.FolderPath
+                                ? newFolderPath
+                                : newFolderPath + s3Object.Key.Substring(folder.FolderPath.Length);
 
-                        //delete original file
-                        var deleteRequest = new DeleteObjectRequest
-                            {
-                                BucketName = bucket,
-                                Key = s3Object.Key
-                            };
-                        amazonS3Client.DeleteObject(deleteRequest);
-                    }
+                            //copy file
+                            var copyRequest = new CopyObjectRequest
+                                {
+                                    SourceBucket = bucket,
+                                    SourceKey = s3Object.Key,
+                                    DestinationBucket = bucket,
+                                    DestinationKey = destinationKey
+                                };
+                            // Each object is copied before its original is deleted, so a failed copy
+                            // leaves that original in place.
+                            amazonS3Client.CopyObject(copyRequest);
+
+                            //delete original file
+                            var deleteRequest = new DeleteObjectRequest
+                                {
+                                    BucketName = bucket,
+                                    Key = s3Object.Key
+                                };
+                            amazonS3Client.DeleteObject(deleteRequest);
+                        }
+
+                        //continue with the next page after the last listed key
+                        if (response.IsTruncated && response.S3Objects.Count > 0)
+                            request.Marker = response.S3Objects.Last().Key;
+                    } while (response.IsTruncated && response.S3Objects.Count > 0);
                 }
             }
         }
