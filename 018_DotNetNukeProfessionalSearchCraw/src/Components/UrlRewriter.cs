@@ -19,14 +19,13 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchSpider.Components
         {
             string sUrl = oUri.AbsoluteUri;
 
-            // The port is appended whenever it is not 80, so on https the default port 443 still
-            // appears in the base.
-            string sGoTo = oUri.Scheme + "://" + oUri.Host + (oUri.Port != 80 ? ":" + oUri.Port : "") + Common.Globals.ApplicationPath;
+            // The port is appended only when it is not the scheme's default port.
+            string sGoTo = oUri.Scheme + "://" + oUri.Host + (!oUri.IsDefaultPort ? ":" + oUri.Port : "") + Common.Globals.ApplicationPath;
             string sDestinyUrl = "";
             string params2 = "";
             if (oUri.Query != "")
             {
-                params2 = oUri.Query;
+                params2 = oUri.Query.TrimStart('?');
                 // The query is removed so rules match the path alone. It is re-added afterwards
                 // from params2.
                 sUrl = sUrl.Replace(oUri.Query, "");
