@@ -874,18 +874,34 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchSpider
                 }
                 else
                 {
-                    // In save mode sResponse is still empty here, so an empty file is written.
-                    // GetPage also returns that empty string, so no links are followed.
+                    // In save mode the body is read the same way and saved, and GetPage returns it
+                    // so that its links are followed.
+                    sResponse = m_encodingMode == "Q" ? GetQuickResponse(webresponse) : GetDeepResponse(webresponse);
                     SaveTextFile(sResponse);
                 }
             }
             catch (Exception ex)
             {
+                // An error status (such as 404) brings its response on the exception, and it holds
+                // the connection the same way until it is closed.
+                var webException = ex as WebException;
+                if (webException != null && webException.Response != null)
+                {
+                    webException.Response.Close();
+                }
+
                 m_spider.ReportTo.ScheduleHistoryItem.AddLogNote("SearchCrawler - An error occurred while downloading the previous URI: " + ex.Message);
                 return null;
             }
+            finally
+            {
+                if (webresponse != null)
+                {
+                    webresponse.Close();
+                }
+            }
 
-            // Only the index-only HTML branch fills sResponse. Every document branch returns "",
+            // Only the HTML and text branches fill sResponse. Every document branch returns "",
             // which ProcessPage scans for links and finds none.
             return sResponse;
         }
@@ -1256,8 +1272,8 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchSpider
                         sExt = sExt.Substring(0, sExt.IndexOf("?"));
                     }
 
-                    // check to see if the URL contains the excluded extension
-                    if (m_excludedExtensions.IndexOf(sExt) >= 0)
+                    // check to see if the extension is one of the excluded extensions
+                    if (Array.Exists(m_excludedExtensionsArray, e => e.Trim() == sExt))
                     {
                         bUrlIndexeable = false;
                     }
