@@ -15,7 +15,7 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchSpider {
         /// A tag ends at the first "&gt;" outside quoted text, so "&gt;" inside a quoted attribute
         /// value does not end it.
         /// </summary>
-        string pattern = "<([^>'\"]*(\"[^\"]*\")?('[^']*')?[^>'\"]*)*>";
+        string pattern = "<(?:[^>'\"]|\"[^\"]*\"|'[^']*')*>";
           
         public RemoveHTMLTagsAuxClass (string html) {
             this.html = html;
