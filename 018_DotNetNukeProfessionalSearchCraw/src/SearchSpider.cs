@@ -158,6 +158,7 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchSpider
                             bool bIndexSa = false;
                             string indexPathSa = String.Empty;
                             IndexWriter oIndexWriter = null;
+                            if (sDirectory.ToLower().IndexOf("portals") < 0) continue;
                             try
                             {
                                 string directory = sDirectory.Substring(sDirectory.ToLower().IndexOf("portals"), sDirectory.Length - sDirectory.ToLower().IndexOf("portals"));
@@ -415,7 +416,7 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchSpider
                             string sDocumentExulsions = Path.GetExtension(oDLInfo.DocumentName);
                             if (sDocumentExulsions == null) continue;
                             sDocumentExulsions = sDocumentExulsions.ToLower();
-                            if (sIndexExcludedExtensionsDL.IndexOf(sDocumentExulsions) >= 0) continue;
+                            if (IsExtensionExcluded(sIndexExcludedExtensionsDL, sDocumentExulsions)) continue;
                             switch (sDocumentExulsions)
                             {
                                 case ".pdf":
@@ -505,13 +506,18 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchSpider
             }
             foreach (object ext in cmsExtensions)
             {
-                if (sIndexExcludedExtensions.IndexOf(ext.ToString()) < 0)
+                if (!IsExtensionExcluded(sIndexExcludedExtensions, ext.ToString()))
                 {
                     //--Adding only excluded extensions
                     sIndexExcludedExtensions += ext + ",";
                 }
             }
             return sIndexExcludedExtensions;
+        }
+
+        private static bool IsExtensionExcluded(string sExcludedExtensions, string sExtension)
+        {
+            return sExcludedExtensions.Split(',').Any(e => e.Trim().Equals(sExtension));
         }
 
         private static string SetDLProcessableExtensions(string sIndexExcludedExtensions, string sIndexMSExtensions, string sIndexPdfExtension)
@@ -690,7 +696,7 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchSpider
                 else
                 {
                     string sExtension = oFileSystemInfo.Extension.ToLower();
-                    if (sExcludedExtensions.IndexOf(sExtension) >= 0) continue;
+                    if (IsExtensionExcluded(sExcludedExtensions, sExtension)) continue;
                     string sFileFullName = oFileSystemInfo.FullName;
                     switch (sExtension)
                     {
