@@ -504,10 +504,13 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchSpider
             }
             finally
             {
-                // Clears the edit state whether the save succeeded, failed validation or threw, so
-                // the next add is not treated as an edit.
-                UrlIdCustom = int.MinValue;
-                PortalIdCustom = int.MinValue;
+                // Clears the edit state once the save has succeeded and the edit panel is closed,
+                // so the next add is not treated as an edit.
+                if (!divEditPathContent.Visible)
+                {
+                    UrlIdCustom = int.MinValue;
+                    PortalIdCustom = int.MinValue;
+                }
             }
         }
         #endregion

@@ -67,6 +67,28 @@ namespace SearchCrawler.Tests
         }
 
         [Fact]
+        public void UrlEditedAgainAfterARefusedSaveIsUpdatedNotAddedAgain()
+        {
+            try
+            {
+                SiteDatabase.Execute("CALL SearchCrawler_AddUrl(@p0)", "http://127.0.0.1:1/before");
+                _site.Settings();
+                var edit = Regex.Matches(_site.Host.Html, "name=\"([^\"]*dgUrls[^\"]*cmdEdit)\"").Cast<Match>().Last().Groups[1].Value;
+                _site.Host.PostBack(null, new Dictionary<string, string> { { edit + ".x", "1" }, { edit + ".y", "1" } });
+                _site.Host.PostBack("cmdUpdateUrlConfig", new Dictionary<string, string> { { "txtUrl", _site.Site + "/" } });
+                Assert.Contains("This URL is already indexed.", _site.Host.Html);
+
+                _site.Host.PostBack("cmdUpdateUrlConfig", new Dictionary<string, string> { { "txtUrl", "http://127.0.0.1:1/after" } });
+                Assert.Equal(0L, SiteDatabase.Scalar("SELECT COUNT(*) FROM SearchCrawler_Url WHERE Url = 'http://127.0.0.1:1/before'"));
+                Assert.Equal(1L, SiteDatabase.Scalar("SELECT COUNT(*) FROM SearchCrawler_Url WHERE Url = 'http://127.0.0.1:1/after'"));
+            }
+            finally
+            {
+                SiteDatabase.Execute("DELETE FROM SearchCrawler_Url WHERE Url IN ('http://127.0.0.1:1/before', 'http://127.0.0.1:1/after')");
+            }
+        }
+
+        [Fact]
         public void DuplicatePatternsAreAddedEditedAndDeletedInTheXmlFile()
         {
             string file = Path.Combine(CrawledSite.SiteFolder, "DesktopModules", "DrameTra", "SearchCrawler", "SearchSpiderDuplicatePatterns.xml");
