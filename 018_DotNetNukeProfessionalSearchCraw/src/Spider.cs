@@ -271,7 +271,7 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchSpider
                 foreach (string url in helper.Urls)
                 {
                     Uri uri;
-                    if (Uri.TryCreate(url, UriKind.RelativeOrAbsolute, out uri))
+                    if (Uri.TryCreate(baseUri, url, out uri) && uri.IsAbsoluteUri)
                     {
                         addURI(uri, portalId);
                     }
