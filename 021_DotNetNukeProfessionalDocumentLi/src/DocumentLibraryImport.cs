@@ -272,9 +272,15 @@ namespace DotNetNuke.Professional.DocumentLibrary
 
             // rewrite config file
             var xmlWriter = new XmlTextWriter(webConfigLocation, null) { Formatting = Formatting.Indented };
-            xmlDoc.WriteTo(xmlWriter);
-            xmlWriter.Flush();
-            xmlWriter.Close();
+            try
+            {
+                xmlDoc.WriteTo(xmlWriter);
+                xmlWriter.Flush();
+            }
+            finally
+            {
+                xmlWriter.Close();
+            }
         }
 
         /// <summary>
@@ -307,9 +313,8 @@ namespace DotNetNuke.Professional.DocumentLibrary
             }
             // <system.web><httpModules><add name="XSUploadHttpModule" ... />
             var oXmlNodeXsUploadHttpModule = oXmlDocument.DocumentElement.SelectSingleNode("system.web/httpModules/add[@name=\"XSUploadHttpModule\"]");
-            // The system.web module is removed only when the old configSections entry was also
-            // found.
-            if (oXmlNode != null && oXmlNodeXsUploadHttpModule != null)
+            // The system.web module is removed whenever it is present.
+            if (oXmlNodeXsUploadHttpModule != null)
             {
                 var oXmlParentNode2 = oXmlNodeXsUploadHttpModule.ParentNode;
                 if (oXmlParentNode2 != null)

@@ -2586,9 +2586,15 @@ namespace DotNetNuke.Professional.DocumentLibrary
 					// The document is written back to the same path. If it was never changed, the
 					// file is still rewritten with indented formatting.
 					var oXmlTextWriter = new XmlTextWriter(sWebConfigFilenameLog, null) {Formatting = Formatting.Indented};
-					objXmlDocument.WriteTo(oXmlTextWriter);
-					oXmlTextWriter.Flush();
-					oXmlTextWriter.Close();
+					try
+					{
+						objXmlDocument.WriteTo(oXmlTextWriter);
+						oXmlTextWriter.Flush();
+					}
+					finally
+					{
+						oXmlTextWriter.Close();
+					}
 					var sSourcePath = Globals.ApplicationMapPath + "\\DesktopModules\\DrameTra\\DocumentLibrary\\Components\\FileUploader\\NeatUpload";
 					var sDestinationPath = Globals.ApplicationMapPath + "\\DORVATORNeatUpload";
 					// The upload component files are copied into a folder under the application
@@ -2644,9 +2650,15 @@ namespace DotNetNuke.Professional.DocumentLibrary
 						}
 					}
 					var oXmlTextWriter = new XmlTextWriter(sWebConfigFilenameLog, null) {Formatting = Formatting.Indented};
-					objXmlDocument.WriteTo(oXmlTextWriter);
-					oXmlTextWriter.Flush();
-					oXmlTextWriter.Close();
+					try
+					{
+						objXmlDocument.WriteTo(oXmlTextWriter);
+						oXmlTextWriter.Flush();
+					}
+					finally
+					{
+						oXmlTextWriter.Close();
+					}
 					// The component folder is deleted recursively after the config no longer
 					// refers to the module.
 					RemoveFolder(Globals.ApplicationMapPath + "\\DORVATORNeatUpload");
