@@ -1016,9 +1016,9 @@ namespace DotNetNuke.Professional.DocumentLibrary
                 if ( objDocumentLibraryInfoDocument.DocumentModerateStatus == Security.DocumentModerateStatus.Submitted )
                 {
                     this.cmdModerateUpdate.Enabled = true;
-                    this.cmdModerateRevise.Enabled = true;
-                    this.cmdModerateReject.Enabled = true;
-                    this.cmdModerateAccept.Enabled = true;
+                    this.cmdModerateRevise.Enabled = false;
+                    this.cmdModerateReject.Enabled = false;
+                    this.cmdModerateAccept.Enabled = false;
 
                     bool bDisableReviseAcceptRejectForRegularUser = true;
 
