@@ -505,11 +505,10 @@ namespace DotNetNuke.Professional.DocumentLibrary
                 if (dgDocument.CurrentPageIndex > 0)
                 {
                     // When rows vanish between postbacks the saved page can lie past the end; it
-                    // steps back only one page, so a drop of several pages still leaves the index
-                    // beyond LastPage and the grid shows nothing for that bind.
+                    // is moved back to LastPage.
                     if (dgDocument.CurrentPageIndex > LastPage(dgDocument))
                     {
-                        dgDocument.CurrentPageIndex = dgDocument.CurrentPageIndex - 1;
+                        dgDocument.CurrentPageIndex = LastPage(dgDocument);
                     }
                 }
                 // The stored procedure takes a 1-based page number, so the 0-based grid index is
