@@ -609,14 +609,14 @@ namespace DotNetNuke.Professional.DocumentLibrary
                     if (dgDocument.VirtualItemCount % dgDocument.PageSize > 0)
                     {
                         // When the count is not a multiple of the page size, the last valid index
-                        // equals count / pageSize, so the index steps back one page only when it
-                        // has run past that. For example, 23 rows at 10 per page allow index 2,
-                        // and index 3 drops to 2.
+                        // equals count / pageSize, so the index moves back to the last page only
+                        // when it has run past that. For example, 23 rows at 10 per page allow
+                        // index 2, and index 3 drops to 2.
                         if (dgDocument.VirtualItemCount / dgDocument.PageSize <
-                            dgDocument.CurrentPageIndex) dgDocument.CurrentPageIndex -= 1;
+                            dgDocument.CurrentPageIndex) dgDocument.CurrentPageIndex = LastPage(dgDocument);
                     }
                     else if (dgDocument.VirtualItemCount / dgDocument.PageSize <=
-                             dgDocument.CurrentPageIndex) dgDocument.CurrentPageIndex -= 1;
+                             dgDocument.CurrentPageIndex) dgDocument.CurrentPageIndex = LastPage(dgDocument);
                 }
 
                 ArrayList ar = c.SelectDocumentStatsPaging(Int32.Parse(cboFolder.SelectedValue), iUserId,
