@@ -799,7 +799,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
             dgDocument.VirtualItemCount = dlc.SelectFolderStatsCount(mUserId, PortalId, startDate, endDate);
 
             // If records were removed or the filters changed, the stored page index can point past
-            // the end. It is moved back by only one page. For example, with 25 records at 10 per
+            // the end. It is moved back to the last page. For example, with 25 records at 10 per
             // page and index 3, 25/10 = 2 < 3, so the index becomes 2.
             if (dgDocument.VirtualItemCount > 0)
             {
@@ -809,12 +809,12 @@ namespace DotNetNuke.Professional.DocumentLibrary
                     {
                         if (dgDocument.VirtualItemCount/dgDocument.PageSize < dgDocument.CurrentPageIndex)
                         {
-                            dgDocument.CurrentPageIndex -= 1;
+                            dgDocument.CurrentPageIndex = LastPage(dgDocument);
                         }
                     }
                     else if (dgDocument.VirtualItemCount/dgDocument.PageSize <= dgDocument.CurrentPageIndex)
                     {
-                        dgDocument.CurrentPageIndex -= 1;
+                        dgDocument.CurrentPageIndex = LastPage(dgDocument);
                     }
                 }
                 // The paging call takes a one-based page number, so index 0 is sent as 1. With no
