@@ -312,7 +312,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
             if (e.CommandArgument.ToString() == "Track")
             {
 				// The page index is saved before rebinding. Removing the only row on the last page
-				// is handled by BindData, which steps back one page.
+				// is handled by BindData, which moves back to the last page.
 				CurrentPageIndex = dgDocument.CurrentPageIndex;
 				DocumentLibraryController dc = new DocumentLibraryController();
 				// The row's DataKeys value is DocumentID, because BindData sets DataKeyField.
@@ -468,7 +468,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
 					break;
 				case "P":
 					// Previous and Next do no range check here. They depend on the client-side
-					// disabling, and BindData steps back once if the index is past the last page.
+					// disabling, and BindData moves back to the last page if the index is past it.
 					dgDocument.CurrentPageIndex -= 1;
 					break;
 				case "N":
@@ -579,9 +579,9 @@ namespace DotNetNuke.Professional.DocumentLibrary
 			{
 				if (dgDocument.CurrentPageIndex > 0)
 				{
-					//check if past the last page.  if so, must back up one.
+					//check if past the last page.  if so, move to the last page.
 					if (dgDocument.CurrentPageIndex > LastPage(dgDocument))
-						dgDocument.CurrentPageIndex = dgDocument.CurrentPageIndex - 1;
+						dgDocument.CurrentPageIndex = LastPage(dgDocument);
 				}
 
 				ArrayList AL;
