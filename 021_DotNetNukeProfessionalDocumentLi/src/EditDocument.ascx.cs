@@ -988,6 +988,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
 				{
 					oDocument = oDocumentLibraryController.SelectDocumentModerate(DocumentModerateID);
 					IsFolderModerated = true;
+					IsEditModerated = false;
 					
 				}
 			}

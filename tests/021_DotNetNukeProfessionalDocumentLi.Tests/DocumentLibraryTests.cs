@@ -232,6 +232,26 @@ namespace DotNetNuke.Professional.DocumentLibrary.Tests
         }
 
         [Fact]
+        public void EditDocument_ModeratedEntryAfterDocumentOfModeratedFolder_UpdatesThatEntry()
+        {
+            var folder = LibraryFolders.FolderId("T021Queue");
+            SiteDatabase.Execute("UPDATE dl_Folder SET FolderInheritSecurity = 0 WHERE FolderId = @p0", folder);
+            SiteDatabase.Execute("CALL dl_UpdateFolderDORVATORRoleAssoc(@p0, @p1)", folder, "'Registered Users',1,0,0,0,0,0,0,1,0,0|'Administrators',1,1,1,1,1,1,1,1,1,1");
+            var userId = SiteDatabase.Scalar("SELECT UserID FROM Users WHERE Username = 'admin'");
+            var name = "entry" + DateTime.Now.Ticks + ".txt";
+            var document = SiteDatabase.Scalar("CALL dl_InsertDocument(@p0, @p1, @p1, '', 3, '', @p2, 'admin', 'Administrator', NULL)", folder, "kept" + name, userId);
+            var entry = SiteDatabase.Scalar("CALL dl_InsertDocumentModerate(NULL, @p0, @p1, @p1, 'first', 3, '', @p2, 'admin', 'Administrator', 1, NULL)", folder, name, userId);
+
+            var admin = Open("admin", "admin123!");
+            var editor = ClientId(admin, "g_sEditDocumentClientId");
+            admin.Callback(editor, "BindData", document, "E");
+            admin.Callback(editor, "BindData", entry, "EUM");
+            admin.CallbackEvent("ctlEditDocument$cmdUpdate", new Dictionary<string, string> { { "ctlEditDocument$txtDocumentDescription", "second" } });
+            Assert.Equal("second", SiteDatabase.Scalar("SELECT DocumentDescription FROM dl_DocumentModerate WHERE DocumentModerateId = @p0", entry));
+            Assert.Equal(1L, SiteDatabase.Scalar("SELECT COUNT(*) FROM dl_DocumentModerate WHERE DocumentName = @p0", name));
+        }
+
+        [Fact]
         public void Versions_UploadOverKeepsOldOne_RestoreSwapsThem_DestroyRemovesOne()
         {
             var moduleId = SiteDatabase.Scalar("SELECT ModuleID FROM TabModules WHERE TabID = @p0", LibraryFolders.TabId);
@@ -298,6 +318,13 @@ namespace DotNetNuke.Professional.DocumentLibrary.Tests
             Upload(user, src, name, "for review");
             Assert.Equal(1L, SiteDatabase.Scalar("SELECT COUNT(*) FROM dl_DocumentModerate WHERE DocumentName = @p0 AND DocumentModerateStatus = 1", name));
             Assert.Equal(0L, SiteDatabase.Scalar("SELECT COUNT(*) FROM dl_Document WHERE DocumentName = @p0", name));
+
+            // The author, a regular user, reviews the own submission: it may be updated, not accepted.
+            user.Get(SiteClient.SiteUrl + "Default.aspx?tabid=" + LibraryFolders.TabId + "&ctl=moderate&mid=" + ModuleId);
+            var own = Regex.Match(user.Html, "name=\"([^\"]*cmdReview)\"").Groups[1].Value;
+            user.PostBack(null, new Dictionary<string, string> { { own + ".x", "1" }, { own + ".y", "1" } });
+            Assert.Contains("$cmdModerateUpdate&quot;", user.Html);
+            Assert.DoesNotContain("$cmdModerateAccept&quot;", user.Html);
 
             var mails = Directory.Exists(Path.Combine(SiteClient.BuildFolder(), "mail")) ? Directory.GetFiles(Path.Combine(SiteClient.BuildFolder(), "mail")).Length : 0;
             var admin = Open("admin", "admin123!");
