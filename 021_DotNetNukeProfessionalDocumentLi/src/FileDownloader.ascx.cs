@@ -585,7 +585,8 @@ namespace DotNetNuke.Professional.DocumentLibrary
 
 			Security.PortalRootFolder = PortalRootFolder;
 			Security.UserRoles = UserRoles;
-			Security.UserAdministratorRoleName = UserAdministratorRoleName;
+			var oPortalInfo = new DotNetNuke.Entities.Portals.PortalController().GetPortal(PortalID);
+			Security.UserAdministratorRoleName = oPortalInfo != null ? oPortalInfo.AdministratorRoleName : "";
 			Security.UserId = UserId;
 
 			btnDownload.Enabled = false;
@@ -611,7 +612,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
 
 				if (oDocumentLibraryInfoDocument != null)
 				{
-                    //Revisions/Moderated is a read only operation so we do not check security
+                    //Revisions/Moderated links carry no folder tree or category flag: Download checks the rights of their folder
 				    if (!IsVersioned && !IsModerated)
 				    {
 				        System.Collections.Hashtable permission1;
@@ -691,6 +692,26 @@ namespace DotNetNuke.Professional.DocumentLibrary
             Response.Redirect(Globals.AccessDeniedURL(Localization.GetString("errorDownloadFileSec", LocalResourceFile)));
 		}
 
+		private bool CanViewDocument(DocumentLibraryInfoDocument oDocumentInfo)
+		{
+			int iFolderId = oDocumentInfo.FolderId;
+			if (IsVersioned)
+			{
+				// A version holds no folder: take the folder of its document
+				var oDocument = new DocumentLibraryController().SelectDocument(oDocumentInfo.DocumentId, UserId);
+				if (oDocument == null)
+					return false;
+				iFolderId = oDocument.FolderId;
+			}
+			else if (UserId != -1 && oDocumentInfo.DORVATORUserId_Uploaded == UserId)
+			{
+				// The author of a moderated document
+				return true;
+			}
+			var permission = Security.GetUserFolderSecurity(iFolderId);
+			return permission != null && ((bool) permission["view"] || (IsModerated && (bool) permission["moderate"]));
+		}
+
         /// <summary>
         /// Handles the Click event of the btnDownload control.
         /// </summary>
@@ -727,7 +748,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
 
 				if (oDocumentLibraryInfoDocument != null)
 				{
-                    //Revisions/Moderated is a read only operation so we do not check security
+                    //Revisions/Moderated links carry no folder tree or category flag, so the rights of their folder are checked
 				    if (!IsVersioned && !IsModerated)
 				    {
 				        System.Collections.Hashtable permission1;
@@ -759,6 +780,11 @@ namespace DotNetNuke.Professional.DocumentLibrary
 				    }
 				    else
 				    {
+				        if (!CanViewDocument(oDocumentLibraryInfoDocument))
+				        {
+				            ProcessSecurityError();
+				            return;
+				        }
 				        // Download
 				        DownloadFile(oDocumentLibraryInfoDocument);
 				    }

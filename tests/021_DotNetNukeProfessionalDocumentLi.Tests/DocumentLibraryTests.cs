@@ -264,6 +264,14 @@ namespace DotNetNuke.Professional.DocumentLibrary.Tests
             Assert.Equal(1L, SiteDatabase.Scalar("SELECT COUNT(*) FROM dl_Document WHERE DocumentName = 'zeta.txt'"));
             Assert.Equal(1L, SiteDatabase.Scalar("SELECT COUNT(*) FROM dl_DocumentVersion WHERE DocumentId = @p0", documentId));
             Assert.Equal("zeta two", File.ReadAllText(Path.Combine(LibraryFolders.Home, "T021", "T021Browse", "zeta.txt")));
+            admin = Open("admin", "admin123!");
+            admin.Callback(ClientId(admin, "g_sEditDocumentVersionClientId"), "BindData", documentId);
+            var version = WebUtility.HtmlDecode(Regex.Match(admin.CallbackHtml, "href=\"([^\"]*FileDownloaderPage.aspx[^\"]*iv=1)\"").Groups[1].Value).Replace("//DesktopModules", "/DesktopModules");
+            admin.Get(version);
+            Assert.Equal("zeta one", admin.Html);
+            var visitor = Open(null, null);
+            visitor.Get(version);
+            Assert.DoesNotContain("zeta one", visitor.Html);
 
             admin = Open("admin", "admin123!");
             admin.Callback(ClientId(admin, "g_sEditDocumentVersionClientId"), "BindData", documentId);
@@ -325,6 +333,14 @@ namespace DotNetNuke.Professional.DocumentLibrary.Tests
             user.PostBack(null, new Dictionary<string, string> { { own + ".x", "1" }, { own + ".y", "1" } });
             Assert.Contains("$cmdModerateUpdate&quot;", user.Html);
             Assert.DoesNotContain("$cmdModerateAccept&quot;", user.Html);
+            var author = Open("user1", "user123!");
+            author.Get("Default.aspx?tabid=" + LibraryFolders.TabId + "&ctl=moderate&mid=" + ModuleId);
+            var queued = WebUtility.HtmlDecode(Regex.Match(author.Html, "href=\"([^\"]*FileDownloaderPage.aspx[^\"]*im=1)\"").Groups[1].Value).Replace("//DesktopModules", "/DesktopModules");
+            author.Get(queued);
+            Assert.Equal("for review", author.Html);
+            var stranger = Open(null, null);
+            stranger.Get(queued);
+            Assert.DoesNotContain("for review", stranger.Html);
 
             var mails = Directory.Exists(Path.Combine(SiteClient.BuildFolder(), "mail")) ? Directory.GetFiles(Path.Combine(SiteClient.BuildFolder(), "mail")).Length : 0;
             var admin = Open("admin", "admin123!");
