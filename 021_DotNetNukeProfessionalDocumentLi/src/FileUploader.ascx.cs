@@ -987,8 +987,9 @@ namespace DotNetNuke.Professional.DocumentLibrary
                         
                         string sEntryFolderPath = sFolderPath + Path.DirectorySeparatorChar + sDirectoryName.ToLower();
                         sFilePath = sEntryFolderPath + @"\" + sEntryFileNameInternal;
+                        bool bInsideFolder = Path.GetFullPath(sFilePath).StartsWith(Path.GetFullPath(sFolderPath).TrimEnd(Path.DirectorySeparatorChar) + Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase);
                         
-                        if (sFileName != string.Empty)
+                        if (sFileName != string.Empty && bInsideFolder)
                         {
                             try
                             {
