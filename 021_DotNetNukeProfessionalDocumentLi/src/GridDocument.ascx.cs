@@ -1035,7 +1035,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
                                         Localization.GetString("imgWebDavDocument.Text", LocalResourceFile);
                                     lnkWebDav.Attributes.Add("target", "_new");
                                     lnkWebDav.Attributes.Add("href", "#");
-                                    lnkWebDav.Attributes.Add("onclick", "openDocument('" + sCompleteName + "','" +
+                                    lnkWebDav.Attributes.Add("onclick", "openDocument('" + sCompleteName.Replace("\\", "\\\\").Replace("'", "\\'").Replace("\"", "\\x22").Replace("<", "\\x3C").Replace(">", "\\x3E") + "','" +
                                                                         sApplicationName + "');return false;");
                                 }
                                 else
@@ -1524,6 +1524,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
 
             lblDocumentGrid.Visible = false;
             repFolder.Visible = false;
+            repCategory.Visible = false;
 
             dgDocument.Visible = true;
 
