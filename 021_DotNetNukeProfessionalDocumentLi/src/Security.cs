@@ -51,26 +51,45 @@ namespace DotNetNuke.Professional.DocumentLibrary
         private static string[] _sUserRoles = new string[] { "" };
         private static string _key = "YOUR-URL-SIGNING-KEY";
         private static readonly object _LockerTrackDoc = new object();
+        [ThreadStatic]
         private static int _iDocumentId = System.Int32.MinValue;
+        [ThreadStatic]
         private static string _sMailSubject = string.Empty;
+        [ThreadStatic]
         private static string _sMailBody = string.Empty;
+        [ThreadStatic]
         private static string _sMailFrom = string.Empty;
+        [ThreadStatic]
         private static string _sSMTPServer = string.Empty;
+        [ThreadStatic]
         private static string _sSMTPAuthentication = string.Empty;
+        [ThreadStatic]
         private static string _sSMTPUsername = string.Empty;
+        [ThreadStatic]
         private static string _sSMTPPassword = string.Empty;
+        [ThreadStatic]
         private static string _sPortalAlias = string.Empty;
         private static readonly object _LockerModerate = new object();
+        [ThreadStatic]
         private static int _iDocumentModerateId = System.Int32.MinValue;
+        [ThreadStatic]
         private static string _sDocumentName = string.Empty;
+        [ThreadStatic]
         private static int _iFolderId = System.Int32.MinValue;
+        [ThreadStatic]
         private static int _iDORVATORUserId = System.Int32.MinValue;
+        [ThreadStatic]
         private static int _iPortalId = System.Int32.MinValue;
+        [ThreadStatic]
         private static string _sMailModerateSubject = string.Empty;
+        [ThreadStatic]
         private static string _sMailModerateBody = string.Empty;
         private static System.Security.Cryptography.MD5 _oMD5;
+        [ThreadStatic]
         private static bool _bSendMultipleDocuments = false;
+        [ThreadStatic]
         private static string[] _sDocumentsIds;
+        [ThreadStatic]
         private static bool _bSendModeratorsEmail = false;
 
         #endregion
@@ -899,7 +918,10 @@ namespace DotNetNuke.Professional.DocumentLibrary
 
             mac3des.Key = md5cryptoServiceProvider.ComputeHash(Encoding.UTF8.GetBytes(key));
 
-            return Convert.ToBase64String(Encoding.UTF8.GetBytes(value)) + "-" + Convert.ToBase64String(mac3des.ComputeHash(Encoding.UTF8.GetBytes(value))) + "-" + Convert.ToBase64String(Encoding.UTF8.GetBytes(System.DateTime.Now.ToString(CultureInfo.InvariantCulture)));
+            string sValueEncoded = Convert.ToBase64String(Encoding.UTF8.GetBytes(value));
+            string sDateEncoded = Convert.ToBase64String(Encoding.UTF8.GetBytes(System.DateTime.Now.ToString(CultureInfo.InvariantCulture)));
+
+            return sValueEncoded + "-" + Convert.ToBase64String(mac3des.ComputeHash(Encoding.UTF8.GetBytes(sValueEncoded + "-" + sDateEncoded))) + "-" + sDateEncoded;
         }
 
         private static string TamperProofStringDecode(string value, string key)
@@ -921,7 +943,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
 
                 sValueHash = Encoding.UTF8.GetString(Convert.FromBase64String(value.Split('-')[1]));
 
-                sValueComputed = Encoding.UTF8.GetString(mac3des.ComputeHash(Encoding.UTF8.GetBytes(sValue)));
+                sValueComputed = Encoding.UTF8.GetString(mac3des.ComputeHash(Encoding.UTF8.GetBytes(value.Split('-')[0] + "-" + value.Split('-')[2])));
 
                 if (sValueHash != sValueComputed)
                 {
@@ -1277,7 +1299,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
         {
             string sFileFullPathAdjusted = GetFullFilePathAdjusted(sFileFullPath);
 
-            System.IO.FileStream oFileStream = System.IO.File.OpenRead(sFileFullPathAdjusted);
+            System.IO.FileStream oFileStream = (File.Exists(sFileFullPathAdjusted) || sFileFullPathAdjusted == sFileFullPath) ? System.IO.File.OpenRead(sFileFullPathAdjusted) : null;
 
             if (oFileStream == null && sFileFullPathAdjusted != sFileFullPath)
             {
@@ -1301,8 +1323,14 @@ namespace DotNetNuke.Professional.DocumentLibrary
         {
             string sFileFullPathFromAdjusted = GetFullFilePathAdjusted(sFileFullPathFrom);
 
-            File.Copy(sFileFullPathFromAdjusted, sFileFullPathTo, true);
-            File.Copy(sFileFullPathFrom, sFileFullPathTo, true);
+            if (File.Exists(sFileFullPathFromAdjusted))
+            {
+                File.Copy(sFileFullPathFromAdjusted, sFileFullPathTo, true);
+            }
+            else
+            {
+                File.Copy(sFileFullPathFrom, sFileFullPathTo, true);
+            }
         }
 
         public static void FileMove(string sFileFullPathFrom, string sFileFullPathTo)
@@ -1364,7 +1392,34 @@ namespace DotNetNuke.Professional.DocumentLibrary
 
         private static void SendTrackMailThreadStart()
         {
-            ThreadStart oStart = new ThreadStart(SendTrackMailThread);
+            bool bSendMultipleDocuments = _bSendMultipleDocuments;
+            int iDocumentId = _iDocumentId;
+            string[] sDocumentsIds = _sDocumentsIds;
+            string sMailSubject = _sMailSubject;
+            string sMailBody = _sMailBody;
+            string sMailFrom = _sMailFrom;
+            string sSMTPServer = _sSMTPServer;
+            string sSMTPAuthentication = _sSMTPAuthentication;
+            string sSMTPUsername = _sSMTPUsername;
+            string sSMTPPassword = _sSMTPPassword;
+            string sPortalAlias = _sPortalAlias;
+
+            ThreadStart oStart = new ThreadStart(() =>
+            {
+                _bSendMultipleDocuments = bSendMultipleDocuments;
+                _iDocumentId = iDocumentId;
+                _sDocumentsIds = sDocumentsIds;
+                _sMailSubject = sMailSubject;
+                _sMailBody = sMailBody;
+                _sMailFrom = sMailFrom;
+                _sSMTPServer = sSMTPServer;
+                _sSMTPAuthentication = sSMTPAuthentication;
+                _sSMTPUsername = sSMTPUsername;
+                _sSMTPPassword = sSMTPPassword;
+                _sPortalAlias = sPortalAlias;
+
+                SendTrackMailThread();
+            });
             System.Threading.Thread oThread = new System.Threading.Thread(oStart);
 
             oThread.Start();
@@ -1542,7 +1597,40 @@ namespace DotNetNuke.Professional.DocumentLibrary
 
         private static void SendModerateMailThreadStart()
         {
-            ThreadStart oStart = new ThreadStart(SendModerateMailThread);
+            bool bSendModeratorsEmail = _bSendModeratorsEmail;
+            string sDocumentName = _sDocumentName;
+            int iFolderId = _iFolderId;
+            int iDORVATORUserId = _iDORVATORUserId;
+            int iDocumentModerateId = _iDocumentModerateId;
+            int iPortalId = _iPortalId;
+            string sMailModerateSubject = _sMailModerateSubject;
+            string sMailModerateBody = _sMailModerateBody;
+            string sMailFrom = _sMailFrom;
+            string sSMTPServer = _sSMTPServer;
+            string sSMTPAuthentication = _sSMTPAuthentication;
+            string sSMTPUsername = _sSMTPUsername;
+            string sSMTPPassword = _sSMTPPassword;
+            string sPortalAlias = _sPortalAlias;
+
+            ThreadStart oStart = new ThreadStart(() =>
+            {
+                _bSendModeratorsEmail = bSendModeratorsEmail;
+                _sDocumentName = sDocumentName;
+                _iFolderId = iFolderId;
+                _iDORVATORUserId = iDORVATORUserId;
+                _iDocumentModerateId = iDocumentModerateId;
+                _iPortalId = iPortalId;
+                _sMailModerateSubject = sMailModerateSubject;
+                _sMailModerateBody = sMailModerateBody;
+                _sMailFrom = sMailFrom;
+                _sSMTPServer = sSMTPServer;
+                _sSMTPAuthentication = sSMTPAuthentication;
+                _sSMTPUsername = sSMTPUsername;
+                _sSMTPPassword = sSMTPPassword;
+                _sPortalAlias = sPortalAlias;
+
+                SendModerateMailThread();
+            });
             System.Threading.Thread oThread = new System.Threading.Thread(oStart);
 
             oThread.Start();
