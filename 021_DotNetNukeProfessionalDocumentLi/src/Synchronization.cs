@@ -211,7 +211,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
                             bool binSQL = false;
                             bool renameDocument = false;
 
-                            var docDb = aoDocumentDb.Cast<DocumentLibraryInfoDocument>().SingleOrDefault(d => d.DocumentNameInternal.ToLowerInvariant() == Security.GetFileNameInternal(oFileSystemInfo.Name.Trim()).ToLowerInvariant()
+                            var docDb = aoDocumentDb.Cast<DocumentLibraryInfoDocument>().FirstOrDefault(d => d.DocumentNameInternal.ToLowerInvariant() == Security.GetFileNameInternal(oFileSystemInfo.Name.Trim()).ToLowerInvariant()
                                     || d.DocumentNameInternal.ToLowerInvariant() == oFileSystemInfo.Name.Trim().ToLowerInvariant());
                             
                             if (docDb != null)
