@@ -1,5 +1,6 @@
 using System;
 using System.Collections;
+using System.Linq;
 using System.Text;
 
 using DotNetNuke.Common.Utilities;
@@ -628,13 +629,25 @@ namespace DotNetNuke.Professional.DocumentLibrary
 
             int totalUsers = 0;
             ArrayList users = null;
+            // A sorted grid takes all users, sorts them, then cuts out the page
+            string sSortField = SortFieldName;
+            int iPageIndex = string.IsNullOrEmpty(sSortField) ? dgDocument.CurrentPageIndex : 0;
+            int iPageSize = string.IsNullOrEmpty(sSortField) ? dgDocument.PageSize : int.MaxValue;
             if (UserLetterFilter == "")
             {
-                users = UserController.GetUsers(PortalID, dgDocument.CurrentPageIndex, dgDocument.PageSize, ref totalUsers);
+                users = UserController.GetUsers(PortalID, iPageIndex, iPageSize, ref totalUsers);
             }
             else
             {
-                users = UserController.GetUsersByUserName(PortalID, UserLetterFilter + '%', dgDocument.CurrentPageIndex, dgDocument.PageSize, ref totalUsers);
+                users = UserController.GetUsersByUserName(PortalID, UserLetterFilter + '%', iPageIndex, iPageSize, ref totalUsers);
+            }
+
+            if (users != null && !string.IsNullOrEmpty(sSortField))
+            {
+                var sortedUsers = SortFieldDirection == "ASC"
+                    ? users.Cast<object>().OrderBy(u => System.Web.UI.DataBinder.Eval(u, sSortField))
+                    : users.Cast<object>().OrderByDescending(u => System.Web.UI.DataBinder.Eval(u, sSortField));
+                users = new ArrayList(sortedUsers.Skip(dgDocument.CurrentPageIndex * dgDocument.PageSize).Take(dgDocument.PageSize).ToList());
             }
 
             dgDocument.VirtualItemCount = totalUsers;
