@@ -394,7 +394,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
                                                               + "','CAT|"
                                                               + cboCategoryParent.SelectedValue
                                                               + "','"
-                                                              + txtCategoryName.Text.Trim()
+                                                              + GetJsSafeText(txtCategoryName.Text.Trim())
                                                               + "','"
                                                               + sCategorysecurityInfo
                                                               + "',"
@@ -521,7 +521,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
                             string sCategorysecurityInfo = GetCategoriesecurityInfo(CategoryID, false);
                             Manager.AddScriptForClientSideEval("updateTreeNodeAfterEditCallback('CAT|" + CategoryID
                                                               + "','CAT|" + cboCategoryParent.SelectedValue
-                                                              + "','" + txtCategoryName.Text.Trim()
+                                                              + "','" + GetJsSafeText(txtCategoryName.Text.Trim())
                                                               + "','" + sCategorysecurityInfo
                                                               + "'," + chxCategoryDirectView.Checked.ToString().ToLower()
                                                               + ");");
@@ -669,7 +669,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
                 chxCategoryDirectView.Checked = cCategory.CategoryDirectViewOnly;
                 string sCategoryDirectUrl = Page.Request.Url.AbsoluteUri;
                 string sCategoryIDString = "cid=" + CategoryID;
-                Regex regexCid = new Regex("\\?cid=.*?[^&]|&cid=.*?[^&]", RegexOptions.IgnoreCase | RegexOptions.Singleline);
+                Regex regexCid = new Regex("\\?cid=[^&]*|&cid=[^&]*", RegexOptions.IgnoreCase | RegexOptions.Singleline);
                 Regex regexM = new Regex("\\?m=.*?[^&]|&m=.*?[^&]", RegexOptions.IgnoreCase | RegexOptions.Singleline);
                 Regex regexCallback = new Regex("\\?Anthem_CallBack=\\w*[^&]|&Anthem_CallBack=\\w*[^&]", RegexOptions.IgnoreCase | RegexOptions.Singleline);
                 sCategoryDirectUrl = regexM.Replace(sCategoryDirectUrl, "");
@@ -862,7 +862,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
                                           + ((bool)oUSC["changesecurity"] ? "1" : "0") + "|";
             Manager.AddScriptForClientSideEval("updateTreeNodeAfterEditCallback('CAT|" + iCategoryId
                                               + "','CAT|" + iTargetCategoryId
-                                              + "','" + sCategoryName
+                                              + "','" + GetJsSafeText(sCategoryName)
                                               + "','" + sCategorysecurityInfo
                                               + "',null);");
         }
@@ -870,6 +870,32 @@ namespace DotNetNuke.Professional.DocumentLibrary
         private static void HideDetailPane()
         {
             Manager.AddScriptForClientSideEval("displayDetailPanes(-1);");
+        }
+
+        private static string GetJsSafeText(string sText)
+        {
+            if (sText == null)
+                return "";
+            StringBuilder sb = new StringBuilder();
+            foreach (char c in sText)
+            {
+                switch (c)
+                {
+                    case '\\': sb.Append("\\\\"); break;
+                    case '\'': sb.Append("\\'"); break;
+                    case '"': sb.Append("\\\""); break;
+                    case '<': sb.Append("\\x3c"); break;
+                    case '>': sb.Append("\\x3e"); break;
+                    case '&': sb.Append("\\x26"); break;
+                    default:
+                        if (c < ' ' || c == '\u2028' || c == '\u2029')
+                            sb.Append("\\u" + ((int)c).ToString("x4"));
+                        else
+                            sb.Append(c);
+                        break;
+                }
+            }
+            return sb.ToString();
         }
 
         protected void repSecurity_ItemDataBound(object source, RepeaterItemEventArgs e)
