@@ -23,14 +23,14 @@ namespace IntegrityChecker.Tests
             {
                 File.AppendAllText(css, "/* changed */");
                 File.Delete(placeholder);
-                var body = new SiteClient().Get(Api + "Controls", "application/xml");
+                var body = SiteClient.SignedIn("host", "host123!").Get(Api + "Controls", "application/xml");
                 Assert.Contains("<ModifiedFile path=\"Portals/_default/Skins/Plain/skin.css\" algorithm=\"SHA256\">", body);
                 Assert.Contains("<ExpectedHash>", body);
                 Assert.Contains("<MissingFile path=\"Portals/0/placeholder.txt\"", body);
 
                 var signature = databaseText.IndexOf("<signature>", System.StringComparison.Ordinal) + 20;
                 File.WriteAllText(database, databaseText.Substring(0, signature) + (databaseText[signature] == 'A' ? 'B' : 'A') + databaseText.Substring(signature + 1));
-                Assert.Contains("<InvalidDatabase", new SiteClient().Get(Api + "Controls", "application/xml"));
+                Assert.Contains("<InvalidDatabase", SiteClient.SignedIn("host", "host123!").Get(Api + "Controls", "application/xml"));
             }
             finally
             {

@@ -47,13 +47,17 @@ namespace SimpleDashboard.Tests
         }
 
         [Fact]
-        public void Controls_ExportsTheFileIntegrityReport()
+        public void Controls_ExportsTheFileIntegrityReportToHostOnly()
         {
-            var client = new SiteClient();
+            var client = SiteClient.SignedIn("host", "host123!");
             var body = client.Get(Api + "Controls", "application/xml");
             Assert.Equal(HttpStatusCode.OK, client.StatusCode);
             Assert.Contains("<dashControl name=\"File Integrity\">", body);
             Assert.Contains("FileIntegrityReport", body);
+
+            var anonymous = new SiteClient();
+            anonymous.Get(Api + "Controls", "application/xml");
+            Assert.Equal(HttpStatusCode.Unauthorized, anonymous.StatusCode);
         }
 
         [Fact]

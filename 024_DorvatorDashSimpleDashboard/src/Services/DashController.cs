@@ -46,7 +46,7 @@ namespace DorvatorDash.SimpleDashboard.Services {
         }
 
         [HttpGet]
-        [AllowAnonymous]
+        [RequireHost]
         public XmlElement Controls() {
             string xml = "<dashboard>";
             List<DashboardControl> objDashboardControls = DashboardController.GetDashboardControls(true);
