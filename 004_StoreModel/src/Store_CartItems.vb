@@ -32,12 +32,14 @@ Partial Public Class Store_CartItems
         Set(ByVal value As Global.System.Int32)
             ' ReportPropertyChanging must run before the field is overwritten so the change
             ' tracker can record the value being replaced. Once the item is attached and saved,
-            ' changing the key makes that call throw, so ItemID can only be set on a new item.
-            OnItemIDChanging(value)
-            ReportPropertyChanging("ItemID")
-            _ItemID = StructuralObject.SetValidValue(value)
-            ReportPropertyChanged("ItemID")
-            OnItemIDChanged()
+            ' changing the key makes that call throw, so ItemID can only be changed on a new item.
+            If (_ItemID <> value) Then
+                OnItemIDChanging(value)
+                ReportPropertyChanging("ItemID")
+                _ItemID = StructuralObject.SetValidValue(value)
+                ReportPropertyChanged("ItemID")
+                OnItemIDChanged()
+            End If
         End Set
     End Property
     Private _ItemID As Global.System.Int32
