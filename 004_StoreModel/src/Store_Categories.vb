@@ -33,11 +33,13 @@ Partial Public Class Store_Categories
         Set(ByVal value As Global.System.Int32)
             ' Once the category is attached and saved, ReportPropertyChanging throws on a key
             ' change, so CategoryID can only be set while the category is new.
-            OnCategoryIDChanging(value)
-            ReportPropertyChanging("CategoryID")
-            _CategoryID = StructuralObject.SetValidValue(value)
-            ReportPropertyChanged("CategoryID")
-            OnCategoryIDChanged()
+            If (_CategoryID <> value) Then
+                OnCategoryIDChanging(value)
+                ReportPropertyChanging("CategoryID")
+                _CategoryID = StructuralObject.SetValidValue(value)
+                ReportPropertyChanged("CategoryID")
+                OnCategoryIDChanged()
+            End If
         End Set
     End Property
     Private _CategoryID As Global.System.Int32
