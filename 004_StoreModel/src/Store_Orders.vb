@@ -41,11 +41,13 @@ Partial Public Class Store_Orders
         Set(ByVal value As Global.System.Int32)
             ' Once the order is attached and saved, ReportPropertyChanging throws on a key change,
             ' so OrderID can only be set while the order is new.
-            OnOrderIDChanging(value)
-            ReportPropertyChanging("OrderID")
-            _OrderID = StructuralObject.SetValidValue(value)
-            ReportPropertyChanged("OrderID")
-            OnOrderIDChanged()
+            If (_OrderID <> value) Then
+                OnOrderIDChanging(value)
+                ReportPropertyChanging("OrderID")
+                _OrderID = StructuralObject.SetValidValue(value)
+                ReportPropertyChanged("OrderID")
+                OnOrderIDChanged()
+            End If
         End Set
     End Property
     Private _OrderID As Global.System.Int32
