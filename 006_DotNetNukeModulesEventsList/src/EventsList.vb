@@ -92,11 +92,12 @@ Partial Public MustInherit Class EventsList
             End If
 
         Catch exc As Exception
-            ' Any exception in the Try block falls back to the same view as an unconfigured
-            ' module, so errors surface as the configuration prompt rather than an error page.
+            ' Any exception in the Try block hides the grid and is passed to the module load
+            ' exception handler, which logs it and shows the error.
             lstEvents.Visible = False
             NoScheduledEvents.Visible = False
-            lblConfigure.Visible = True
+            lblConfigure.Visible = False
+            Exceptions.ProcessModuleLoadException(Me, exc)
         End Try
 
     End Sub
