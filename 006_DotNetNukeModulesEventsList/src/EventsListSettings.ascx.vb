@@ -143,10 +143,11 @@ Public MustInherit Class EventsListSettings
             If CType(Settings("EventsListNumEvents"), String) <> "" Then txtNumEvents.Text = CType(Settings("EventsListNumEvents"), String)
             If CType(Settings("EventsListEventDays"), String) <> "" Then txtEventDays.Text = CType(Settings("EventsListEventDays"), String)
 
+            ' The drop-down is built and selected from the stored setting on the first request
+            ' only, so a choice made before a postback is kept.
+            BindAvailableEventss()
+
         End If
-        ' This runs on postbacks too, so the drop-down is rebuilt and reselected from the
-        ' stored setting on every request.
-        BindAvailableEventss()
 
     End Sub
 
@@ -211,7 +212,8 @@ Public MustInherit Class EventsListSettings
             ddlPortalEvents.Items.FindByValue("0").Selected = True
         Else
             If CType(Settings("EventsListModuleID"), String) <> Localization.GetString("None", LocalResourceFile) Then
-                ddlPortalEvents.Items.FindByValue(CType(Settings("EventsListModuleID"), String)).Selected = True
+                Dim storedItem As ListItem = ddlPortalEvents.Items.FindByValue(CType(Settings("EventsListModuleID"), String))
+                If Not storedItem Is Nothing Then storedItem.Selected = True
             End If
         End If
 

@@ -70,6 +70,18 @@ Public Class EventsListTests
     End Sub
 
     <Fact>
+    Public Sub Settings_OfADeletedEventsModule_OpenOnNone()
+        Scalar("REPLACE INTO ModuleSettings (ModuleID, SettingName, SettingValue) VALUES (@p0, 'EventsListModuleID', '99999')", listModule)
+        site.Login("admin", "admin123!")
+
+        site.Get(SiteClient.SiteUrl & "Default.aspx?tabid=" & tabId & "&ctl=Module&ModuleId=" & listModule)
+
+        Assert.DoesNotContain("An error has occurred.", site.Html)
+        Assert.Equal("None", Options("ddlPortalEvents")(0))
+        Assert.DoesNotMatch("<option selected=""selected""", site.Html)
+    End Sub
+
+    <Fact>
     Public Sub DaysRange_ListsTheEventsOfTheModuleAndItsLinkedModules()
         Dim page = ListWith("DAYS", 15, 25, 2, "1;3;4", "Yes")
 
