@@ -121,7 +121,7 @@ Public MustInherit Class Help
             End If
             'Re-order
             Dim direction As String
-            If Not Request.QueryString("Direction") Is Nothing Then
+            If _IsEditable AndAlso Not Request.QueryString("Direction") Is Nothing Then
 
                 direction = Request.QueryString("Direction")
                 Dim reorderCategoryId As Integer = CInt(Request.QueryString("CID"))

@@ -97,12 +97,16 @@ Public Class HelpSiteTests
         site.PostBack("cmdRefresh", Nothing)
         Dim renumbered = CStr(Scalar("SELECT GROUP_CONCAT(tc.ViewOrder ORDER BY tc.ViewOrder) FROM Help_TutorialCategories tc WHERE tc.CategoryID = @p0", CategoryId("Installation")))
         list = site.Get(HelpPage() & "&CID=" & CategoryId("Installation"))
-        Dim moved = site.Get(Link(list, "id=""[^""]*viewOrderDown""[^>]*href=""([^""]*TutorialID=" & CInt(TutorialId(name & " A")) & "[^""]*)"""))
+        Dim down = Link(list, "id=""[^""]*viewOrderDown""[^>]*href=""([^""]*TutorialID=" & CInt(TutorialId(name & " A")) & "[^""]*)""")
+        Dim moved = site.Get(down)
         Dim back = site.Get(Link(moved, "id=""[^""]*viewOrderUp""[^>]*href=""([^""]*TutorialID=" & CInt(TutorialId(name & " A")) & "[^""]*)"""))
+        ' A visitor given the same link moves nothing.
+        Dim visited = New SiteClient().Get(down)
 
         Assert.Matches("^0,1(,\d+)*$", renumbered)
         Assert.Equal({name & " B", name & " A"}, Titles(moved))
         Assert.Equal({name & " A", name & " B"}, Titles(back))
+        Assert.Equal({name & " A", name & " B"}, Titles(visited))
     End Sub
 
     <Fact>
