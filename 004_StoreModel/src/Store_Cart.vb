@@ -26,9 +26,11 @@ Partial Public Class Store_Cart
             Return _CartID
         End Get
         Set(ByVal value As Global.System.String)
-            ReportPropertyChanging("CartID")
-            _CartID = StructuralObject.SetValidValue(value, False)
-            ReportPropertyChanged("CartID")
+            If Not String.Equals(_CartID, value) Then
+                ReportPropertyChanging("CartID")
+                _CartID = StructuralObject.SetValidValue(value, False)
+                ReportPropertyChanged("CartID")
+            End If
         End Set
     End Property
     Private _CartID As Global.System.String

@@ -30,13 +30,15 @@ Partial Public Class Store_OrderDetails
             Return _OrderDetailID
         End Get
         Set(ByVal value As Global.System.Int32)
-            OnOrderDetailIDChanging(value)
-            ReportPropertyChanging("OrderDetailID")
-            ' Once the line is attached and saved, changing the key makes ReportPropertyChanging
-            ' throw.
-            _OrderDetailID = StructuralObject.SetValidValue(value)
-            ReportPropertyChanged("OrderDetailID")
-            OnOrderDetailIDChanged()
+            If (_OrderDetailID <> value) Then
+                OnOrderDetailIDChanging(value)
+                ReportPropertyChanging("OrderDetailID")
+                ' Once the line is attached and saved, changing the key makes ReportPropertyChanging
+                ' throw.
+                _OrderDetailID = StructuralObject.SetValidValue(value)
+                ReportPropertyChanged("OrderDetailID")
+                OnOrderDetailIDChanged()
+            End If
         End Set
     End Property
     Private _OrderDetailID As Global.System.Int32

@@ -45,14 +45,16 @@ Partial Public Class Store_OrderStatus
         Set
             ' The partial hooks do nothing unless another part of this class implements them.
             ' OnOrderStatusIDChanging sees the new value before it is stored.
-            Me.OnOrderStatusIDChanging(value)
-            ' Must run before the field changes so the change tracker records the original
-            ' value. Because this is the key property, it throws if the entity is attached and
-            ' not in the Added state.
-            Me.ReportPropertyChanging("OrderStatusID")
-            Me._OrderStatusID = StructuralObject.SetValidValue(value)
-            Me.ReportPropertyChanged("OrderStatusID")
-            Me.OnOrderStatusIDChanged
+            If (Me._OrderStatusID <> value) Then
+                Me.OnOrderStatusIDChanging(value)
+                ' Must run before the field changes so the change tracker records the original
+                ' value. Because this is the key property, it throws if the entity is attached and
+                ' not in the Added state.
+                Me.ReportPropertyChanging("OrderStatusID")
+                Me._OrderStatusID = StructuralObject.SetValidValue(value)
+                Me.ReportPropertyChanged("OrderStatusID")
+                Me.OnOrderStatusIDChanged
+            End If
         End Set
     End Property
     Private _OrderStatusID As Integer

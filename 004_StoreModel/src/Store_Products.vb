@@ -60,9 +60,11 @@ Public Class Store_Products
             ' Changing must be reported before the field is written and Changed after it, so the
             ' state manager can capture the original value. On an entity attached and not Added,
             ' Entity Framework refuses a change to a key property.
-            Me.ReportPropertyChanging("ProductID")
-            Me._ProductID = StructuralObject.SetValidValue(value)
-            Me.ReportPropertyChanged("ProductID")
+            If (Me._ProductID <> value) Then
+                Me.ReportPropertyChanging("ProductID")
+                Me._ProductID = StructuralObject.SetValidValue(value)
+                Me.ReportPropertyChanged("ProductID")
+            End If
         End Set
     End Property
     Private _ProductID As Integer

@@ -49,13 +49,15 @@ Partial Public Class Store_Reviews
             Return Me._ReviewID
         End Get
         Set
-            Me.OnReviewIDChanging(value)
-            ' Called before the assignment so the tracker keeps the old key. Changing ReviewID
-            ' on an attached entity that is not in the Added state throws here.
-            Me.ReportPropertyChanging("ReviewID")
-            Me._ReviewID = StructuralObject.SetValidValue(value)
-            Me.ReportPropertyChanged("ReviewID")
-            Me.OnReviewIDChanged
+            If (Me._ReviewID <> value) Then
+                Me.OnReviewIDChanging(value)
+                ' Called before the assignment so the tracker keeps the old key. Changing ReviewID
+                ' on an attached entity that is not in the Added state throws here.
+                Me.ReportPropertyChanging("ReviewID")
+                Me._ReviewID = StructuralObject.SetValidValue(value)
+                Me.ReportPropertyChanged("ReviewID")
+                Me.OnReviewIDChanged
+            End If
         End Set
     End Property
     Private _ReviewID As Integer

@@ -50,13 +50,15 @@ Partial Public Class Store_ShippingRates
             Return Me._ID
         End Get
         Set
-            Me.OnIDChanging(value)
-            ' Runs before the field changes so the tracker keeps the original key. Changing ID
-            ' on an attached entity that is not in the Added state throws.
-            Me.ReportPropertyChanging("ID")
-            Me._ID = StructuralObject.SetValidValue(value)
-            Me.ReportPropertyChanged("ID")
-            Me.OnIDChanged
+            If (Me._ID <> value) Then
+                Me.OnIDChanging(value)
+                ' Runs before the field changes so the tracker keeps the original key. Changing ID
+                ' on an attached entity that is not in the Added state throws.
+                Me.ReportPropertyChanging("ID")
+                Me._ID = StructuralObject.SetValidValue(value)
+                Me.ReportPropertyChanged("ID")
+                Me.OnIDChanged
+            End If
         End Set
     End Property
     Private _ID As Integer
