@@ -85,7 +85,7 @@ namespace DotNetNuke.Professional.Commerce
                             CultureInfo culture = new CultureInfo("en-US");
 
                             string payPalFormattedAmount = string.Format(culture.NumberFormat, "{0:#####0.00}", Convert.ToDouble(o.GrandTotal, culture.NumberFormat));
-                            if (payPalFormattedAmount == Request["mc_gross"])
+                            if (payPalFormattedAmount == Request["mc_gross"] && Request["mc_currency"] == settings.Currency && string.Equals(Request["business"], settings.PayPalId, StringComparison.OrdinalIgnoreCase))
                             {
                                 if (o.PaymentRef != Request["txn_id"] || !o.IsPaid)
                                 {
@@ -116,7 +116,7 @@ namespace DotNetNuke.Professional.Commerce
                             }
                             else
                             {
-                                DataProvider.Instance().OrderLog_Save(o.OrderId, Guid.Empty, "PayPal IPN Received".ToString(), 2, "PayPal: Incorrect order amount: GrandTotal = " + o.GrandTotal + " AND mc_gross = " + Request["mc_gross"]);
+                                DataProvider.Instance().OrderLog_Save(o.OrderId, Guid.Empty, "PayPal IPN Received".ToString(), 2, "PayPal: Incorrect order amount, currency or receiver: GrandTotal = " + o.GrandTotal + " AND mc_gross = " + Request["mc_gross"] + " " + Request["mc_currency"] + " to " + Request["business"]);
                             }
 
                         }

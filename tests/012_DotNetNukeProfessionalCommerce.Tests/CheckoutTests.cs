@@ -183,17 +183,20 @@ namespace Commerce.Tests
             Assert.Equal(SiteClient.SiteUrl + "DesktopModules/DrameTra/Commerce/PayPalIPN.aspx?mid%3d" + shopper.ModuleId + "%26pid%3d0", notify);
             Assert.Contains("doc.action = '" + SiteClient.SiteUrl + "PayPalStandIn/webscr.ashx'", handoff);
             shopper.Post(notify, new Dictionary<string, string>
-                { { "invoice", invoice }, { "custom", "1" }, { "mc_gross", "20.00" }, { "payment_status", "Completed" }, { "txn_id", "T1" } });
+                { { "invoice", invoice }, { "custom", "1" }, { "mc_gross", "20.00" }, { "mc_currency", "USD" }, { "business", "shop@example.com" }, { "payment_status", "Completed" }, { "txn_id", "T1" } });
             Assert.Equal(0L, Convert.ToInt64(SiteDatabase.Scalar("SELECT IsPaid FROM Commerce_Orders WHERE InvoiceNumber = @p0", invoice)));
             Assert.Contains("INVALID PAYPAL RESPONSE", File.ReadAllText(Path.Combine(SiteClient.BuildFolder(), "site/DesktopModules/DrameTra/Commerce/exceptions.log")));
             var verified = Path.Combine(SiteClient.BuildFolder(), "site", "App_Data", "paypal.verified");
             File.WriteAllText(verified, "verified");
             try
             {
-                shopper.Post(notify, new Dictionary<string, string> { { "invoice", invoice }, { "custom", "1" }, { "mc_gross", "20.00" }, { "payment_status", "Pending" }, { "txn_id", "T2" } });
+                shopper.Post(notify, new Dictionary<string, string> { { "invoice", invoice }, { "custom", "1" }, { "mc_gross", "20.00" }, { "mc_currency", "USD" }, { "business", "shop@example.com" }, { "payment_status", "Pending" }, { "txn_id", "T2" } });
                 Assert.Equal(0L, Convert.ToInt64(SiteDatabase.Scalar("SELECT IsPaid FROM Commerce_Orders WHERE InvoiceNumber = @p0", invoice)));
-                shopper.Post(notify, new Dictionary<string, string> { { "invoice", invoice }, { "custom", "1" }, { "mc_gross", "20.00" }, { "payment_status", "Completed" }, { "txn_id", "T2" } });
-                shopper.Post(notify, new Dictionary<string, string> { { "invoice", invoice }, { "custom", "1" }, { "mc_gross", "20.00" }, { "payment_status", "Completed" }, { "txn_id", "T2" } });
+                shopper.Post(notify, new Dictionary<string, string> { { "invoice", invoice }, { "custom", "1" }, { "mc_gross", "20.00" }, { "mc_currency", "EUR" }, { "business", "shop@example.com" }, { "payment_status", "Completed" }, { "txn_id", "T2" } });
+                shopper.Post(notify, new Dictionary<string, string> { { "invoice", invoice }, { "custom", "1" }, { "mc_gross", "20.00" }, { "mc_currency", "USD" }, { "business", "other@example.com" }, { "payment_status", "Completed" }, { "txn_id", "T2" } });
+                Assert.Equal(0L, Convert.ToInt64(SiteDatabase.Scalar("SELECT IsPaid FROM Commerce_Orders WHERE InvoiceNumber = @p0", invoice)));
+                shopper.Post(notify, new Dictionary<string, string> { { "invoice", invoice }, { "custom", "1" }, { "mc_gross", "20.00" }, { "mc_currency", "USD" }, { "business", "shop@example.com" }, { "payment_status", "Completed" }, { "txn_id", "T2" } });
+                shopper.Post(notify, new Dictionary<string, string> { { "invoice", invoice }, { "custom", "1" }, { "mc_gross", "20.00" }, { "mc_currency", "USD" }, { "business", "shop@example.com" }, { "payment_status", "Completed" }, { "txn_id", "T2" } });
                 Assert.Equal(1L, Convert.ToInt64(SiteDatabase.Scalar("SELECT IsPaid FROM Commerce_Orders WHERE InvoiceNumber = @p0 AND PaymentRef = 'T2'", invoice)));
                 Assert.Equal(1L, Convert.ToInt64(SiteDatabase.Scalar("SELECT COUNT(*) FROM Commerce_OrderPostLog l JOIN Commerce_Orders o ON o.OrderId = l.OrderId WHERE o.InvoiceNumber = @p0 AND l.ActionName = 'Email Sent' AND l.Status = 1", invoice)));
             }
