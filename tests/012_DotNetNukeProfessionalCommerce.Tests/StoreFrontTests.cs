@@ -66,6 +66,15 @@ namespace Commerce.Tests
             Assert.Contains("data-sku=\"SHIRT1\"", detail);
             Assert.Contains("addItem('SHIRT1')", detail);
             Assert.DoesNotContain("[PRODUCTINFO:", group + detail);
+            SiteDatabase.Execute("UPDATE Commerce_Products SET AllowedRoles = '1;' WHERE ProductSKU = 'SHIRT1'");
+            try
+            {
+                Assert.DoesNotContain("data-sku=\"SHIRT1\"", visitor.Page("approd=SHIRT1"));
+            }
+            finally
+            {
+                SiteDatabase.Execute("UPDATE Commerce_Products SET AllowedRoles = NULL WHERE ProductSKU = 'SHIRT1'");
+            }
         }
 
         [Fact]

@@ -97,11 +97,12 @@ namespace DotNetNuke.Professional.Commerce.Templates {
 
                     UserController uc = new UserController();
                     UserInfo uinfo = uc.GetUser(PortalId, oi.UserId);
-                    Template = TokenReplace(Template, uinfo, PortalId, ModuleId);
+                    if (uinfo != null)
+                        Template = TokenReplace(Template, uinfo, PortalId, ModuleId);
 
                 }
 
-                if (Template.Contains("[ORDER:")) {
+                if (Template.Contains("[ORDER:") && oi != null) {
 
                     string BillAddress = string.Empty;
                     try {
@@ -500,7 +501,7 @@ namespace DotNetNuke.Professional.Commerce.Templates {
                     }
 
                 //only show the detail of this product
-                } else if (approd.ToUpper() == dr["ProductName"].ToString().ToUpper() | approd.ToUpper() == dr["ProductSku"].ToString().ToUpper()) {
+                } else if ((approd.ToUpper() == dr["ProductName"].ToString().ToUpper() | approd.ToUpper() == dr["ProductSku"].ToString().ToUpper()) && Convert.ToBoolean(dr["Visible"]) && (dr["AllowedRoles"].ToString() == string.Empty || PortalSecurity.IsInRoles(OrderUtils.GetRoleNames(dr["AllowedRoles"].ToString())))) {
 
                     tmpStr = pTemplate;
                     tmpStr = tmpStr.Replace("[PRODVAR:qtySKU]", "qty" + HttpUtility.UrlDecode(dr["ProductSKU"].ToString(), Encoding.Default).Replace(" ", ""));
