@@ -339,6 +339,11 @@ namespace DotNetNuke.Professional.Commerce
                                         sb.Append("</tr>");
 
                                         // build up the client validation array...
+                                        // The last entry of an earlier cart row of this product ends without a comma.
+                                        if (sbClientValidation[sbClientValidation.Length - 1] == '}')
+                                        {
+                                            sbClientValidation.Append(",");
+                                        }
                                         sbClientValidation.Append("\"Prop-" + pi.PropertyDefId + "-" + dr["OrderItemId"].ToString() + "\":{");
                                         // The flag is written as "True" or "False" by
                                         // Convert.ToString.
