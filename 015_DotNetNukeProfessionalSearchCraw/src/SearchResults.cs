@@ -433,7 +433,8 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchResults
                 return;
             }
             //Create Search Class
-            var searcher = new IndexSearcher(new Lucene.Net.Index.MultiReader(ss));
+            using var reader = new Lucene.Net.Index.MultiReader(ss);
+            var searcher = new IndexSearcher(reader);
             Query query;
             try
             {
@@ -768,6 +769,8 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchResults
                     catch (Exception ex)
                     {
                         DorvatorLog.Error(ex);
+                        hitsToRemove.Add((int)oHitsIdsArray[index]);
+                        continue;
                     }
                 }
 
@@ -857,6 +860,8 @@ namespace DotNetNuke.Professional.SearchCrawler.SearchResults
                     catch (Exception ex)
                     {
                         DorvatorLog.Error(ex);
+                        hitsToRemove.Add((int)oHitsIdsArray[index]);
+                        continue;
                     }
                 }
 
