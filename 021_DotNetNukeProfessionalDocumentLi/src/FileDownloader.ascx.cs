@@ -462,7 +462,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
 					{
 						try
 						{
-							_sPortalRootFolder = System.Text.Encoding.UTF8.GetString(Convert.FromBase64String(Page.Request.QueryString["hfp"]));
+							_sPortalRootFolder = DotNetNuke.Entities.Portals.PortalController.GetCurrentPortalSettings().HomeDirectoryMapPath.TrimEnd('\\', '/');
 						}
 						catch
 						{

@@ -189,7 +189,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
                     {
                         try
                         {
-                            _iPortalID = Int32.Parse(Page.Request.QueryString["pid"]);
+                            _iPortalID = this.PortalSettings.PortalId;
                         }
                         catch
                         {
@@ -252,7 +252,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
                     {
                         try
                         {
-                            _sPortalRootFolder = System.Text.Encoding.UTF8.GetString((System.Convert.FromBase64String(Page.Request.QueryString["hfp"])));
+                            _sPortalRootFolder = this.PortalSettings.HomeDirectoryMapPath.TrimEnd('\\', '/');
                         }
                         catch
                         {
@@ -273,7 +273,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
                     {
                         try
                         {
-                            _iUserId = Int32.Parse(Page.Request.QueryString["uid"]);
+                            _iUserId = this.UserInfo.UserID;
                         }
                         catch
                         {
@@ -294,7 +294,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
                     {
                         try
                         {
-                            _sUserName = Server.UrlDecode(Page.Request.QueryString["un"]);
+                            _sUserName = this.UserInfo.Username;
                         }
                         catch
                         {
@@ -315,7 +315,7 @@ namespace DotNetNuke.Professional.DocumentLibrary
                     {
                         try
                         {
-                            _sUserFullName = Server.UrlDecode(Page.Request.QueryString["ufn"]);
+                            _sUserFullName = this.UserInfo.Profile.FullName;
                         }
                         catch
                         {
@@ -356,6 +356,11 @@ namespace DotNetNuke.Professional.DocumentLibrary
 
             Security.SecureFiles = this.SecureFiles;
             Security.PortalRootFolder = this.PortalRootFolder;
+            Security.UserAdministratorRoleName = this.PortalSettings.AdministratorRoleName;
+            Security.UserIsAuthenticated = Request.IsAuthenticated;
+            Security.UserIsSuperUser = this.UserInfo.IsSuperUser;
+            Security.UserRoles = this.UserInfo.Roles;
+            Security.UserId = this.UserInfo.UserID;
             SetupUI();
         }
 
@@ -410,6 +415,10 @@ namespace DotNetNuke.Professional.DocumentLibrary
             {
                 if (fileUpload.PostedFile.FileName == "") return;
             }
+
+            // Only a user with the right to add documents to the folder uploads into it.
+            System.Collections.Hashtable oFolderSecurity = Security.GetUserFolderSecurity(this.FolderID);
+            if (oFolderSecurity == null || !(bool)oFolderSecurity["adddoc"]) return;
 
             try
             {
